@@ -1,0 +1,430 @@
+Imports System.Data
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports System.Drawing
+Namespace TeltaLio
+''' <summary>
+''' Grid subclass that reads the base DataGrid's private fields by name through reflection. It uses
+''' them to expose the visible row and column indices, layout sizes and the built-in scroll bars,
+''' and it routes every font change through SetFont so that OnFontChange is raised only when the
+''' font really changed.
+''' </summary>
+Public Class DataGridExposed
+    Inherits DataGrid
+    ''' <summary>
+    ''' Name used by SetFont only when no name is passed and the grid has no font yet. Changing it
+    ''' later leaves an existing font alone.
+    ''' </summary>
+    Public Property FontDefaultName() As String
+        Get
+            Return m_FontDefaultName
+        End Get
+        Set(value As String)
+            m_FontDefaultName = Value
+        End Set
+    End Property
+    Private m_FontDefaultName As String = "Tacoma"
+    ''' <summary>
+    ''' Fallback size for the same case. SetFont uses it when the requested size is 0, NaN or below
+    ''' 6 and the grid has no font.
+    ''' </summary>
+    Public Property FontDefaultSize() As Single
+        Get
+            Return m_fontDefaultSize
+        End Get
+        Set(value As Single)
+            m_fontDefaultSize = Value
+        End Set
+    End Property
+    Private m_fontDefaultSize As Single = 8
+    ''' <summary>
+    ''' Fallback style, used by SetFont only while the grid has no font and the requested style is
+    ''' Nothing.
+    ''' </summary>
+    Public Property FontDefaultStyle() As FontStyle
+        Get
+            Return m_FontDefaultStyle
+        End Get
+        Set(value As System.Drawing.FontStyle)
+            m_FontDefaultStyle = Value
+        End Set
+    End Property
+    Private m_FontDefaultStyle As FontStyle = FontStyle.Bold
+    Public ReadOnly Property FirstVisibleRow As Integer
+            Get
+                ' Reads the base grid's private first-visible-row index by field name on every
+                ' call and converts it with CInt.
+                Return CInt(Me.GetType.GetField("m_irowVisibleFirst", CType((BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField), System.Reflection.BindingFlags)).GetValue(Me))
+            End Get
+    End Property
+    ''' <summary>
+    ''' Searches instance and static, public and non-public fields up the hierarchy. When no such
+    ''' field is found, a fixed 2 is returned, so callers such as AvailableColumnAreaWidth always
+    ''' get a number.
+    ''' </summary>
+    Public ReadOnly Property DefaultBorderWidth As Integer
+        '  ' .Net 3.7 "v_cxyDefaultBorderWidth"
+        Get
+            Dim bf As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.FlattenHierarchy
+            Dim fi As FieldInfo = Me.GetType.GetField("v_cxyDefaultBorderWidth", bf)
+            If fi Is Nothing Then Return 2
+            Return CInt(fi.GetValue(Me))
+        End Get
+    End Property
+    ''' <summary>
+    ''' Same lookup as DefaultBorderWidth, returning 20 when the field is absent.
+    ''' </summary>
+    Public ReadOnly Property DefaultColumnHeaderHeight As Integer
+        '  ' .Net 3.7 "m_cyColumnHeader"
+        Get
+            Dim bf As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.FlattenHierarchy
+            Dim fi As FieldInfo = Me.GetType.GetField("m_cyColumnHeader", bf)
+            If fi Is Nothing Then Return 20
+            Return CInt(fi.GetValue(Me))
+        End Get
+    End Property
+    ''' <summary>
+    ''' Same lookup as DefaultBorderWidth, returning 40 when the field is absent;
+    ''' AvailableColumnAreaWidth subtracts it only while row headers show.
+    ''' </summary>
+    Public ReadOnly Property DefaultRowHeaderWidth As Integer
+        '  ' .Net 3.7 "v_cxDefaultRowHdrWidth"
+        Get
+            Dim bf As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.FlattenHierarchy
+            Dim fi As FieldInfo = Me.GetType.GetField("v_cxDefaultRowHdrWidth", bf)
+            If fi Is Nothing Then Return 40
+            Return CInt(fi.GetValue(Me))
+        End Get
+    End Property
+    ''' <summary>
+    ''' Same lookup as DefaultBorderWidth, returning 2 when the field is absent.
+    ''' </summary>
+    Public ReadOnly Property DefaultGridLineWidth As Integer
+        '  ' .Net 3.7 "v_cxyDefaultGridLineWidth"
+        Get
+            Dim bf As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.FlattenHierarchy
+            Dim fi As FieldInfo = Me.GetType.GetField("v_cxyDefaultGridLineWidth", bf)
+            If fi Is Nothing Then Return 2
+            Return CInt(fi.GetValue(Me))
+        End Get
+    End Property
+    Public ReadOnly Property LastVisibleRow As Integer
+        Get
+            ' Same reflection read as FirstVisibleRow, for the last visible row.
+            Return CInt(Me.GetType.GetField("m_irowVisibleLast", CType((BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField), System.Reflection.BindingFlags)).GetValue(Me))
+        End Get
+    End Property
+
+    Public ReadOnly Property LastVisibleColumn As Integer
+        Get
+            ' Last visible column index, read the same way; together with the row indices it lets
+            ' a caller tell which cells are on screen.
+            Return CInt(Me.GetType.GetField("m_icolVisibleLast", CType((BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField), System.Reflection.BindingFlags)).GetValue(Me))
+        End Get
+    End Property
+
+    '''' Allows the scroll bar to deliver changes in it's value
+    Public Delegate Sub OnVsbValueChangeEventHandler(sender As Object, e As EventArgs)
+    ''' <summary>
+    ''' Raised from vsb_ValueChanged with the grid, not the scroll bar, as sender.
+    ''' </summary>
+    Public Event OnVsbValueChange As OnVsbValueChangeEventHandler
+    Public Delegate Sub OnHsbValueChangeEventHandler(sender As Object, e As EventArgs)
+    Public Event OnHsbValueChange As OnHsbValueChangeEventHandler
+    Public Delegate Sub OnFontChangeEventHandler(sender As Object, e As FontChange2EventArgs)
+    ''' <summary>
+    ''' Raised only by the Font and FontSize setters, and only when SetFont reports a change;
+    ''' FontTemplate never raises it.
+    ''' </summary>
+    Public Event OnFontChange As OnFontChangeEventHandler
+    Private Function VsbRef() As VScrollBar
+        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField
+        ' Pulls the grid's own vertical scroll bar out of a private field so its ValueChanged can
+        ' be hooked. It is called once by the field initializer and again lazily if the cached
+        ' copy is Nothing.
+        Dim vsb As VScrollBar = CType(Me.GetType.GetField("m_sbVert", bf).GetValue(Me), VScrollBar)
+        Return vsb
+    End Function
+    Private Function HsbRef() As HScrollBar
+        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField
+        Dim hsb As HScrollBar = CType(Me.GetType.GetField("m_sbHorz", bf).GetValue(Me), HScrollBar)
+        Return hsb
+    End Function
+
+    ''' <summary>
+    ''' VB runs field initializers after the base constructor, so the base grid already holds its
+    ''' scroll bars here. New relies on this field being filled before its AddHandler.
+    ''' </summary>
+    Private m_vsb As VScrollBar = VsbRef()
+    ''' <summary>
+    ''' Returns the cached bar and retries the reflection lookup if the cache is empty, e.g. after
+    ''' Dispose set it to Nothing.
+    ''' </summary>
+    Public ReadOnly Property VertScrollBar() As VScrollBar
+        Get
+            If m_vsb Is Nothing Then
+                m_vsb = VsbRef()
+            End If
+            Return m_vsb
+        End Get
+    End Property
+    Private m_hsb As HScrollBar = HsbRef()
+    Public ReadOnly Property HorizScrollBar() As HScrollBar
+        Get
+            If m_hsb Is Nothing Then
+                m_hsb = HsbRef()
+            End If
+            Return m_hsb
+        End Get
+    End Property
+    ''' <summary>
+    ''' Relays the inner scroll bar's change under the grid's identity, so handlers can cast sender
+    ''' to DataGridExposed.
+    ''' </summary>
+    Private Sub vsb_ValueChanged(sender As Object, e As EventArgs)
+        RaiseEvent OnVsbValueChange(Me, e)
+    End Sub
+
+    Private Sub hsb_ValueChanged(sender As Object, e As EventArgs)
+        RaiseEvent OnHsbValueChange(Me, e)
+    End Sub
+    ''' <summary>
+    ''' Hooks both scroll bars captured by the field initializers, so every scroll is reported
+    ''' through OnVsbValueChange and OnHsbValueChange.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+        AddHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
+        AddHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
+    End Sub
+    ''' <summary>
+    ''' Unhooks the relays and drops the cached bars before the base grid disposes, so the bars keep
+    ''' no delegate pointing back at this grid. The Nothing checks let Dispose run more than once.
+    ''' </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If Not m_hsb Is Nothing Then
+            RemoveHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
+            m_hsb = Nothing
+        End If
+        If Not m_vsb Is Nothing Then
+            RemoveHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
+            m_vsb = Nothing
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+#Region "Column tool"
+    ''' <summary>
+    ''' Width left for data columns: the grid width, less both borders, the row header width when
+    ''' row headers show, and the vertical bar width when it is enabled. Example: width 240, border
+    ''' 2, headers 40 and a 13-wide bar give 240 - 4 - 40 - 13 = 183.
+    ''' </summary>
+    Public ReadOnly Property AvailableColumnAreaWidth() As Integer
+        Get
+            Dim ret As Integer = Me.Width - (2 * Me.DefaultBorderWidth)
+            ret -= CType(IIf(Me.RowHeadersVisible, DefaultRowHeaderWidth, 0), Integer)
+            ret -= CType(IIf(Me.VertScrollBar.Enabled, Me.VertScrollBar.Width, 0), Integer)
+            Return ret
+        End Get
+    End Property
+#End Region
+#Region "Font tool"
+    'Requirements: Font
+    'the only way an easy way (through a darn persistant cache, grr) to set row height is through the font.
+
+    ' | I want this class to be able to set something as simple as a font size without a Font creator there, then re-cal all grid settings
+    Private Function SetFont(ByVal Name As String, ByVal Size As Single, ByVal Style As FontStyle) As Boolean
+        ' Each missing part is filled from the current font when there is one, otherwise from the
+        ' FontDefault properties. This lets FontSize change the size alone while keeping the name
+        ' and style.
+        If String.IsNullOrEmpty(Name) Then
+            If Me.Font Is Nothing Then
+                Name = Me.FontDefaultName
+            Else
+                Name = Me.Font.Name
+            End If
+        End If
+        ' Sizes of 0, NaN or under 6 count as not given. For example, setting FontSize to 4 keeps
+        ' the current size, or 8 by default on a grid with no font.
+        If Size = 0 OrElse Single.IsNaN(Size) OrElse Size < 6 Then
+            If Me.Font Is Nothing Then
+                Size = Me.FontDefaultSize
+            Else
+                Size = Me.Font.Size
+            End If
+        End If
+        ' FontStyle.Regular is 0, the same as Nothing, so a request for Regular is replaced by the
+        ' current or default style just like an omitted one.
+        If Style = Nothing Then
+            If Me.Font Is Nothing Then
+                Style = Me.FontDefaultStyle
+            Else
+                Style = Me.Font.Style
+            End If
+        End If
+        Dim ReturnValue As Boolean = False
+        ' With no font, the new font is assigned directly and True is returned. Otherwise the font
+        ' is built and handed to the Font overload, which decides whether it differs.
+        If Me.Font Is Nothing Then
+            MyBase.Font = New System.Drawing.Font(Name, Size, Style)
+            ReturnValue = True
+            SetGridDefaultRowHeaderHeight(MyBase.Font)
+        Else
+            SetFont(New System.Drawing.Font(Name, Size, Style))
+        End If
+        Return ReturnValue
+    End Function
+    ''' <summary>
+    ''' Compares the name without regard to letter case, plus the size and style, against the base
+    ''' font. It assigns only when something differs or exactly one side is Nothing, and the result
+    ''' tells callers whether to raise OnFontChange; e.g. the same name in other letter case with
+    ''' equal size and style returns False.
+    ''' </summary>
+    Private Function SetFont(ByVal Font As Font) As Boolean
+        Dim ReturnValue As Boolean = False
+        If Me.Font Is Nothing AndAlso Font Is Nothing Then
+            ' same
+        ElseIf Me.Font Is Nothing Then
+            ' mybase's font may be nothing 
+            MyBase.Font = Font
+            ReturnValue = True
+        ElseIf Font Is Nothing Then
+            MyBase.Font = Nothing
+            ReturnValue = True
+        ElseIf Font.Name.ToUpper = MyBase.Font.Name.ToUpper AndAlso _
+                    Font.Size = MyBase.Font.Size AndAlso _
+                    Font.Style = MyBase.Font.Style Then
+            ' same 
+        Else
+            MyBase.Font = Font
+            ReturnValue = True
+        End If
+        ' Runs on every path, even when nothing changed.
+        SetGridDefaultRowHeaderHeight(MyBase.Font)
+        Return ReturnValue
+    End Function
+    ' 20081103
+    Public Overrides Property Font() As Font
+        Get
+            ' Returns the base font, which may be Nothing; SetFont reads through this getter to
+            ' test for that.
+            Return MyBase.Font
+        End Get
+        Set(ByVal value As Font)
+            ' Only a real change raises OnFontChange, carrying the passed font's name, size and
+            ' style.
+            If SetFont(value) Then
+                Dim e As FontChange2EventArgs = New FontChange2EventArgs(value)
+                RaiseEvent OnFontChange(Me, e)
+            End If
+        End Set
+    End Property
+    ''' <summary>
+    ''' NaN from the getter marks a grid with no font. The setter passes Nothing for name and style
+    ''' so that SetFont keeps the current ones.
+    ''' </summary>
+    Public Property FontSize() As Single
+        Get
+            If MyBase.Font Is Nothing Then
+                Return Single.NaN
+            Else
+                Return MyBase.Font.Size
+            End If
+        End Get
+        Set(ByVal value As Single)
+            If SetFont(Nothing, value, Nothing) Then
+                Dim e As FontChange2EventArgs = New FontChange2EventArgs(MyBase.Font)
+                RaiseEvent OnFontChange(Me, e)
+            End If
+        End Set
+    End Property
+    ''' <summary>
+    ''' Copies a template's name, size and style into a new font rather than storing the template
+    ''' itself, while a Nothing template goes through the Font overload to clear the font. No event
+    ''' is raised either way.
+    ''' </summary>
+    Public Property FontTemplate() As Font
+        Get
+            Return MyBase.Font
+        End Get
+        Set(ByVal value As Font)
+            If value Is Nothing Then
+                SetFont(CType(Nothing, Font))
+            Else
+                SetFont(value.Name, value.Size, value.Style)
+            End If
+        End Set
+    End Property
+    ''' <summary>
+    ''' Follows the grid's private renderer field, then the header-font field on the GridRenderer
+    ''' type from the grid's assembly. Every step is guarded, so a missing field or renderer ends
+    ''' the method without an exception.
+    ''' </summary>
+    Public Sub SetGridDefaultRowHeaderHeight(ByVal fnt As Font)
+        Dim fi As FieldInfo
+        fi = Me.GetType.GetField("m_renderer", BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim v As Object
+        Dim t As Type
+        If Not fi Is Nothing Then
+            v = fi.GetValue(Me)
+            If Not v Is Nothing Then
+                t = Me.GetType.Assembly.GetType("System.Windows.Forms.GridRenderer")
+                If Not t Is Nothing Then
+                    fi = t.GetField("m_fntHeader", BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic)
+                End If
+            End If
+        End If
+    End Sub
+#End Region
+
+End Class
+''' <summary>
+''' Copy of a font's name, size and style taken when the event is raised, so handlers read plain
+''' values rather than the font object.
+''' </summary>
+Public Class FontChange2EventArgs
+    Inherits EventArgs
+    Private m_Name As String
+    Private m_Size As Single
+    Private m_Style As System.Drawing.FontStyle
+    Public Sub New(ByVal TheFont As Font)
+        MyBase.New()
+        ' A Nothing font yields a null name, size 0 and a style of Nothing (Regular), the same
+        ' values SetFont treats as not given.
+        If TheFont Is Nothing Then
+            Me.m_Name = vbNullString
+            Me.m_Size = 0
+            Me.m_Style = Nothing
+        Else
+            With TheFont
+                Me.m_Name = .Name
+                Me.m_Size = .Size
+                Me.m_Style = .Style
+            End With
+        End If
+    End Sub
+    ''' <summary>
+    ''' Stores the values as passed, without checks.
+    ''' </summary>
+    Public Sub New(ByVal Name As String, ByVal Size As Single, ByVal Style As FontStyle)
+        MyBase.New()
+        Me.m_Name = Name
+        Me.m_Size = Size
+        Me.m_Style = Style
+    End Sub
+    Public ReadOnly Property Name() As String
+        Get
+            Return m_Name
+        End Get
+    End Property
+    Public ReadOnly Property Size() As Single
+        Get
+            Return m_Size
+        End Get
+    End Property
+    Public ReadOnly Property Style() As FontStyle
+        Get
+            Return m_Style
+        End Get
+    End Property
+End Class
+End Namespace
