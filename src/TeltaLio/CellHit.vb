@@ -50,6 +50,41 @@ Partial Public Class CellHit
         End Get
     End Property
 
+    ''' <summary>
+    ''' Starts a new press from a stylus or mouse down: stamps DnTime, clears UpTime and both
+    ''' flags, and records the point and what the grid has under it.
+    ''' </summary>
+    Public Sub MouseDn(ByVal dg As DataGridExposed, ByVal e As System.Windows.Forms.MouseEventArgs)
+        DnTime = System.Environment.TickCount
+        UpTime = 0
+        Point = New System.Drawing.Point(e.X, e.Y)
+        HitInfo = dg.HitTest(e.X, e.Y)
+        CalcRequests()
+    End Sub
+
+    ''' <summary>
+    ''' Starts a key press on the given cell, taking the cell's centre as the point. Auto-repeated
+    ''' key downs arrive while WaitingForUp is true and keep the first DnTime, so holding the key
+    ''' lengthens the press.
+    ''' </summary>
+    Public Sub KeyDn(ByVal dg As DataGridExposed, ByVal Cell As System.Windows.Forms.DataGridCell)
+        If WaitingForUp Then Return
+        DnTime = System.Environment.TickCount
+        UpTime = 0
+        Dim r As System.Drawing.Rectangle = dg.GetCellBounds(Cell.RowNumber, Cell.ColumnNumber)
+        Point = New System.Drawing.Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)
+        MoveHitToCell(dg, Point)
+    End Sub
+
+    ''' <summary>
+    ''' Ends a key press: stamps UpTime and aims the hit at the cell, which recalculates the flags
+    ''' from the press length.
+    ''' </summary>
+    Public Sub KeyUp(ByVal dg As DataGridExposed, ByVal Cell As System.Windows.Forms.DataGridCell)
+        UpTime = System.Environment.TickCount
+        MoveHitToCell(dg, Cell)
+    End Sub
+
     Public Sub MouseUp()
         ' Stamping the release and recalculating at once makes the flags reflect this press before
         ' a caller reads them.

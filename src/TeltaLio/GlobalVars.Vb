@@ -103,6 +103,27 @@ Public Class GlobalVars
         V2
     End Enum
 
+    ''' <summary>
+    ''' Message numbers that bsMsgBox shows with its text, for the messages that are named rather
+    ''' than numbered at the call.
+    ''' </summary>
+    Public Enum msgNum
+        UnableToInitReaderSettings = 1101
+        ApplicationCardMountedAsSD = 1102
+        ProgramAlreadyRunning = 1103
+        UnableToCreateFolder = 1104
+        UnableToCreateFile = 1105
+    End Enum
+    Public Enum MsgBoxID
+        muInitialisingFileContainsNoWorkOrders = 1201
+        muCatchAny = 1202
+        muProblemInitialisingServiceOrderFile = 1203
+    End Enum
+    Public Enum MsgBoxEnum
+        ProblemLoadingWorkOrderAlreadySent = 1301
+        ProblemSavingWorkOrderAlreadySent = 1302
+    End Enum
+
 #End Region ' Enums
 
 #Region " Globals "
@@ -506,5 +527,12 @@ Public Class GlobalVars
 #End Region ' Globals
 
 End Class
+
+''' <summary>
+''' Message numbers of the shared classes outside GlobalVars.
+''' </summary>
+Public Enum MsgRef
+    CantSearch = 1401
+End Enum
 
 End Namespace

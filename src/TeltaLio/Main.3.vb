@@ -396,6 +396,9 @@ Partial Module Main
                 End If
 
                 ' Blocks until the main form closes. Everything after this line is shutdown work.
+                ' The form made itself visible while loading, and desktop WinForms shows only a
+                ' hidden form as a dialog.
+                fMain.Visible = False
                 fMain.ShowDialog()
                 ' Set before Dispose, so that code running while the form is disposed can tell
                 ' that this is a shutdown.
@@ -412,11 +415,11 @@ Partial Module Main
                 Dim StrReg As String = "HKEY_LOCAL_MACHINE\SYSTEM\ErrorReporting\DumpSettings"
                 Dim RegEn As String = "DumpEnabled"
                 Dim objID As Object = Nothing
-                objID = Registry.GetValue(StrReg, RegEn, Nothing)
+                objID = Microsoft.Win32.Registry.GetValue(StrReg, RegEn, Nothing)
                 ' The value is written only when it already exists, so the key is never created on
                 ' devices that lack it.
                 If objID IsNot Nothing Then
-                    Registry.SetValue(StrReg, RegEn, 0)
+                    Microsoft.Win32.Registry.SetValue(StrReg, RegEn, 0)
                 End If
 
             End If
@@ -436,7 +439,7 @@ ReleaseClaim:
         Dim RegEn As String = "EnableDMA"
         Dim rtrn As Boolean = False
         Try
-            rtrn = CBool(Registry.GetValue(StrReg, RegEn, 0))
+            rtrn = CBool(Microsoft.Win32.Registry.GetValue(StrReg, RegEn, 0))
         Catch ex As Exception
         End Try
         Return rtrn
@@ -453,18 +456,18 @@ ReleaseClaim:
         Dim objID As Object = Nothing
         Dim rtrn As Boolean = False
         Try
-            objID = Registry.GetValue(StrReg, RegEn, Nothing)
+            objID = Microsoft.Win32.Registry.GetValue(StrReg, RegEn, Nothing)
             If objID IsNot Nothing Then
                 If NewValue Then
-                    Registry.SetValue(StrReg, RegEn, 1)
+                    Microsoft.Win32.Registry.SetValue(StrReg, RegEn, 1)
                 Else
-                    Registry.SetValue(StrReg, RegEn, 0)
+                    Microsoft.Win32.Registry.SetValue(StrReg, RegEn, 0)
                 End If
             End If
         Catch ex As Exception
         End Try
         Try
-            rtrn = CBool(Registry.GetValue(StrReg, RegEn, 0))
+            rtrn = CBool(Microsoft.Win32.Registry.GetValue(StrReg, RegEn, 0))
         Catch ex As Exception
         End Try
         Return rtrn

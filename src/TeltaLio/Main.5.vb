@@ -520,7 +520,7 @@ Partial Module Main
                 strCapt = ""
                 strFldPpcInit = ""
                 ' Value from the matched lookup row in column l, with trailing padding removed.
-                strValue = LookupGrid(lKeyValueRow, l).ToString.TrimEnd
+                strValue = LookupGrid.Item(lKeyValueRow, l).ToString.TrimEnd
                 strField = ""
                 ' strField is the calling cell's own field and is the same for every lookup
                 ' column; it decides the location age passed when the target is chosen.
@@ -793,15 +793,15 @@ Partial Module Main
                             strType = DbfType(CallingGrid, dh.Item(intLp).RowCol)
                             If CallingGrid.GridStyle = GridType.InputGrid Then
                                 If strType = "C" Then
-                                    CallingGrid(dh.Item(intLp).RowCol, CallingGrid.LockEditsToColumn) = dh.Item(intLp).Value.TrimEnd
+                                    CallingGrid.Item(dh.Item(intLp).RowCol, CallingGrid.LockEditsToColumn) = dh.Item(intLp).Value.TrimEnd
                                 Else
-                                    CallingGrid(dh.Item(intLp).RowCol, CallingGrid.LockEditsToColumn) = dh.Item(intLp).Value
+                                    CallingGrid.Item(dh.Item(intLp).RowCol, CallingGrid.LockEditsToColumn) = dh.Item(intLp).Value
                                 End If
                             Else
                                 If strType = "C" Then
-                                    CallingGrid(CallingCell.RowNumber, dh.Item(intLp).RowCol) = dh.Item(intLp).Value.TrimEnd
+                                    CallingGrid.Item(CallingCell.RowNumber, dh.Item(intLp).RowCol) = dh.Item(intLp).Value.TrimEnd
                                 Else
-                                    CallingGrid(CallingCell.RowNumber, dh.Item(intLp).RowCol) = dh.Item(intLp).Value
+                                    CallingGrid.Item(CallingCell.RowNumber, dh.Item(intLp).RowCol) = dh.Item(intLp).Value
                                 End If
                             End If
 
@@ -875,9 +875,9 @@ Partial Module Main
                     Case GridType.EditGrid
                         ' An edit grid supplies the calling cell itself, while an input grid
                         ' supplies the row's value column, LockEditsToColumn.
-                        ValueToFind = CallingGrid(CallingCell.RowNumber, CallingCell.ColumnNumber).ToString
+                        ValueToFind = CallingGrid.Item(CallingCell.RowNumber, CallingCell.ColumnNumber).ToString
                     Case GridType.InputGrid
-                        ValueToFind = CallingGrid(CallingCell.RowNumber, CallingGrid.LockEditsToColumn).ToString
+                        ValueToFind = CallingGrid.Item(CallingCell.RowNumber, CallingGrid.LockEditsToColumn).ToString
                 End Select
             End If
             ' For any other grid style ValueToFind stays Nothing here, and the result is -1.

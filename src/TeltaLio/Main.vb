@@ -75,7 +75,7 @@ Partial Module Main
         ' Loops until the call succeeds. Each failure either throws or enlarges the buffer, so the
         ' loop only repeats after a resize.
         Do Until fGotID
-            rc = Main.KernelIoControl(IOCTL_HAL_GET_DEVICEID, IntPtr.Zero, 0, outBuff, cb, tmpErr)
+            rc = KernelIoControl(IOCTL_HAL_GET_DEVICEID, IntPtr.Zero, 0, outBuff, cb, tmpErr)
             If rc Then
                 fGotID = True
             Else

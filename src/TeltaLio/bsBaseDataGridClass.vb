@@ -101,6 +101,47 @@ Public MustInherit Class bsBaseDataGridClass
     Public Mnu_Popup As ContextMenuClass_YncSort
 
     ''' <summary>
+    ''' Creates the column lists, the sort list, the press tracker and the popup menu, the editing
+    ''' overlay as a hidden child of the grid, and the search buffer, which joins the grid's parent
+    ''' once it has one. No cell is edited yet, so MostRecentCell starts at (-1,-1); edits are not
+    ''' locked to a column, and Enter in the overlay moves down. The grid's own event handlers below
+    ''' are hooked here, before those of a derived grid, so LastCellHit is up to date when they run.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+        Me.ReadOnlyColumns = New ArrayList
+        Me.DoNotDisplayColumnNames = New ArrayList
+        Me.ReadOnlyColumnNames = New ArrayList
+        Me.ForcedColumnNameOrder = New ArrayList
+        Me.Sort2List = New SortItemList
+        Me.LastCellHit = New CellHit
+        Me.MostRecentCell = New DataGridCell(-1, -1)
+        Me.LockEditsToColumn = -1
+        Me.TextBoxMovementAferEnterKey = Direction.Down
+        Me.Mnu_Popup = New ContextMenuClass_YncSort(Me)
+
+        Me.TextBox1 = New System.Windows.Forms.TextBox
+        Me.TextBox1.Visible = False
+        Me.Controls.Add(Me.TextBox1)
+        Me.txtGrdLookupSearchBuffer = New System.Windows.Forms.TextBox
+        Me.txtGrdLookupSearchBuffer.ReadOnly = True
+        Me.txtGrdLookupSearchBuffer.WordWrap = False
+        Me.txtGrdLookupSearchBuffer.Visible = False
+
+        AddHandler Me.Click, AddressOf bsBaseDataGridClass_Click
+        AddHandler Me.GotFocus, AddressOf bsBaseDataGridClass_GotFocus
+        AddHandler Me.KeyDown, AddressOf bsBaseDataGridClass_KeyDown
+        AddHandler Me.KeyUp, AddressOf bsBaseDataGridClass_KeyUp
+        AddHandler Me.LostFocus, AddressOf bsBaseDataGridClass_LostFocus
+        AddHandler Me.MouseDown, AddressOf bsBaseDataGridClass_MouseDown
+        AddHandler Me.MouseUp, AddressOf bsBaseDataGridClass_MouseUp
+        AddHandler Me.OnHsbValueChange, AddressOf bsBaseDataGridClass_OnHsbValueChange
+        AddHandler Me.OnVsbValueChange, AddressOf bsBaseDataGridClass_OnVsbValueChange
+        AddHandler Me.ParentChanged, AddressOf bsBaseDataGridClass_ParentChanged
+        AddHandler Me.Resize, AddressOf bsBaseDataGridClass_Resize
+    End Sub
+
+    ''' <summary>
     ''' Default property, so grid("qty") returns the row whose "field" column equals the name,
     ''' ignoring case. It runs the same search as InputRowIndexOf. It returns -1 when the name is
     ''' Nothing, the source has no "field" column, or no row matches. Each "field" value is cast to
@@ -1213,7 +1254,7 @@ Public MustInherit Class bsBaseDataGridClass
     ''' Resizes the scrollbars, growing them toward the cells.
     ''' </summary>
     Public Sub SetScrollBarWidths(ByVal NewValue As Integer)
-        SetScrollBarWidths(NewValue, Expand.Inwards)
+        SetScrollBarWidths(NewValue, TeltaLio.Expand.Inwards)
     End Sub
     ''' <summary>
     ''' Inwards keeps the outer edges fixed, the vertical bar's right edge and the horizontal bar's
@@ -1223,7 +1264,7 @@ Public MustInherit Class bsBaseDataGridClass
     ''' </summary>
     Public Sub SetScrollBarWidths(ByVal NewValue As Integer, ByVal Expansion As Expand)
         Select Case Expansion
-            Case Expand.Inwards
+            Case TeltaLio.Expand.Inwards
                 If Not Me.VertScrollBar Is Nothing Then
                     Me.VertScrollBar.Left = Me.VertScrollBar.Right - NewValue
                     Me.VertScrollBar.Width = NewValue
@@ -1232,7 +1273,7 @@ Public MustInherit Class bsBaseDataGridClass
                     Me.HorizScrollBar.Top = Me.HorizScrollBar.Bottom - NewValue
                     Me.HorizScrollBar.Height = NewValue
                 End If
-            Case Expand.Outwards
+            Case TeltaLio.Expand.Outwards
                 If Not Me.VertScrollBar Is Nothing Then
                     Me.VertScrollBar.Width = NewValue
                 End If
@@ -1542,6 +1583,19 @@ Public MustInherit Class bsBaseDataGridClass
     End Sub
     Private Sub bsBaseDataGridClass_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim a As Boolean = True
+    End Sub
+    ''' <summary>
+    ''' Starts a press in LastCellHit, recording the point and the hit under it, so the Click,
+    ''' MouseDown and MouseUp handlers that follow know what was tapped.
+    ''' </summary>
+    Private Sub bsBaseDataGridClass_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        Me.LastCellHit.MouseDn(Me, e)
+    End Sub
+    ''' <summary>
+    ''' The search buffer is positioned in parent coordinates, so it moves to the grid's new parent.
+    ''' </summary>
+    Private Sub bsBaseDataGridClass_ParentChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+        If Not Me.Parent Is Nothing Then Me.Parent.Controls.Add(Me.txtGrdLookupSearchBuffer)
     End Sub
     ''' <summary>
     ''' ColumnResize stores every column's width, not only the resized one, in the preferences under

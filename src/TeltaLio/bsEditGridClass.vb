@@ -102,7 +102,7 @@ Partial Public Class bsEditGridClass
         Select Case e.KeyCode
             Case Keys.Enter
                 Dim tt As Date = Me.DatePopup.Value
-                If tt.ToShortDateString <> Me(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString Then
+                If tt.ToShortDateString <> Me.Item(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString Then
                     Me.SaveToCell(New DataGridCell(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber), DatePopup.Value.ToShortDateString, Direction.Down)
                 End If
                 e.Handled = True
@@ -349,7 +349,7 @@ Partial Public Class bsEditGridClass
         ' The row check keeps the comparison from reading past the grid's last row.
         If Me.TextBox1.Visible And MostRecentCell.RowNumber < Me.RowCount Then
             'problem here is that we always save to cell.  can never come from a <tab they must commute with cancel.
-            If Me(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString <> Me.TextBox1.Text Then
+            If Me.Item(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString <> Me.TextBox1.Text Then
                 If DoSaveToCell Then
                     SaveToCell(Me.TextBox1.Text, Direction)
                 End If
@@ -378,6 +378,32 @@ Partial Public Class bsEditGridClass
         Dim dt As DataTable = Me.grdCurrentDvt(False)
         If dt Is Nothing Then Return False
         ContainsField = dt.Columns.Contains(FldName.ToLower)
+    End Function
+
+    ''' <summary>
+    ''' Saves and closes any open editor into the cell it was opened over, then makes TheCell both
+    ''' the current cell and MostRecentCell, the cell the next editor opens over. Returns Yes when
+    ''' TheCell lies inside the grid's rows and columns, and No, without moving, when it does not.
+    ''' </summary>
+    Public Function MoveToCell(ByVal TheCell As DataGridCell) As MsgBoxResult
+        Me.CloseAllPopups(True)
+        If TheCell.RowNumber > -1 AndAlso TheCell.RowNumber < Me.RowCount AndAlso TheCell.ColumnNumber > -1 AndAlso TheCell.ColumnNumber < Me.ColumnCount Then
+            If Me.CurrentCell.RowNumber <> TheCell.RowNumber OrElse Me.CurrentCell.ColumnNumber <> TheCell.ColumnNumber Then
+                Me.CurrentCell = New DataGridCell(TheCell.RowNumber, TheCell.ColumnNumber)
+            End If
+            Me.MostRecentCell = New DataGridCell(TheCell.RowNumber, TheCell.ColumnNumber)
+            MoveToCell = MsgBoxResult.Yes
+        Else
+            MoveToCell = MsgBoxResult.No
+        End If
+        If (Not Me.Focused) AndAlso Me.Visible Then Me.Focus()
+    End Function
+
+    ''' <summary>
+    ''' Saves to the cell without moving afterwards.
+    ''' </summary>
+    Public Overloads Function SaveToCell(ByVal TheCell As DataGridCell, ByVal NewValue As String) As Boolean
+        Return SaveToCell(TheCell, NewValue, Direction.None)
     End Function
 
     ''' <summary>
@@ -835,7 +861,7 @@ Partial Public Class bsEditGridClass
     Public Sub ShowPopupTextBox(ByVal CellBounds As Rectangle, ByVal IniStr As String)
         Me.TextBox1.Bounds = New Rectangle(CellBounds.X, CellBounds.Y, CellBounds.Width, CellBounds.Height)
         If IniStr Is Nothing Then
-            Me.TextBox1.Text = Me(CurrentCell.RowNumber, CurrentCell.ColumnNumber).ToString
+            Me.TextBox1.Text = Me.Item(CurrentCell.RowNumber, CurrentCell.ColumnNumber).ToString
         Else : Me.TextBox1.Text = IniStr
         End If
         ' A new bold font in the grid's face and size is created only when the current one
@@ -891,7 +917,7 @@ Partial Public Class bsEditGridClass
             Dim DefaultTerm, CurrentChar As String
             ' An empty cell or one starting with NOW opens the calendar at the resolved date, with
             ' today passed as the base. Any other value is assigned as a date directly.
-            Dim CurrentValue As String = UCase(LTrim(RTrim(Me(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString)))
+            Dim CurrentValue As String = UCase(LTrim(RTrim(Me.Item(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString)))
             Try
                 ' The soft input panel is turned off while the calendar is open.
                 If Me.InpPanel.Enabled Then Me.InpPanel.Enabled = False
@@ -961,7 +987,7 @@ Partial Public Class bsEditGridClass
             If Me.IsReadOnlyCell(Me.MostRecentCell.RowNumber, Me.MostRecentCell.ColumnNumber) Then
                 ' The message names the column header and the cell's current value. For grids
                 ' whose name starts with "lst", it adds a line about completion status.
-                Dim msg As String = "Sorry, " & Me.CurrentTableStyle.GridColumnStyles(Me.MostRecentCell.ColumnNumber).HeaderText & " [" & Me(Me.MostRecentCell.RowNumber, Me.MostRecentCell.ColumnNumber).ToString & "] can not be directly changed."
+                Dim msg As String = "Sorry, " & Me.CurrentTableStyle.GridColumnStyles(Me.MostRecentCell.ColumnNumber).HeaderText & " [" & Me.Item(Me.MostRecentCell.RowNumber, Me.MostRecentCell.ColumnNumber).ToString & "] can not be directly changed."
                 If Me.Name.ToLower.StartsWith("lst") Then msg &= " You can only set the Completion status by setting all of the individual line items."
                 Main.bsMsgBox(Me.ThisForm, 155, msg, MsgBoxStyle.OkOnly)
             Else

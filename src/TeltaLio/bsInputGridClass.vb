@@ -165,7 +165,7 @@ Public Class bsInputGridClass
     Handles DatePopup.KeyDown
         Select Case e.KeyCode
             Case Keys.Enter
-                If DatePopup.Value.ToShortDateString <> Me(dtInputRowNumber, 1).ToString Then
+                If DatePopup.Value.ToShortDateString <> Me.Item(dtInputRowNumber, 1).ToString Then
                     Me.SaveToCell(New DataGridCell(dtInputRowNumber, 1), DatePopup.Value.ToShortDateString, Direction.Down)
                 End If
                 e.Handled = True
@@ -817,8 +817,10 @@ Public Class bsInputGridClass
         If (Not Me.Focused) AndAlso Me.Visible Then Me.Focus()
 
         ' Saves, popups and NextTableRow all read dtInputRowNumber as "the row we are on", so it
-        ' is updated only after the move is done.
+        ' is updated only after the move is done. Its value column is where the next edit, scan
+        ' or lookup choice is saved.
         dtInputRowNumber = Me.CurrentRowIndex
+        MostRecentCell = New DataGridCell(dtInputRowNumber, LockEditsToColumn)
 
         InMoveToCell = False
     End Function
@@ -1733,7 +1735,7 @@ DTSkip:
             Dim CurrentValue As String
             ' An empty value or one starting with NOW opens the calendar on NowX of today. Other
             ' text goes through CDate, and text it cannot parse lands in the catch.
-            CurrentValue = UCase(LTrim(RTrim(Me(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString)))
+            CurrentValue = UCase(LTrim(RTrim(Me.Item(MostRecentCell.RowNumber, MostRecentCell.ColumnNumber).ToString)))
             Try
                 If Me.InpPanel.Enabled Then Me.InpPanel.Enabled = False
                 If CurrentValue.StartsWith("NOW") Or Len(CurrentValue) = 0 Then
@@ -1839,6 +1841,7 @@ DTSkip:
 
         If Me.LockEditsToColumn >= 0 Then
             ' You are asking to show a popup on an open row
+            MostRecentCell = New DataGridCell(dtInputRowNumber, LockEditsToColumn)
             ScreenCellBounds = _
                 CalcTextBoxBounds(GetCellBounds(dtInputRowNumber, LockEditsToColumn))
             CurrentRow = grdDataRow(dtInputRowNumber)

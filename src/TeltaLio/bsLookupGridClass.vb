@@ -186,7 +186,7 @@ Public Class bsLookupGridClass
                     txtGrdLookupSearchBuffer.Visible = False
                     ' The value always comes from column 0 of the tapped row, whichever column was
                     ' tapped, with trailing spaces trimmed; for example "A12   " becomes "A12".
-                    Dim hldStr As String = Me(LastCellHit.HitInfo.Row, 0).ToString
+                    Dim hldStr As String = Me.Item(LastCellHit.HitInfo.Row, 0).ToString
                     hldStr = hldStr.TrimEnd
                     ' The value is written at CallingGrid's own last hit position. An EditGrid
                     ' uses that hit's column, an InputGrid forces its LockEditsToColumn, and other
@@ -565,8 +565,172 @@ Public Class bsLookupGridClass
 
     End Sub
 
+    ''' <summary>
+    ''' Gives the save menu item handed to ShowPopupDialog its text back; without one it does
+    ''' nothing.
+    ''' </summary>
     Private Sub RestoreBtnSave()
+        If mnuSave Is Nothing Then Exit Sub
+        mnuSave.Text = mnuSavePriorText
+    End Sub
 
+    ''' <summary>
+    ''' Shows this lookup in place of tCallingGrid, for the value of tCallingCell, which the Yes
+    ''' and Cancel paths then save to or leave alone. A V2 lookup (V2LookupItem given) shows the
+    ''' v2BindingList the caller has already filled from that item; otherwise UserDv is shown and
+    ''' searched through SysDv, a view of the same table sorted on the compared column. The row
+    ''' nearest the seek value, the calling cell's text unless SeekValueOverride is given, becomes
+    ''' current, and the lookup is left focused. tMnuSave, when given, reads "Yes" until
+    ''' RestoreBtnSave.
+    ''' </summary>
+    Public Sub ShowPopupDialog(ByVal tCallingGrid As bsBaseDataGridClass, ByVal tCallingCell As DataGridCell, ByVal tMnuSave As MenuItem, ByVal UserDv As DataView, ByVal FldName As String, ByVal SeekValueOverride As String, ByVal SysDv As DataView, ByVal V2LookupItem As LookupListItem)
+
+        Cursor.Current = Cursors.WaitCursor
+
+        Me.CallingGrid = tCallingGrid
+        Me.CallingCell = tCallingCell
+        Me.PopUpView = UserDv
+        grdLookupIniExpr = FldName
+        txtGrdLookupSearchBuffer.Text = Nothing
+        ' The flag is cleared first and set only when this call disables the panel.
+        grdLookupRestoreInpPanelOnExit = False
+        If InpPanel.Enabled Then
+            InpPanel.Enabled = False
+            grdLookupRestoreInpPanelOnExit = True
+        End If
+        mnuSave = tMnuSave
+        If Not mnuSave Is Nothing Then
+            mnuSavePriorText = mnuSave.Text
+            mnuSave.Text = "Yes"
+        End If
+        CallingGrid.TextBox1.Visible = False
+        CallingGrid.Visible = False
+        Me.Visible = True
+
+        ' The lookup takes its font from the calling grid, so both render text at the same size.
+        Me.FontTemplate = CallingGrid.Font
+
+        Dim CelTextOrg As String
+        If V2LookupItem IsNot Nothing Then
+            Try
+                Me.DataSource = Me.v2BindingList
+
+                ' No column is made narrower than 100 pixels, whether its width comes from a saved
+                ' preference or from the proportional split.
+                Dim minColWidthInPixels As Integer = 100
+                Dim myts As New DataGridTableStyle
+                Dim numcols, ofs As Integer
+                numcols = v2BindingList.FileHelper.Columns.Count
+                ofs = 0
+                ' A grid bound to a list applies the table style whose MappingName equals the
+                ' list's type name.
+                myts.MappingName = Me.DataSource.GetType.Name
+                If numcols > v2BindingList.FileHelper.MaxNumDisplayableColumns Then
+                    numcols = v2BindingList.FileHelper.MaxNumDisplayableColumns
+                End If
+
+                For c As Integer = 0 To numcols - 1
+                    Dim colStyle As New bsDataGridTextBoxColumn(Me)
+                    Dim fldname_upcase As String = v2BindingList.FileHelper.Columns(c).FldName.ToUpper
+                    colStyle.HeaderText = v2BindingList.FileHelper.Columns(c).Caption
+                    ' Styles are bound by column position through generated names: Col00, Col01...
+                    colStyle.MappingName = "Col" & Format(c, "00")
+                    If gv.Preferences.ColumnWidthPreference.ContainsKey(fldname_upcase) Then
+                        colStyle.Width = gv.Preferences.ColumnWidthPreference(fldname_upcase)
+                    Else
+                        colStyle.Width = Me.ClientSize.Width / v2BindingList.FileHelper.Columns.Count
+                    End If
+                    If colStyle.Width < minColWidthInPixels Then
+                        colStyle.Width = minColWidthInPixels
+                    End If
+                    ofs += colStyle.Width + Me.DefaultGridLineWidth
+                    myts.GridColumnStyles.Add(colStyle)
+                Next
+
+                ' Leftover space goes to the last styled column.
+                If ofs < Me.AvailableColumnAreaWidth Then
+                    Dim lastColStyle As DataGridColumnStyle = myts.GridColumnStyles.Item(numcols - 1)
+                    lastColStyle.Width += Me.AvailableColumnAreaWidth - ofs
+                End If
+                Me.TableStyles.Clear()
+                Me.TableStyles.Add(myts)
+                Me.ColumnHeadersVisible = True
+                Me.RowHeadersVisible = False
+            Catch ex As Exception
+                ' A layout failure is logged and shown, but the row is still sought and the lookup
+                ' shown.
+                Main.LogErr(ex)
+                MsgBox(ex.Message)
+            End Try
+
+            ' The override goes upper-cased into the search buffer, but is sought with its own case.
+            If SeekValueOverride Is Nothing Then
+                CelTextOrg = CallingGrid.Item(CallingCell.RowNumber, CallingCell.ColumnNumber).ToString
+            Else
+                Me.txtGrdLookupSearchBuffer.Text = SeekValueOverride.ToUpper
+                CelTextOrg = SeekValueOverride
+            End If
+
+            If v2BindingList.Count > 0 Then
+                Dim ndx As Int32 = v2BindingList.BinarySearch(0, CelTextOrg, True)
+                ' When the search returns -1, the lookup stays on its current row.
+                If ndx > -1 Then
+                    If Me.IsSelected(Me.CurrentRowIndex) Then Me.UnSelect(Me.CurrentRowIndex)
+                    Me.CurrentRowIndex = ndx
+                    Me.Select(ndx)
+                    RefreshSearchbufVisibility()
+                End If
+            End If
+        Else
+            ' Clearing the source first makes the grid rebind even if the same view is passed
+            ' again; the table style is then set against the new binding.
+            Me.DataSource = Nothing
+            Me.DataSource = UserDv
+            grdLookupSetTableStyle()
+
+            If SeekValueOverride Is Nothing Then
+                CelTextOrg = CallingGrid.Item(CallingCell.RowNumber, CallingCell.ColumnNumber).ToString
+            Else
+                Me.txtGrdLookupSearchBuffer.Text = SeekValueOverride.ToUpper
+                CelTextOrg = SeekValueOverride
+            End If
+
+            If UserDv.Count > 0 Then
+                ' The compared field is the table column at the current cell's column number.
+                Dim tbl As DataTable = grdDataTable(Me)
+                Dim cmpFldname As String = tbl.Columns(Me.CurrentCell.ColumnNumber).ColumnName
+
+                ' Starting at row 0 leaves the list at its top when nothing matches.
+                Me.CurrentRowIndex = 0
+                ' The prefix search runs on SysDv, which must be sorted ascending on cmpFldname.
+                Dim ndx As Int32 = MyFind(SysDv, cmpFldname, CelTextOrg)
+
+                If ndx >= 0 Then
+                    Dim row As DataRow = SysDv(ndx).Row
+                    ' The matched row's key is rebuilt from UserDv's sort columns, so UserDv.Find
+                    ' locates the same record in the displayed order.
+                    Dim sortcols() As String = UserDv.Sort.Split(","c)
+                    Dim vals(sortcols.Length - 1) As Object
+                    For c As Integer = 0 To sortcols.Length - 1
+                        Dim colname As String = sortcols(c).Trim
+                        If (colname.IndexOf(" ")) > 0 Then
+                            colname = colname.Substring(0, colname.IndexOf(" "))  'get rid of the sort order (asc or desc)
+                        End If
+                        vals(c) = row(colname)
+                    Next
+
+                    Me.CurrentRowIndex = UserDv.Find(vals)
+                End If
+                Me.Refresh()
+            End If
+        End If
+
+        Cursor.Current = Nothing
+
+        ' Brought to the front, shown and focused, so key input lands in the lookup list.
+        Me.BringToFront()
+        Me.Visible = True
+        Me.Focus()
 
     End Sub
 

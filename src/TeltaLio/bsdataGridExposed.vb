@@ -4,10 +4,10 @@ Imports System.Windows.Forms
 Imports System.Drawing
 Namespace TeltaLio
 ''' <summary>
-''' Grid subclass that reads the base DataGrid's private fields by name through reflection. It uses
-''' them to expose the visible row and column indices, layout sizes and the built-in scroll bars,
-''' and it routes every font change through SetFont so that OnFontChange is raised only when the
-''' font really changed.
+''' Grid subclass that exposes the visible row and column indices and the built-in scroll bars
+''' through the base DataGrid's own members, and layout sizes read from its private fields by name
+''' through reflection (with fixed fallbacks when a field is absent). It routes every font change
+''' through SetFont so that OnFontChange is raised only when the font really changed.
 ''' </summary>
 Public Class DataGridExposed
     Inherits DataGrid
@@ -52,9 +52,10 @@ Public Class DataGridExposed
     Private m_FontDefaultStyle As FontStyle = FontStyle.Bold
     Public ReadOnly Property FirstVisibleRow As Integer
             Get
-                ' Reads the base grid's private first-visible-row index by field name on every
-                ' call and converts it with CInt.
-                Return CInt(Me.GetType.GetField("m_irowVisibleFirst", CType((BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField), System.Reflection.BindingFlags)).GetValue(Me))
+                ' The desktop grid scrolls its vertical bar in whole rows, so the bar's value is
+                ' the first visible row; with the bar hidden every row fits and row 0 is first.
+                If Me.VertScrollBar Is Nothing OrElse Not Me.VertScrollBar.Visible Then Return 0
+                Return Me.VertScrollBar.Value
             End Get
     End Property
     ''' <summary>
@@ -110,8 +111,8 @@ Public Class DataGridExposed
     End Property
     Public ReadOnly Property LastVisibleRow As Integer
         Get
-            ' Same reflection read as FirstVisibleRow, for the last visible row.
-            Return CInt(Me.GetType.GetField("m_irowVisibleLast", CType((BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField), System.Reflection.BindingFlags)).GetValue(Me))
+            ' Counted on from FirstVisibleRow by the grid's visible row count.
+            Return Me.FirstVisibleRow + Me.VisibleRowCount - 1
         End Get
     End Property
 
@@ -119,7 +120,7 @@ Public Class DataGridExposed
         Get
             ' Last visible column index, read the same way; together with the row indices it lets
             ' a caller tell which cells are on screen.
-            Return CInt(Me.GetType.GetField("m_icolVisibleLast", CType((BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField), System.Reflection.BindingFlags)).GetValue(Me))
+            Return Me.FirstVisibleColumn + Me.VisibleColumnCount - 1
         End Get
     End Property
 
@@ -138,16 +139,14 @@ Public Class DataGridExposed
     ''' </summary>
     Public Event OnFontChange As OnFontChangeEventHandler
     Private Function VsbRef() As VScrollBar
-        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField
-        ' Pulls the grid's own vertical scroll bar out of a private field so its ValueChanged can
-        ' be hooked. It is called once by the field initializer and again lazily if the cached
-        ' copy is Nothing.
-        Dim vsb As VScrollBar = CType(Me.GetType.GetField("m_sbVert", bf).GetValue(Me), VScrollBar)
+        ' Takes the grid's own vertical scroll bar from the base grid's protected VertScrollBar so
+        ' its ValueChanged can be hooked. It is called once by the field initializer and again
+        ' lazily if the cached copy is Nothing.
+        Dim vsb As VScrollBar = CType(MyBase.VertScrollBar, VScrollBar)
         Return vsb
     End Function
     Private Function HsbRef() As HScrollBar
-        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.GetField
-        Dim hsb As HScrollBar = CType(Me.GetType.GetField("m_sbHorz", bf).GetValue(Me), HScrollBar)
+        Dim hsb As HScrollBar = CType(MyBase.HorizScrollBar, HScrollBar)
         Return hsb
     End Function
 
@@ -157,7 +156,7 @@ Public Class DataGridExposed
     ''' </summary>
     Private m_vsb As VScrollBar = VsbRef()
     ''' <summary>
-    ''' Returns the cached bar and retries the reflection lookup if the cache is empty, e.g. after
+    ''' Returns the cached bar and fetches the bar again if the cache is empty, e.g. after
     ''' Dispose set it to Nothing.
     ''' </summary>
     Public ReadOnly Property VertScrollBar() As VScrollBar

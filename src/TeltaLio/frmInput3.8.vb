@@ -267,7 +267,7 @@ Partial Public Class frmInput3
             End Select
         End If
 
-        UnHookOneControl(Me.grdInput)
+        PPcVsCe_Stuff.UnHookOneControl(Me.grdInput)
         Scanner.TermReader()
         If Not ReaderFormEventHandler Is Nothing Then ReaderFormEventHandler = Nothing
         ' An open pick list is committed through MoveToNextCell before it is hidden.
@@ -671,7 +671,7 @@ Partial Public Class frmInput3
                 Case DataGrid.HitTestType.Cell
                     If MouseHookIsValid Then
                         grdLookup.ContextMenu = mnuPopup
-                        ControlMouseDown(sender, e)
+                        PPcVsCe_Stuff.ControlMouseDown(sender, e)
                     Else
                         Cursor.Current = Cursors.WaitCursor
                         Timer1.Interval = SystemInformation.DoubleClickTime

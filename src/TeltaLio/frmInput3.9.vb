@@ -680,7 +680,7 @@ Partial Public Class frmInput3
         Else
             vRow = grdLookup.CurrentCell.RowNumber
             With grdLookupDataView()
-                OKToSay = grdInputDataRow(grdEditRow).Item("value").ToString.TrimEnd = .Item(vRow).Item(grdLookupIniExpr).ToString.TrimEnd
+                OKToSay = grdInputDataRow(grdEditRow).Item("value").ToString.TrimEnd <> .Item(vRow).Item(grdLookupIniExpr).ToString.TrimEnd
                 grdInputDataRow(grdEditRow).Item("value") = .Item(vRow).Item(grdLookupIniExpr)
             End With
         End If

@@ -420,19 +420,6 @@ Namespace TeltaLio
 
 #Region " Enums, Unions, Structures, Classes "
 
-    ''' <summary>
-    ''' Sequential layout keeps the five Int32 fields in declared order, which matches the native
-    ''' MSGQUEUEOPTIONS that CreateMsgQueue takes by reference. dwSize must hold the structure size,
-    ''' 5 × 4 = 20 bytes, and bReadAccess is nonzero to open a read handle.
-    ''' </summary>
-    <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)> _
-    Structure MSGQUEUEOPTIONS
-        Public dwSize As Int32
-        Public dwFlags As Int32
-        Public dwMaxMessages As Int32
-        Public cbMaxMessage As Int32
-        Public bReadAccess As Int32
-    End Structure
 
 #End Region
 
@@ -450,22 +437,6 @@ Namespace TeltaLio
     Declare Function CreateEvent Lib "coredll" (ByVal dwReserved1 As Int32, ByVal bManualReset As Boolean, ByVal bInitialState As Boolean, ByVal Name As String) As Int32
     Declare Function EventModify Lib "coredll.dll" (ByVal hEvent As Int32, ByVal [function] As Int32) As Int32
 
-    ''' <summary>
-    ''' The enum mixes two groups of constants whose values overlap. The POWER_NOTIFY values are
-    ''' request flags passed to RequestPowerNotifications, and they can be combined: BATTERY Or AC =
-    ''' &amp;H2 Or &amp;H4 = &amp;H6. The PBT values are message types read from the queue. Because
-    ''' POWER_NOTIFY_ALL and PBT_TRANSITION are both &amp;H1, and BATTERY and RESUME are both
-    ''' &amp;H2, an enum value alone cannot show which group it came from.
-    ''' </summary>
-    Public Enum PowerEventType As Integer
-        POWER_NOTIFY_ALL = &H1
-        POWER_NOTIFY_BATTERY = &H2
-        POWER_NOTIFY_AC = &H4
-
-        PBT_TRANSITION = &H1
-        PBT_RESUME = &H2
-        PBT_POWERINFOCHANGE = &H8
-    End Enum
 
     ''' <summary>
     ''' RequestPowerNotifications takes the queue handle and the request flags and returns a handle

@@ -218,7 +218,7 @@ DoUpdate:
         End Try
 
 
-        IsRunning(Me.Text)
+        WinApi.IsRunning(Me.Text)
         Me.Focus()
         BringToFront()
         Show()
@@ -339,7 +339,7 @@ DoUpdate:
         Dim aFile As String
         flists = NewFilesetList(IncludeLicenseFile)
         For Each nFile In flists
-            aFile = ForcePath(SrcFolder, nFile)
+            aFile = ForcePath(nFile, SrcFolder)
             MoveFile(SrcFolder, nFile, True)
         Next
     End Sub
@@ -353,7 +353,7 @@ DoUpdate:
         Dim aFile As String
         flists = NewFilesetList(IncludeLicenseFile)
         For Each nFile In flists
-            aFile = ForcePath(SrcFolder, nFile)
+            aFile = ForcePath(nFile, SrcFolder)
             DeleteFile(aFile)
         Next
 

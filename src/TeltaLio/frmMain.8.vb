@@ -5,10 +5,6 @@ Namespace TeltaLio
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents mnuToolsSend As System.Windows.Forms.MenuItem
-    Friend WithEvents mnuToolsSendTcpIp As System.Windows.Forms.MenuItem
-    Friend WithEvents mnuToolsSendDirectUSB As System.Windows.Forms.MenuItem
-    Friend WithEvents mnuToolsSendEmail As System.Windows.Forms.MenuItem
 
 #If Not DATA_COLLECTOR_ONLY Then
     '----------------------------------------------------------------------------
@@ -137,7 +133,6 @@ Partial Public Class frmMain
     '==================================================================================
     '    USB WO SEND
     '==================================================================================
-    Dim UsbWoSend As ArrayList
 
     '------------------------------------------------------------------------------
     Private Function UsbState() As AllowedUSB

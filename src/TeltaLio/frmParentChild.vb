@@ -2354,7 +2354,7 @@ Public Class frmParentChild
             ' line item of that order. For example, with three lines, checking the last open one
             ' makes ChildrenComplete True.
             For idx = 0 To Me.dgChild.grdDataView.Count - 1
-                r1 = Me.dgChild.grdDataView(idx).Row
+                r1 = Me.dgChild.grdDataView()(idx).Row
                 If Not CBool(r1.Item("complete")) Then
                     ChildrenComplete = False
                     Exit For

@@ -11,6 +11,11 @@ Namespace TeltaLio
 
         Public Direction As Direction
 
+        Public Sub New(ByVal tDataGridCell As DataGridCell, ByVal tDirection As Direction)
+            DataGridCell = tDataGridCell
+            Direction = tDirection
+        End Sub
+
     End Class
     ''' <summary>
     ''' Carries which popup to show, together with the cell and Direction. PopupDesired defaults to

@@ -471,7 +471,7 @@ Namespace TeltaLio.DraraDor.DataAccess.CSV
               End If
               ' Every loaded column gets these bsDataColumn settings.
               column.DbfSize = 32767
-              column.DbfDataRequirement = DataRequirement.Required
+              column.DbfDataRequirement = DataRequirement.Full
               dt.Columns.Add(column)
             End If
           Next
