@@ -164,7 +164,7 @@ Public Class PowerHandler
 
     Public Declare Function CreateMsgQueue Lib "coredll" (ByVal Name As String, ByRef Options As MSGQUEUEOPTIONS) As Integer
     Public Declare Function ReadMsgQueue Lib "coredll" (ByVal hMsgQ As Integer, ByVal lpBuffer As Byte(), ByVal cbBufferSize As Integer, ByRef lpNumberOfBytesRead As Integer, ByVal dwTimeout As Integer, ByRef pdwFlags As Integer) As Boolean
-    Public Declare Function CreateEvent Lib "coredll" (ByVal dwReserved1 As Integer, ByVal bManualReset As Boolean, ByVal bInitialState As Boolean, ByVal Name As String) As Integer
+    Public Declare Function CreateEvent Lib "coredll" (ByVal dwReserved1 As Integer, ByVal bManualReset As Boolean, ByVal bInitialState As Boolean, <MarshalAs(UnmanagedType.LPStr)> ByVal Name As String) As Integer
     Public Declare Function EventModify Lib "coredll.dll" (ByVal hEvent As Integer, ByVal [function] As Integer) As Integer
     Public Declare Function RequestPowerNotifications Lib "coredll" (ByVal hMsgQ As Integer, ByVal Flags As PowerEventType) As Integer
     Public Declare Function WaitForSingleObject Lib "coredll" (ByVal hHandle As Integer, ByVal dwMilliseconds As Integer) As Integer

@@ -434,7 +434,7 @@ Namespace TeltaLio
     ''' CreateEvent returns an event handle as Int32. EventModify sets, resets or pulses that handle
     ''' according to its function code.
     ''' </summary>
-    Declare Function CreateEvent Lib "coredll" (ByVal dwReserved1 As Int32, ByVal bManualReset As Boolean, ByVal bInitialState As Boolean, ByVal Name As String) As Int32
+    Declare Function CreateEvent Lib "coredll" (ByVal dwReserved1 As Int32, ByVal bManualReset As Boolean, ByVal bInitialState As Boolean, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal Name As String) As Int32
     Declare Function EventModify Lib "coredll.dll" (ByVal hEvent As Int32, ByVal [function] As Int32) As Int32
 
 

@@ -45,3 +45,57 @@ Public Module TestCard
         Return Card
     End Function
 End Module
+
+''' <summary>
+''' Answers the program's message boxes (frmMsgBoxWlist) and input boxes (dlgInputBox) while a call
+''' runs: a timer on the UI thread gives each box that opens the next answer, a DialogResult or,
+''' for an input box, the text to enter. With no answer left it answers Yes (OK). The texts of the
+''' boxes answered are kept in Shown.
+''' </summary>
+Public Class DialogAnswers
+    Implements IDisposable
+    Public ReadOnly Shown As New List(Of String)
+    Private ReadOnly Answers As New Queue(Of Object)
+    Private ReadOnly SeenOpen As New List(Of Form)
+    Private WithEvents Tick As New Timer With {.Interval = 100}
+
+    Public Sub New(ByVal ParamArray Answers() As Object)
+        For Each a As Object In Answers
+            Me.Answers.Enqueue(a)
+        Next
+        Tick.Start()
+    End Sub
+
+    Private Function NextAnswer(ByVal Otherwise As Object) As Object
+        If Answers.Count = 0 Then Return Otherwise
+        Return Answers.Dequeue()
+    End Function
+
+    Private Sub Tick_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Tick.Tick
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+            ' A box is answered on the tick after the one that saw it open, once it is fully shown.
+            If Not (f.Visible AndAlso f.IsHandleCreated) Then Continue For
+            If Not SeenOpen.Contains(f) Then SeenOpen.Add(f) : Continue For
+            If TypeOf f Is frmMsgBoxWlist Then
+                Dim m As frmMsgBoxWlist = DirectCast(f, frmMsgBoxWlist)
+                Shown.Add(m.TextBox1.Text)
+                m.HowExited = frmMsgBoxWlist.ExitType.ByClick
+                m.DialogResult = CType(NextAnswer(DialogResult.Yes), DialogResult)
+            ElseIf TypeOf f Is dlgInputBox Then
+                Dim d As dlgInputBox = DirectCast(f, dlgInputBox)
+                Shown.Add(d.lbInputBox.Text)
+                Dim a As Object = NextAnswer("")
+                If TypeOf a Is String Then
+                    d.txtInput.Text = CStr(a)
+                    d.DialogResult = DialogResult.OK
+                Else
+                    d.DialogResult = CType(a, DialogResult)
+                End If
+            End If
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Tick.Dispose()
+    End Sub
+End Class
