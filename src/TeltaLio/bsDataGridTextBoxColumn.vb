@@ -39,6 +39,12 @@ Public Class bsDataGridTextBoxColumn
             Return _columnOrdinal
         End Get
     End Property
+    ''' <summary>
+    ''' Host difference: the device grid has no in-place editor (the forms edit through their own
+    ''' boxes); the desktop one would take the focus and the keys from the grid.
+    ''' </summary>
+    Protected Overrides Sub Edit(source As System.Windows.Forms.CurrencyManager, rowNum As Integer, bounds As Rectangle, [readOnly] As Boolean, displayText As String, cellIsVisible As Boolean)
+    End Sub
     Protected Overrides Sub Paint(g As Graphics, bounds As Rectangle, source As System.Windows.Forms.CurrencyManager, rowNum As Integer, backBrush As System.Drawing.Brush, foreBrush As System.Drawing.Brush, alignToRight As Boolean)
         '9/3: So, we want to draw some cells this color, and others that color.  We'll have to modify the background brush
         '"bounds", possibly it is best to draw before calling MyBase, and maybe passing along a modified bounds construct - hmm.

@@ -193,8 +193,63 @@ Public Class DataGridExposed
     ''' </summary>
     Public Sub New()
         MyBase.New()
+        ' Host difference: the desktop grid has a caption bar and an add-row line the device grid
+        ' lacks.
+        Me.CaptionVisible = False : Me.ReadOnly = True
+        AddHandler Me.TableStyles.CollectionChanged, AddressOf TableStyles_CollectionChanged
         AddHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
         AddHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
+    End Sub
+    ''' <summary>
+    ''' Host difference: the device grid raises KeyDown for every key before it moves the current
+    ''' cell, and a handled key stays put; the desktop grid takes Enter, Escape, Tab and the arrows
+    ''' as dialog keys, and KeyDown never sees them.
+    ''' </summary>
+    Protected Overrides Function IsInputKey(ByVal keyData As Keys) As Boolean
+        Return True
+    End Function
+    Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
+        MyBase.OnKeyDown(e)
+        If Not e.Handled Then e.Handled = ProcessGridKey(e)
+    End Sub
+    ''' <summary>
+    ''' Host difference: the desktop grid commits its current row when it loses the focus, which
+    ''' fails once a lookup list has been emptied while still bound; the device grid commits nothing.
+    ''' </summary>
+    Protected Overrides Sub OnLeave(ByVal e As EventArgs)
+        Try
+            MyBase.OnLeave(e)
+        Catch ex As IndexOutOfRangeException
+        End Try
+    End Sub
+    ''' <summary>
+    ''' Host difference: a desktop table style carries its own header flags, while on the device
+    ''' the grid's flags govern; the grid's flags are passed on to its styles, and an added style
+    ''' takes them.
+    ''' </summary>
+    Public Shadows Property RowHeadersVisible() As Boolean
+        Get
+            Return MyBase.RowHeadersVisible
+        End Get
+        Set(ByVal value As Boolean)
+            MyBase.RowHeadersVisible = value
+            For Each ts As DataGridTableStyle In Me.TableStyles : ts.RowHeadersVisible = value : Next
+        End Set
+    End Property
+    Public Shadows Property ColumnHeadersVisible() As Boolean
+        Get
+            Return MyBase.ColumnHeadersVisible
+        End Get
+        Set(ByVal value As Boolean)
+            MyBase.ColumnHeadersVisible = value
+            For Each ts As DataGridTableStyle In Me.TableStyles : ts.ColumnHeadersVisible = value : Next
+        End Set
+    End Property
+    Private Sub TableStyles_CollectionChanged(sender As Object, e As System.ComponentModel.CollectionChangeEventArgs)
+        If e.Action = System.ComponentModel.CollectionChangeAction.Add Then
+            CType(e.Element, DataGridTableStyle).RowHeadersVisible = Me.RowHeadersVisible
+            CType(e.Element, DataGridTableStyle).ColumnHeadersVisible = Me.ColumnHeadersVisible
+        End If
     End Sub
     ''' <summary>
     ''' Unhooks the relays and drops the cached bars before the base grid disposes, so the bars keep

@@ -73,6 +73,9 @@ Partial Public Class frmInput3
         mStartingUp = True
         InitializeComponent()
         DatePopup = New TeltaLio.DraraDor.Popups.DayPickerPopup()
+        ' Host difference: the desktop grid refuses CurrentCell, which LoadRow sets before the form
+        ' shows, until the grid's window exists.
+        Dim hGrid As IntPtr = grdInput.Handle
 
         ' This must come after InitializeComponent, because grdInput is passed as it is and a
         ' WithEvents field holds Nothing until it is assigned.
