@@ -138,7 +138,7 @@ Partial Public Class frmMain
             Exit Sub
         End If
 
-        If EmailSupported = True Then
+        If EmailSupported = False Then
             Main.bsMsgBox(Me, 18, "Email is not supported on this device. Please use a different connection type.")
             Exit Sub
         End If

@@ -188,7 +188,8 @@ Partial Public Class frmMain
         ' Only the file name is kept here. It is rebuilt under ActiveSyncFolder a few lines below.
         MstrRdiFile = Path.GetFileName(gv.RdiFile)
 
-        MstrBstransaFile = ActiveSyncFolder & "\bstransa.xml" 'this file is always in the platform folder on the device
+        ' Spelled as gv.bsTransaXml: the device's file names ignore case, this host's do not.
+        MstrBstransaFile = ActiveSyncFolder & "\bsTransa.xml" 'this file is always in the platform folder on the device
         MstrRdrIntroFile = ActiveSyncFolder & "\rdrintro.xml" 'this is always in the platform folder to sync with all computers
         MstrBstransaSentBackFile = ActiveSyncFolder & "\bstransa_saved2pc.txt" 'this file IS handled by the sync and is on the desktop
         ReadyFile = ActiveSyncFolder & "\rdrready.txt" 'this is always in the platform folder to sync with all computers
