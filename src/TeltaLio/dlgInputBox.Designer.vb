@@ -38,7 +38,7 @@ Partial Class dlgInputBox
         '
         Me.btnInputBoxOk.Location = New System.Drawing.Point(16, 17)
         Me.btnInputBoxOk.Name = "btnInputBoxOk"
-        Me.btnInputBoxOk.Size = New System.Drawing.Size(72, 20)
+        Me.btnInputBoxOk.Size = New System.Drawing.Size(72, 22)
         Me.btnInputBoxOk.TabIndex = 0
         Me.btnInputBoxOk.Text = "&Ok"
         '
@@ -46,7 +46,7 @@ Partial Class dlgInputBox
         '
         Me.btnInputBoxCancel.Location = New System.Drawing.Point(130, 17)
         Me.btnInputBoxCancel.Name = "btnInputBoxCancel"
-        Me.btnInputBoxCancel.Size = New System.Drawing.Size(72, 20)
+        Me.btnInputBoxCancel.Size = New System.Drawing.Size(72, 22)
         Me.btnInputBoxCancel.TabIndex = 1
         Me.btnInputBoxCancel.Text = "&Cancel"
         '

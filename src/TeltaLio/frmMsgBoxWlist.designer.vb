@@ -93,7 +93,7 @@ Partial Class frmMsgBoxWlist
         Me.btnOk.DialogResult = System.Windows.Forms.DialogResult.Yes
         Me.btnOk.Location = New System.Drawing.Point(22, 5)
         Me.btnOk.Name = "btnOk"
-        Me.btnOk.Size = New System.Drawing.Size(72, 20)
+        Me.btnOk.Size = New System.Drawing.Size(72, 22)
         Me.btnOk.TabIndex = 0
         Me.btnOk.Text = "&Yes"
         '
@@ -103,7 +103,7 @@ Partial Class frmMsgBoxWlist
         Me.btnCancel.DialogResult = System.Windows.Forms.DialogResult.No
         Me.btnCancel.Location = New System.Drawing.Point(119, 5)
         Me.btnCancel.Name = "btnCancel"
-        Me.btnCancel.Size = New System.Drawing.Size(72, 20)
+        Me.btnCancel.Size = New System.Drawing.Size(72, 22)
         Me.btnCancel.TabIndex = 1
         Me.btnCancel.Text = "&No"
         '

@@ -34,6 +34,8 @@ Public Class frmMsgBoxWlist
         ' Shrinks every side by 20 pixels; a caller at (0,0) sized 240x294 gives this form (20,20)
         ' sized 200x254.
         DesiredBounds.Inflate(-20, -20)
+        ' Desktop WinForms places a form at a default location unless it is told to keep its own.
+        Me.StartPosition = FormStartPosition.Manual
         Me.Bounds = DesiredBounds
         ' Insets the panel by 2 pixels so the form's ActiveBorder back colour shows as a frame
         ' around it.

@@ -46,7 +46,7 @@ Partial Class frmSignature
         Me.btnOk.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left), System.Windows.Forms.AnchorStyles)
         Me.btnOk.Location = New System.Drawing.Point(37, 6)
         Me.btnOk.Name = "btnOk"
-        Me.btnOk.Size = New System.Drawing.Size(72, 20)
+        Me.btnOk.Size = New System.Drawing.Size(72, 22)
         Me.btnOk.TabIndex = 5
         Me.btnOk.Text = "Ok"
         '
@@ -55,7 +55,7 @@ Partial Class frmSignature
         Me.btnClear.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.btnClear.Location = New System.Drawing.Point(132, 6)
         Me.btnClear.Name = "btnClear"
-        Me.btnClear.Size = New System.Drawing.Size(72, 20)
+        Me.btnClear.Size = New System.Drawing.Size(72, 22)
         Me.btnClear.TabIndex = 6
         Me.btnClear.Text = "Clear"
         '
