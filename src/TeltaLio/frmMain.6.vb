@@ -260,6 +260,9 @@ Partial Public Class frmMain
 
         Me.Focus()
         Me.BringToFront()
+        ' Host difference: with no window manager (Xvfb) the desktop activates no form, so the
+        ' return here raises Activated (counts, splash) as the device does.
+        If Form.ActiveForm Is Nothing Then Me.OnActivated(EventArgs.Empty)
         ' Once the operation returns, the splash is hidden, the main form is shown and the status
         ' is reset.
         If gv.fSplash.Visible Then

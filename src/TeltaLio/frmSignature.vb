@@ -25,6 +25,9 @@ Public Class frmSignature
         InitializeComponent()
         ' The form passes itself, after its controls are created.
         _Signature = New SignatureClass(Me)
+        ' Host difference: the device resizes the form to full screen as it shows, and that Resize
+        ' sets the box the pen may write in; the desktop may show it at its own size with no Resize.
+        _Signature.Resize()
     End Sub
 
     Private Sub btnClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClear.Click

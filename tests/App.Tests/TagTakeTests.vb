@@ -1,0 +1,201 @@
+Imports System.Reflection
+Imports System.Drawing
+
+''' <summary>
+''' Tag and Take (frmInput3) from the main form's menus, driven as a user would: keys and taps are
+''' delivered to the focused control as the message loop delivers them, scans come through the
+''' barcode reader stand-in, and boxes are answered by DialogAnswers.
+''' </summary>
+Public Class TagTakeTests
+    Private Shared ReadOnly WndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
+    Private Shared Steps As New Queue(Of Tuple(Of Type, Action(Of Form)))
+    Private Shared Failure As Exception
+
+    ''' <summary>Delivers one window message as the message loop would (pre-processing first).</summary>
+    Private Shared Sub Post(c As Control, msg As Integer, w As Integer, Optional x As Integer = 0, Optional y As Integer = 0)
+        Dim m As Message = Message.Create(c.Handle, msg, New IntPtr(w), New IntPtr(y << 16 Or x))
+        If msg > &H102 OrElse Not c.PreProcessMessage(m) Then WndProc.Invoke(c, New Object() {m})
+        Application.DoEvents()
+    End Sub
+    Private Shared Function Focused(c As Control) As Control
+        If c.Focused Then Return c
+        For Each ch As Control In c.Controls
+            If Focused(ch) IsNot Nothing Then Return Focused(ch)
+        Next
+        Return Nothing
+    End Function
+    Private Shared Function Top() As Form
+        Return Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Visible)
+    End Function
+    Private Shared Function Target() As Control
+        Return If(Focused(Top), Top)
+    End Function
+    ''' <summary>Presses a key on the focused control; hold (ms) makes a long press.</summary>
+    Private Shared Sub Key(k As Keys, Optional hold As Integer = 0)
+        Post(Target, &H100, k)
+        If hold > 0 Then Threading.Thread.Sleep(hold)
+        Post(Target, &H101, k)
+    End Sub
+    ''' <summary>Types text; each character goes where its key went down, as on the device.</summary>
+    Private Shared Sub Type(text As String)
+        For Each ch As Char In text
+            Dim c As Control = Target()
+            Post(c, &H100, AscW(Char.ToUpper(ch)))
+            Post(c, &H102, AscW(ch))
+            Post(Target, &H101, AscW(Char.ToUpper(ch)))
+        Next
+    End Sub
+    Private Shared Sub Tap(c As Control, p As Point, Optional hold As Integer = 0)
+        Post(c, &H201, 1, p.X, p.Y)
+        If hold > 0 Then Threading.Thread.Sleep(hold)
+        Post(c, &H202, 0, p.X, p.Y)
+    End Sub
+    ''' <summary>Taps the value cell of the field whose caption starts with the given text.</summary>
+    Private Shared Sub TapField(fi As frmInput3, caption As String)
+        Dim r As Rectangle = fi.grdInput.GetCellBounds(Row(fi, caption), 1)
+        Tap(fi.grdInput, New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+    End Sub
+    Private Shared Function Row(fi As frmInput3, caption As String) As Integer
+        Dim v As DataView = CType(fi.grdInput.DataSource, DataView)
+        For i As Integer = 0 To v.Count - 1
+            If v(i)("caption").ToString.StartsWith(caption) Then Return i
+        Next
+        Throw New ArgumentException("no field " & caption)
+    End Function
+    Private Shared Function Value(fi As frmInput3, caption As String) As String
+        Return CType(fi.grdInput.DataSource, DataView)(Row(fi, caption))("value").ToString
+    End Function
+    Private Shared Sub Scan(text As String, Optional type As Symbol.Barcode.DecoderTypes = Symbol.Barcode.DecoderTypes.CODE128)
+        Symbol.Barcode.Reader.FeedScan(text, type)
+        Application.DoEvents()
+    End Sub
+    ''' <summary>Draws one stroke in the signature pad's box and taps Ok.</summary>
+    Private Shared Sub Sign(fs As frmSignature)
+        Dim y As Integer = (fs.lbPleaseSignBelow.Bottom + fs.pnOkClear.Top) \ 2
+        Post(fs, &H201, 1, 40, y)
+        Post(fs, &H200, 1, 80, y - 20)
+        Post(fs, &H202, 0, 120, y + 20)
+        fs.btnOk.PerformClick()
+    End Sub
+
+    ''' <summary>A step run when a form of type T is the one on top.</summary>
+    Private Shared Function S(Of T As Form)(a As Action(Of T)) As Tuple(Of Type, Action(Of Form))
+        Return Tuple.Create(GetType(T), New Action(Of Form)(Sub(f) a(DirectCast(f, T))))
+    End Function
+    Private Shared Function S(a As Action(Of frmInput3)) As Tuple(Of Type, Action(Of Form))
+        Return S(Of frmInput3)(a)
+    End Function
+
+    ''' <summary>
+    ''' Clicks the main form's menu item behind the licence and runs the steps in turn, each when
+    ''' its form is on top (and no earlier step is still busy on that same form). A step that fails
+    ''' or a run that stalls closes the open forms, and the failure is thrown here.
+    ''' </summary>
+    Private Shared Sub Run(menu As MenuItem, ParamArray todo() As Tuple(Of Type, Action(Of Form)))
+        Steps = New Queue(Of Tuple(Of Type, Action(Of Form)))(todo)
+        Failure = Nothing
+        Dim running As New Stack(Of Form), pending As Boolean, idle As Integer
+        Dim Abort = Sub(ex As Exception)
+                        If Failure Is Nothing Then Failure = ex
+                        Steps.Clear()
+                        Main.gv.ForceShutdown = True
+                        For Each f As Form In Application.OpenForms.Cast(Of Form).Reverse.ToList
+                            If f.Modal Then f.DialogResult = DialogResult.Cancel
+                        Next
+                    End Sub
+        Using t As New Timer With {.Interval = 60}
+            AddHandler t.Tick, Sub()
+                                   Dim f As Form = Top()
+                                   idle += 1
+                                   If idle > 150 Then Abort(New TimeoutException(If(Steps.Count > 0, "stalled before a step on " & Steps.Peek.Item1.Name, "form left open")))
+                                   If pending OrElse Steps.Count = 0 OrElse f Is Nothing OrElse f.GetType IsNot Steps.Peek.Item1 Then Return
+                                   If running.Count > 0 AndAlso running.Peek Is f Then Return
+                                   Dim st = Steps.Dequeue()
+                                   pending = True : idle = 0
+                                   f.BeginInvoke(New Action(Sub()
+                                                                pending = False
+                                                                running.Push(f)
+                                                                Try
+                                                                    st.Item2.Invoke(f)
+                                                                Catch ex As Exception
+                                                                    Abort(ex)
+                                                                End Try
+                                                                running.Pop()
+                                                            End Sub))
+                               End Sub
+            Main.gv.Authorized = True
+            t.Start()
+            menu.PerformClick()
+        End Using
+        Main.gv.ForceShutdown = False
+        If Failure IsNot Nothing Then Throw New Exception("step failed", Failure)
+        Assert.Empty(Steps)
+    End Sub
+
+    Private Shared Function Transa(card As String) As DataRow()
+        Dim t As New DataTable
+        Using r As New Microsoft.VisualBasic.FileIO.TextFieldParser(card & "bsTransa.txt")
+            r.SetDelimiters(",")
+            For Each c As String In r.ReadFields() : t.Columns.Add(c) : Next
+            Do Until r.EndOfData : t.Rows.Add(r.ReadFields()) : Loop
+        End Using
+        Return t.Select()
+    End Function
+
+    ''' <summary>Save, answering the boxes on the way, then Cancel (answered by the caller).</summary>
+    Private Shared ReadOnly Save As Tuple(Of Type, Action(Of Form)) = S(Sub(fi) fi.mnuInputSave.PerformClick())
+    Private Shared ReadOnly Cancel As Tuple(Of Type, Action(Of Form)) = S(Sub(fi) fi.mnuInputCancel.PerformClick())
+
+    <Fact>
+    Public Sub TagThreeRecords()
+        Dim card As String = NewCard()
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTag,
+                S(Sub(fi) Scan("00001001")),
+                S(Sub(fi) Scan("CH0001")),
+                S(Sub(fi) TapField(fi, "Room Tag")),
+                S(Sub(fi) Scan("R0101")),
+                Save,
+                S(Sub(fi) Type("1002")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) Type("m")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) TapField(fi, "Room Tag")), S(Sub(fi) Key(Keys.Down)), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) TapField(fi, "Acquired")), S(Sub(fi) Key(Keys.Left)), S(Sub(fi) Key(Keys.Enter)),
+                Save,
+                S(Sub(fi) Type("1003")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) Type("de")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) TapField(fi, "Room Tag")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) TapField(fi, "Received")), S(Sub(fi) Type("jo")), S(Sub(fi) Key(Keys.Enter)),
+                S(Of frmSignature)(AddressOf Sign),
+                S(Sub(fi) Assert.Equal("Received By [Signed]", fi.grdInput(Row(fi, "Received"), 0))),
+                Save, Cancel)
+            Dim r() As DataRow = Transa(card)
+            Assert.Equal(3, r.Length)
+            Assert.Equal({"1001", "CH0001", "CHAIR TASK BLACK", "R0101", "B100", "TAG"}, {r(0)("asset_no"), r(0)("ca_no"), r(0)("desc"), r(0)("l_rm_tag"), r(0)("l_bldg"), r(0)("tr_tagtak")})
+            Assert.Equal({"1002", "MN0024", "DELL", "R0102", "102", Today.AddDays(-1).ToString("yyyy-MM-dd")}, {r(1)("asset_no"), r(1)("ca_no"), r(1)("mv_name"), r(1)("l_rm_tag"), r(1)("l_rm_area"), r(1)("acq_date")})
+            Assert.Equal({"1003", "DE0002", "JO"}, {r(2)("asset_no"), r(2)("ca_no"), r(2)("received_by")})
+            Assert.Contains("<fldname>received_by</fldname><fldvalue>JO</fldvalue><strokes>", Net.WebUtility.HtmlDecode(r(2)("signatures").ToString))
+            Assert.StartsWith("#Assets:3   Tags:3   Takes:0", f.lbNumScanned.Text)
+            Assert.Equal(3, answers.Shown.Where(Function(x) x = "Save new Asset?").Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TakeTwoRecordsOneWithLabelReplacement()
+        Dim card As String = NewCard()
+        Using f As New frmMain, answers As New DialogAnswers(DialogResult.Yes, "OLD77")
+            Run(f.mnuTake,
+                S(Sub(fi) Assert.Equal("Take (Reinventory)", fi.lbTagTake.Text)),
+                S(Sub(fi) Scan("2001")), S(Sub(fi) Scan("R1110")),
+                Save,
+                S(Sub(fi) Type("2002")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) fi.mnuInputToolsLabelReplacement.PerformClick()),
+                S(Sub(fi) Assert.Equal("Asset # (New) Old=OLD77", fi.grdInput(0, 0))),
+                Save, Cancel)
+            Dim r() As DataRow = Transa(card)
+            Assert.Equal({"2001", "R1110", "B200", "TAKE", "", "N"}, {r(0)("asset_no"), r(0)("l_rm_tag"), r(0)("l_bldg"), r(0)("tr_tagtak"), r(0)("rm_as_gs"), r(0)("tr_repas")})
+            Assert.Equal({"2002", "R1110", "TAKE", "OLD77", "Y"}, {r(1)("asset_no"), r(1)("l_rm_tag"), r(1)("tr_tagtak"), r(1)("rm_as_gs"), r(1)("tr_repas")})
+            Assert.Contains("Label [OLD77] will be replaced.", answers.Shown)
+            Assert.StartsWith("#Assets:2   Tags:0   Takes:2", f.lbNumScanned.Text)
+        End Using
+    End Sub
+End Class
