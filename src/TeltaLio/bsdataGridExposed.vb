@@ -193,9 +193,9 @@ Public Class DataGridExposed
     ''' </summary>
     Public Sub New()
         MyBase.New()
-        ' Host difference: the desktop grid has a caption bar and an add-row line the device grid
-        ' lacks.
-        Me.CaptionVisible = False : Me.ReadOnly = True
+        ' Host difference: the desktop grid has a caption bar, an add-row line and a sort on header
+        ' taps that the device grid lacks (the forms sort for themselves).
+        Me.CaptionVisible = False : Me.ReadOnly = True : Me.AllowSorting = False
         AddHandler Me.TableStyles.CollectionChanged, AddressOf TableStyles_CollectionChanged
         AddHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
         AddHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
@@ -249,6 +249,7 @@ Public Class DataGridExposed
         If e.Action = System.ComponentModel.CollectionChangeAction.Add Then
             CType(e.Element, DataGridTableStyle).RowHeadersVisible = Me.RowHeadersVisible
             CType(e.Element, DataGridTableStyle).ColumnHeadersVisible = Me.ColumnHeadersVisible
+            CType(e.Element, DataGridTableStyle).PreferredRowHeight = Me.Font.Height + 3
         End If
     End Sub
     ''' <summary>
@@ -425,6 +426,18 @@ Public Class DataGridExposed
                 If Not t Is Nothing Then
                     fi = t.GetField("m_fntHeader", BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic)
                 End If
+            End If
+        End If
+        ' Host difference: the desktop grid takes its row height from each table style, not from
+        ' its font, so the styles are given the font's height; rows already laid out (Mono's
+        ' private "rows") are laid out again.
+        If fnt IsNot Nothing AndAlso Me.TableStyles.Count > 0 Then
+            For Each ts As DataGridTableStyle In Me.TableStyles : ts.PreferredRowHeight = fnt.Height + 3 : Next
+            fi = GetType(DataGrid).GetField("rows", BindingFlags.Instance Or BindingFlags.NonPublic)
+            Dim mi As MethodInfo = GetType(DataGrid).GetMethod("RecreateDataGridRows", BindingFlags.Instance Or BindingFlags.NonPublic)
+            If fi IsNot Nothing AndAlso mi IsNot Nothing Then
+                fi.SetValue(Me, Nothing)
+                mi.Invoke(Me, New Object() {True})
             End If
         End If
     End Sub
