@@ -78,6 +78,20 @@ Public Class TagTakeTests
         fs.btnOk.PerformClick()
     End Sub
 
+    Private Shared MenuUp As Boolean
+    ''' <summary>
+    ''' Chooses an item of the lookup list's Yes/No/Cancel/Sort menu while a long press holds it
+    ''' open: the menu closes, then the item acts, as a tap on it does.
+    ''' </summary>
+    Private Shared Function Choose(item As Func(Of frmInput3, MenuItem)) As Tuple(Of Type, Action(Of Form))
+        Return Tuple.Create(GetType(ContextMenu), New Action(Of Form)(
+            Sub(f)
+                Dim fi As frmInput3 = DirectCast(f, frmInput3)
+                GetType(ContextMenu).GetMethod("Hide", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(fi.mnuPopup, Nothing)
+                MenuUp = False
+                item(fi).PerformClick()
+            End Sub))
+    End Function
     ''' <summary>A step run when a form of type T is the one on top.</summary>
     Private Shared Function S(Of T As Form)(a As Action(Of T)) As Tuple(Of Type, Action(Of Form))
         Return Tuple.Create(GetType(T), New Action(Of Form)(Sub(f) a(DirectCast(f, T))))
@@ -108,8 +122,9 @@ Public Class TagTakeTests
                                    Dim f As Form = Top()
                                    idle += 1
                                    If idle > 150 Then Abort(New TimeoutException(If(Steps.Count > 0, "stalled before a step on " & Steps.Peek.Item1.Name, "form left open")))
-                                   If pending OrElse Steps.Count = 0 OrElse f Is Nothing OrElse f.GetType IsNot Steps.Peek.Item1 Then Return
-                                   If running.Count > 0 AndAlso running.Peek Is f Then Return
+                                   If pending OrElse Steps.Count = 0 OrElse f Is Nothing Then Return
+                                   If f.GetType IsNot Steps.Peek.Item1 AndAlso Not (Steps.Peek.Item1 Is GetType(ContextMenu) AndAlso MenuUp) Then Return
+                                   If running.Count > 0 AndAlso running.Peek Is f AndAlso Steps.Peek.Item1 IsNot GetType(ContextMenu) Then Return
                                    Dim st = Steps.Dequeue()
                                    pending = True : idle = 0
                                    f.BeginInvoke(New Action(Sub()
@@ -124,6 +139,7 @@ Public Class TagTakeTests
                                                             End Sub))
                                End Sub
             Main.gv.Authorized = True
+            MenuUp = False
             t.Start()
             menu.PerformClick()
         End Using
@@ -196,6 +212,81 @@ Public Class TagTakeTests
             Assert.Equal({"2002", "R1110", "TAKE", "OLD77", "Y"}, {r(1)("asset_no"), r(1)("l_rm_tag"), r(1)("tr_tagtak"), r(1)("rm_as_gs"), r(1)("tr_repas")})
             Assert.Contains("Label [OLD77] will be replaced.", answers.Shown)
             Assert.StartsWith("#Assets:2   Tags:0   Takes:2", f.lbNumScanned.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EmptyRequiredFieldIsRefused()
+        Dim card As String = NewCard()
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTag,
+                S(Sub(fi) TapField(fi, "Catalog")), S(Sub(fi) Scan("CH0001")),
+                S(Sub(fi) TapField(fi, "Room Tag")), S(Sub(fi) Scan("R0101")),
+                Save,
+                S(Sub(fi) Assert.Equal(0, fi.grdEditRow)),
+                Cancel)
+            Assert.Contains(vbCrLf & "Asset # cannot be empty." & vbCrLf & "Tags require an Asset # or Qty.", answers.Shown)
+            Assert.Empty(Transa(card))
+            Assert.Equal("Cancel input?", answers.Shown.Last)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnlicensedCopyOpensNothing()
+        NewCard()
+        Using f As New frmMain, answers As New DialogAnswers()
+            f.mnuTake.PerformClick()
+            Assert.Equal({"This appears to be an unlicensed copy of Bar|Scan®. Please contact your Bar|Scan® dealer for support."}, answers.Shown)
+            Assert.Equal(0, Main.gv.LaunchCount)
+        End Using
+    End Sub
+
+    ''' <summary>Taps a text or number field and scans a value into it (the form moves on).</summary>
+    Private Shared Function Fill(caption As String, text As String) As Tuple(Of Type, Action(Of Form))
+        Return S(Sub(fi)
+                     TapField(fi, caption)
+                     Scan(text)
+                 End Sub)
+    End Function
+    ''' <summary>A card whose lookups are of the given mode: N standard lists, Y bslookups.txt, V2.</summary>
+    Private Shared Function CardWithLookups(mode As String) As String
+        Dim card As String = NewCard()
+        File.WriteAllText(card & "RdrSettings.txt", File.ReadAllText(card & "RdrSettings.txt").Replace(",V2,", "," & mode & ","))
+        If mode = "N" Then File.Delete(card & "bslookups.txt")
+        If mode = "Y" Then File.Delete(card & "bslookupsv2.txt")
+        Return card
+    End Function
+
+    <Fact>
+    Public Sub ScansFillFieldsIn1DAnd2D()
+        NewCard()
+        Using f As New frmMain, answers As New DialogAnswers()
+            Main.gv.Preferences.UIDInterpretation = GlobalVars.UIDInterpretAs.AssetAndFields
+            Run(f.mnuTag,
+                S(Sub(fi) Scan("HDR" & ChrW(30) & "00001002" & ChrW(30) & "MN0024" & ChrW(29) & ChrW(4), Symbol.Barcode.DecoderTypes.DATAMATRIX)),
+                S(Sub(fi) Assert.Equal({"1002", "MN0024", "MONITOR 24IN", "2"}, {Value(fi, "Asset"), Value(fi, "Catalog"), Value(fi, "Description"), CStr(fi.grdEditRow)})),
+                S(Sub(fi) TapField(fi, "Serial")),
+                S(Sub(fi) Scan("[)>" & ChrW(30) & "06" & ChrW(29) & "25SUN123456789" & ChrW(30) & ChrW(4), Symbol.Barcode.DecoderTypes.PDF417)),
+                S(Sub(fi) Assert.Equal("UN123456789", Value(fi, "Serial"))),
+                Cancel)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub YesNoAndNumberFields()
+        NewCard()
+        Using f As New frmMain, answers As New DialogAnswers(DialogResult.No)
+            Run(f.mnuTag,
+                S(Sub(fi) TapField(fi, "Insured")),
+                S(Sub(fi) Assert.Equal({"N", "17"}, {Value(fi, "Insured"), CStr(fi.grdEditRow)})),
+                S(Sub(fi) Key(Keys.Up)), S(Sub(fi) Type("y")),
+                S(Sub(fi) Assert.Equal("Y", Value(fi, "Insured"))),
+                S(Sub(fi) Key(Keys.Up)), S(Sub(fi) Key(Keys.Up)), S(Sub(fi) Key(Keys.Up)), S(Sub(fi) Type("x")),
+                S(Sub(fi) Assert.Equal("", fi.TextBox1.Text)),
+                S(Sub(fi) Type("12.5")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) Assert.Equal("12.5", Value(fi, "Cost"))),
+                Cancel)
+            Assert.Equal({"Insured?", "Cancel input?"}, answers.Shown)
         End Using
     End Sub
 End Class
