@@ -289,4 +289,122 @@ Public Class TagTakeTests
             Assert.Equal({"Insured?", "Cancel input?"}, answers.Shown)
         End Using
     End Sub
+
+    <Theory>
+    <InlineData("N", "PJ0001", "")>
+    <InlineData("Y", "PJ0001", "MONITOR 24IN")>
+    <InlineData("V2", "CH0001", "MONITOR 24IN")>
+    Public Sub LookupSearchSortAndPick(mode As String, firstAfterHeaderTap As String, description As String)
+        CardWithLookups(mode)
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTag,
+                S(Sub(fi) AddHandler fi.mnuPopup.Popup, Sub() MenuUp = True),
+                S(Sub(fi) TapField(fi, "Catalog")), S(Sub(fi) Type("mn")),
+                S(Sub(fi) Assert.Equal("MN0024", fi.grdLookup(fi.grdLookup.CurrentRowIndex, 0).ToString.Trim)),
+                S(Sub(fi) Tap(fi.grdLookup, New Point(10, 5))),
+                S(Sub(fi) Assert.Equal({firstAfterHeaderTap, "MN0024"}, {fi.grdLookup(0, 0).ToString.Trim, fi.grdLookup(fi.grdLookup.CurrentRowIndex, 0).ToString.Trim})),
+                S(Sub(fi) Key(Keys.Enter, 750)), Choose(Function(fi) fi.mnuPopupYes),
+                S(Sub(fi) Assert.Equal({"MN0024", description, "False"}, {Value(fi, "Catalog"), Value(fi, "Description"), CStr(fi.grdLookup.Visible)})),
+                Cancel)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LookupMenuNoCancelSort()
+        NewCard()
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTake,
+                S(Sub(fi) AddHandler fi.mnuPopup.Popup, Sub() MenuUp = True),
+                S(Sub(fi) TapField(fi, "Owner")), S(Sub(fi) Key(Keys.Down)),
+                S(Sub(fi) Key(Keys.Enter, 750)), Choose(Function(fi) fi.mnuPopupNo),
+                S(Sub(fi) Assert.True(fi.grdLookup.Visible)),
+                S(Sub(fi) Key(Keys.Enter, 750)), Choose(Function(fi) fi.mnuPopupSort),
+                S(Sub(fi) Key(Keys.Enter, 750)), Choose(Function(fi) fi.mnuPopupSort),
+                S(Sub(fi) Assert.Equal({"EVANS SAM", "BAKER TOM"}, {fi.grdLookup(0, 0).ToString.Trim, fi.grdLookup(fi.grdLookup.CurrentRowIndex, 0).ToString.Trim})),
+                S(Sub(fi) Key(Keys.Enter, 750)), Choose(Function(fi) fi.mnuPopupCancel),
+                S(Sub(fi) Assert.Equal({"False", ""}, {CStr(fi.grdLookup.Visible), Value(fi, "Owner")})),
+                S(Sub(fi) Key(Keys.Enter, 750)),
+                S(Sub(fi) Key(Keys.Down)), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) Assert.Equal("BAKER TOM", Value(fi, "Owner"))),
+                Cancel)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ToolsSummaryValidateResetFont()
+        NewCard("bsTransa.txt")
+        Dim h As Integer
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTag,
+                S(Sub(fi) fi.mnuInputToolsPrevAssetSummary.PerformClick()),
+                S(Sub(fi) Scan("1004")), S(Sub(fi) Scan("CH0001")), Fill("Room Tag", "R0101"),
+                S(Sub(fi) fi.mnuInputToolsValidation.PerformClick()),
+                S(Sub(fi) fi.mnuInputToolsResetBlanks.PerformClick()),
+                S(Sub(fi) Assert.Equal({"", "", ""}, {Value(fi, "Asset"), Value(fi, "Condition"), Value(fi, "Room Tag")})),
+                S(Sub(fi) fi.mnuInputToolsResetDefaults.PerformClick()),
+                S(Sub(fi) Assert.Equal({"", "G", "IU", "TAG"}, {Value(fi, "Asset"), Value(fi, "Condition"), Value(fi, "Status"), Value(fi, "Tag/Take")})),
+                S(Sub(fi) h = fi.grdInput.GetCellBounds(0, 1).Height),
+                S(Sub(fi) fi.mnuInputFont12.PerformClick()),
+                S(Sub(fi) Assert.True(fi.grdInput.Font.Size = 12 AndAlso fi.mnuInputFont12.Checked AndAlso fi.grdInput.GetCellBounds(0, 1).Height > h)),
+                Cancel)
+            Assert.Equal("Previous Asset:TAKE" & vbCrLf & "Asset #:1003" & vbCrLf & "Quantity:" & vbCrLf & "Catalog:", answers.Shown(0))
+            Assert.Contains("All field values are valid", answers.Shown)
+            Assert.Equal(12, Main.gv.Preferences.FontHeight)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancelAsksAndDiscards()
+        Dim card As String = NewCard()
+        Using f As New frmMain, answers As New DialogAnswers(DialogResult.No)
+            Run(f.mnuTake, S(Sub(fi) Scan("2001")), Cancel, S(Sub(fi) Assert.Equal("2001", Value(fi, "Asset"))), Cancel)
+            Assert.Equal({"Cancel input?", "Cancel input?"}, answers.Shown)
+            Assert.Empty(Transa(card))
+            Assert.StartsWith("#Assets:0", f.lbNumScanned.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ValidationListsEveryRuleBrokenInOneBox()
+        Dim card As String = NewCard()
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTag,
+                S(Sub(fi) Scan("1001")), S(Sub(fi) Scan("CHAIR1")),
+                S(Sub(fi)
+                      TapField(fi, "Status")
+                      fi.mnuInputPopupClear.PerformClick()
+                  End Sub),
+                Fill("Condition", "P"), Fill("Floor", "12345"), Fill("Color", "PINK"), Fill("Cost", "9000"),
+                Save, Cancel)
+            Assert.Equal(vbCrLf & "Catalogs must be in XX9999 format" & vbCrLf & "Status cannot be empty." &
+                         vbCrLf & "Floor '12345' exceeds 4 characters." & vbCrLf & "Color [PINK] not in popup." &
+                         vbCrLf & "Cost [9000] must be 5000 or less.", answers.Shown(2))
+            Assert.Empty(Transa(card))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HrulesDefaultForcesValueOnTake()
+        Dim card As String = NewCard()
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTake, S(Sub(fi) Scan("2001")), S(Sub(fi) Scan("R1110")), Fill("Condition", "NA"), Save, Cancel)
+            Assert.Contains("Advanced validation wants to force Status from [IU] to [NA]. Is this Ok?", answers.Shown)
+            Assert.Equal({"2001", "NA", "NA"}, {Transa(card)(0)("asset_no"), Transa(card)(0)("cond"), Transa(card)(0)("status")})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RequiredNewSignatureIsEnforced()
+        Dim card As String = NewCard()
+        File.WriteAllText(card & "RdrTakFields.txt", File.ReadAllText(card & "RdrTakFields.txt").Replace("N,N,N,O,N,N", "N,N,N,A,N,N"))
+        Using f As New frmMain, answers As New DialogAnswers()
+            Run(f.mnuTake, S(Sub(fi) Scan("2001")), S(Sub(fi) Scan("R1110")), Save,
+                S(Sub(fi) TapField(fi, "Received")), S(Sub(fi) Type("al")), S(Sub(fi) Key(Keys.Enter)),
+                S(Of frmSignature)(AddressOf Sign), Save, Cancel)
+            Assert.Contains(vbCrLf & "Received By [Sign] does not have a required new signature.", answers.Shown)
+            Dim r() As DataRow = Transa(card)
+            Assert.Equal({"2001", "AL"}, {r(0)("asset_no"), r(0)("received_by")})
+            Assert.Contains("<fldname>received_by</fldname>", Net.WebUtility.HtmlDecode(r(0)("signatures").ToString))
+        End Using
+    End Sub
 End Class
