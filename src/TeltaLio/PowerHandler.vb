@@ -152,6 +152,11 @@ Public Class PowerHandler
     ''' its own read handle by name.
     ''' </summary>
     Private m_hQueue As Integer
+    ''' <summary>
+    ''' Registration made by Connect. Disconnect ends it, or each later transition would leave a
+    ''' copy in the shared queue that the next listener takes as its own.
+    ''' </summary>
+    Private m_hNotify As Integer
 
     Private m_Listening As Boolean = False
     ''' <summary>
@@ -167,6 +172,7 @@ Public Class PowerHandler
     Public Declare Function CreateEvent Lib "coredll" (ByVal dwReserved1 As Integer, ByVal bManualReset As Boolean, ByVal bInitialState As Boolean, <MarshalAs(UnmanagedType.LPStr)> ByVal Name As String) As Integer
     Public Declare Function EventModify Lib "coredll.dll" (ByVal hEvent As Integer, ByVal [function] As Integer) As Integer
     Public Declare Function RequestPowerNotifications Lib "coredll" (ByVal hMsgQ As Integer, ByVal Flags As PowerEventType) As Integer
+    Public Declare Function StopPowerNotifications Lib "coredll" (ByVal hNotify As Integer) As Boolean
     Public Declare Function WaitForSingleObject Lib "coredll" (ByVal hHandle As Integer, ByVal dwMilliseconds As Integer) As Integer
 
     Public Function StartListening() As Boolean
@@ -210,16 +216,17 @@ Public Class PowerHandler
         ' This call and the one in WaitThreadProc both use the name "PowerEventWaitQueue", which
         ' is what makes them two ends of one queue.
         m_hQueue = CreateMsgQueue("PowerEventWaitQueue", q)
-        RequestPowerNotifications(m_hQueue, PowerEventType.PBT_TRANSITION)
+        m_hNotify = RequestPowerNotifications(m_hQueue, PowerEventType.PBT_TRANSITION)
 
         m_th.Start()
         m_Initialized = True
     End Sub
 
     Public Sub Disconnect()
-        ' Only signals the event; the worker notices it at the top of its loop, so it exits within
-        ' about one 100 ms queue wait.
+        ' Signals the event and ends the registration; the worker notices the event at the top of
+        ' its loop, so it exits within about one 100 ms queue wait.
         EventModify(m_evtQuit, EventFlags.EVENT_SET)
+        If m_hNotify <> 0 Then StopPowerNotifications(m_hNotify)
     End Sub
 
     Private Sub WaitThreadProc()

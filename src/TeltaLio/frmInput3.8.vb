@@ -320,7 +320,7 @@ Partial Public Class frmInput3
         Dim Options As MSGQUEUEOPTIONS
         Options.Initialize()
         m_hQueue = CreateMsgQueue("PowerEventWaitQueue", Options)
-        RequestPowerNotifications(m_hQueue, PowerEventType.PBT_TRANSITION)
+        RequestPowerNotificationHandle = RequestPowerNotifications(m_hQueue, PowerEventType.PBT_TRANSITION)
 
         m_th.Start()
 

@@ -131,6 +131,14 @@ DoUpdate:
     End Sub
 
     ''' <summary>
+    ''' Mono's ShowDialog disables every form already open, this one too when its constructor has
+    ''' shown it, and a disabled form never takes the keyboard back after a dialog closes.
+    ''' </summary>
+    Private Sub frmMain_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.VisibleChanged
+        If Visible Then Enabled = True
+    End Sub
+
+    ''' <summary>
     ''' Every resize re-applies the screen orientation layout through SetOrientation.
     ''' </summary>
     Private Sub frmMain_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
