@@ -45,9 +45,8 @@ Public Class TagTakeTests
             Post(Target, &H101, AscW(Char.ToUpper(ch)))
         Next
     End Sub
-    Private Shared Sub Tap(c As Control, p As Point, Optional hold As Integer = 0)
+    Private Shared Sub Tap(c As Control, p As Point)
         Post(c, &H201, 1, p.X, p.Y)
-        If hold > 0 Then Threading.Thread.Sleep(hold)
         Post(c, &H202, 0, p.X, p.Y)
     End Sub
     ''' <summary>Taps the value cell of the field whose caption starts with the given text.</summary>
@@ -158,7 +157,7 @@ Public Class TagTakeTests
         Return t.Select()
     End Function
 
-    ''' <summary>Save, answering the boxes on the way, then Cancel (answered by the caller).</summary>
+    ''' <summary>The input form's Save and Cancel menu items; the boxes they raise are answered by DialogAnswers.</summary>
     Private Shared ReadOnly Save As Tuple(Of Type, Action(Of Form)) = S(Sub(fi) fi.mnuInputSave.PerformClick())
     Private Shared ReadOnly Cancel As Tuple(Of Type, Action(Of Form)) = S(Sub(fi) fi.mnuInputCancel.PerformClick())
 
@@ -192,6 +191,7 @@ Public Class TagTakeTests
             Assert.Contains("<fldname>received_by</fldname><fldvalue>JO</fldvalue><strokes>", Net.WebUtility.HtmlDecode(r(2)("signatures").ToString))
             Assert.StartsWith("#Assets:3   Tags:3   Takes:0", f.lbNumScanned.Text)
             Assert.Equal(3, answers.Shown.Where(Function(x) x = "Save new Asset?").Count)
+            Assert.StartsWith("Building=B100" & vbCrLf & "Floor=1" & vbCrLf & "Room=101", answers.Shown(0))
         End Using
     End Sub
 
@@ -405,6 +405,20 @@ Public Class TagTakeTests
             Dim r() As DataRow = Transa(card)
             Assert.Equal({"2001", "AL"}, {r(0)("asset_no"), r(0)("received_by")})
             Assert.Contains("<fldname>received_by</fldname>", Net.WebUtility.HtmlDecode(r(0)("signatures").ToString))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RelatedDataAskedOnScanAndDeclined()
+        NewCard()
+        Using f As New frmMain, answers As New DialogAnswers(DialogResult.No, DialogResult.No)
+            Main.gv.Preferences.VerifyRelatedDataOnScan = True
+            Run(f.mnuTag, S(Sub(fi) TapField(fi, "Catalog")), S(Sub(fi) Scan("CH0001")),
+                S(Sub(fi) TapField(fi, "Room Tag")), S(Sub(fi) Key(Keys.Enter)),
+                S(Sub(fi) Assert.Equal({"CH0001", "", "R0101", ""}, {Value(fi, "Catalog"), Value(fi, "Description"), Value(fi, "Room Tag"), Value(fi, "Building")})),
+                Cancel)
+            Assert.Equal("Description=CHAIR TASK BLACK" & vbCrLf & "Manufacturer=STEELCASE" & vbCrLf & vbCrLf & "For your info only:" & vbCrLf & "Catalog=CH0001" & vbCrLf, answers.Shown(0))
+            Assert.StartsWith("Building=B100", answers.Shown(1))
         End Using
     End Sub
 End Class
