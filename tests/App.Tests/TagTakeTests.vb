@@ -310,7 +310,7 @@ Public Class TagTakeTests
     End Sub
 
     <Fact>
-    Public Sub LookupMenuNoCancelSort()
+    Public Sub LookupMenuNoSortCancelThenTapPick()
         NewCard()
         Using f As New frmMain, answers As New DialogAnswers()
             Run(f.mnuTake,
@@ -324,8 +324,11 @@ Public Class TagTakeTests
                 S(Sub(fi) Key(Keys.Enter, 750)), Choose(Function(fi) fi.mnuPopupCancel),
                 S(Sub(fi) Assert.Equal({"False", ""}, {CStr(fi.grdLookup.Visible), Value(fi, "Owner")})),
                 S(Sub(fi) Key(Keys.Enter, 750)),
-                S(Sub(fi) Key(Keys.Down)), S(Sub(fi) Key(Keys.Enter)),
-                S(Sub(fi) Assert.Equal("BAKER TOM", Value(fi, "Owner"))),
+                S(Sub(fi)
+                      Dim r As Rectangle = fi.grdLookup.GetCellBounds(2, 1)
+                      Tap(fi.grdLookup, New Point(r.X + 5, r.Y + 5))
+                  End Sub),
+                S(Sub(fi) Assert.Equal("CHEN LI", Value(fi, "Owner"))),
                 Cancel)
         End Using
     End Sub
