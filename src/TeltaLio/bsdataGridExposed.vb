@@ -193,9 +193,27 @@ Public Class DataGridExposed
     ''' </summary>
     Public Sub New()
         MyBase.New()
+        ' The Compact Framework grid only displays (the program edits through its own overlay);
+        ' the desktop grid would otherwise edit cells in place and show a row for new records.
+        Me.ReadOnly = True
         AddHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
         AddHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
     End Sub
+    ''' <summary>
+    ''' The desktop DataGrid refuses CurrentCell until its window exists, which the Compact
+    ''' Framework's grid does not; forms set it up before they are shown, so the window (and its
+    ''' parent's first, so that it is made inside it) is made here when missing.
+    ''' </summary>
+    Public Shadows Property CurrentCell() As DataGridCell
+        Get
+            Return MyBase.CurrentCell
+        End Get
+        Set(ByVal value As DataGridCell)
+            If Not Me.IsHandleCreated AndAlso Me.Parent IsNot Nothing Then Dim h As IntPtr = Me.Parent.Handle
+            If Not Me.IsHandleCreated Then Me.CreateHandle()
+            MyBase.CurrentCell = value
+        End Set
+    End Property
     ''' <summary>
     ''' Unhooks the relays and drops the cached bars before the base grid disposes, so the bars keep
     ''' no delegate pointing back at this grid. The Nothing checks let Dispose run more than once.

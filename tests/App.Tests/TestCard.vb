@@ -31,6 +31,13 @@ Public Module TestCard
         For Each f As String In DataFiles
             File.Copy(RepoPath("tests/App.Tests/Data/" & f), Card & f, True)
         Next
+        Return UseCard(Card)
+    End Function
+
+    ''' <summary>
+    ''' A fresh gv (as at a new start of the program) pointing at an existing card folder.
+    ''' </summary>
+    Public Function UseCard(ByVal Card As String) As String
         Main.gv = New GlobalVars
         Dim OldCard As String = Main.gv.CardPath
         For Each fi As FieldInfo In GetType(GlobalVars).GetFields()
