@@ -193,11 +193,30 @@ Public Class DataGridExposed
     ''' </summary>
     Public Sub New()
         MyBase.New()
-        ' The Compact Framework grid only displays (the program edits through its own overlay);
-        ' the desktop grid would otherwise edit cells in place and show a row for new records.
+        ' The Compact Framework grid shows no row for new records.
         Me.ReadOnly = True
+        ' It has no caption bar either, and its row and column headers follow the grid, where the
+        ' desktop grid takes them from each table style.
+        Me.CaptionVisible = False
+        AddHandler Me.TableStyles.CollectionChanged, AddressOf TableStyles_CollectionChanged
         AddHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
         AddHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
+    End Sub
+    ''' <summary>
+    ''' The Compact Framework grid never edits a cell in place: the grids open their own editors.
+    ''' The desktop grid's columns would show (and focus) their editing boxes over the current
+    ''' cell, so those boxes are kept out of the grid.
+    ''' </summary>
+    Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
+        MyBase.OnControlAdded(e)
+        If TypeOf e.Control Is DataGridTextBox Then Me.Controls.Remove(e.Control)
+    End Sub
+    Private Sub TableStyles_CollectionChanged(ByVal sender As Object, ByVal e As System.ComponentModel.CollectionChangeEventArgs)
+        Dim ts As DataGridTableStyle = TryCast(e.Element, DataGridTableStyle)
+        If e.Action = System.ComponentModel.CollectionChangeAction.Add AndAlso ts IsNot Nothing Then
+            ts.RowHeadersVisible = Me.RowHeadersVisible
+            ts.ColumnHeadersVisible = Me.ColumnHeadersVisible
+        End If
     End Sub
     ''' <summary>
     ''' The desktop DataGrid refuses CurrentCell until its window exists, which the Compact
