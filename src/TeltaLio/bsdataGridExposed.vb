@@ -211,6 +211,25 @@ Public Class DataGridExposed
         MyBase.OnControlAdded(e)
         If TypeOf e.Control Is DataGridTextBox Then Me.Controls.Remove(e.Control)
     End Sub
+    ''' <summary>
+    ''' The Compact Framework grid sizes its rows from its font; the desktop grid keeps the height
+    ''' each row had when it was bound, so the rows are bound again and put back on the same cell,
+    ''' without reporting that as a change of cell.
+    ''' </summary>
+    Protected Overrides Sub OnFontChanged(ByVal e As EventArgs)
+        MyBase.OnFontChanged(e)
+        If MyBase.DataSource Is Nothing OrElse Not Me.IsHandleCreated Then Return
+        Dim ds As Object = MyBase.DataSource, cc As DataGridCell = MyBase.CurrentCell
+        m_Rebinding = True
+        MyBase.DataSource = Nothing
+        MyBase.DataSource = ds
+        If cc.RowNumber > 0 Then MyBase.CurrentCell = cc
+        m_Rebinding = False
+    End Sub
+    Private m_Rebinding As Boolean = False
+    Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
+        If Not m_Rebinding Then MyBase.OnCurrentCellChanged(e)
+    End Sub
     Private Sub TableStyles_CollectionChanged(ByVal sender As Object, ByVal e As System.ComponentModel.CollectionChangeEventArgs)
         Dim ts As DataGridTableStyle = TryCast(e.Element, DataGridTableStyle)
         If e.Action = System.ComponentModel.CollectionChangeAction.Add AndAlso ts IsNot Nothing Then

@@ -1758,13 +1758,13 @@ Public Class frmParentChild
                         colFound = -1
                         ' The first cell matching the scan becomes the current cell, and "true" is
                         ' saved there with the cursor moving down.
-                        For colComplete = 0 To dgFocused.ColumnCount - 1
+                        For colFound = 0 To dgFocused.ColumnCount - 1
                             For rowComplete = 0 To dgFocused.RowCount - 1
-                                CurValue = dgFocused.Item(rowComplete, colComplete).ToString.ToUpper.Trim
+                                CurValue = dgFocused.Item(rowComplete, colFound).ToString.ToUpper.Trim
                                 If CurValue = TheReaderData Then
                                     rowFound = rowComplete
-                                    dgFocused.CurrentCell = New DataGridCell(rowFound, colComplete)
-                                    dgFocused.SaveToCell("true", Direction.Down)
+                                    dgFocused.CurrentCell = New DataGridCell(rowFound, dgFocused.GetGridColumnNo("complete"))
+                                    dgFocused.SaveToCell(dgFocused.CurrentCell, "true", Direction.Down)
                                     Exit Sub
                                 End If
                             Next
@@ -2227,9 +2227,15 @@ Public Class frmParentChild
         r1("tr_mvact") = "A"
         r1("l_movenum") = strMvNum
         r1("complete") = False
+        ' The parent grid keeps its order as a position in the sorted view, which the new row can
+        ' shift, so its pending input is saved (silently, as moving the list does) beforehand.
+        Me.dgParentSingleton.SetTableRow(Me.dgParentSingleton.dvDataRowNumber, True)
         ' The row is added to bsWm, then found in the list by reference, since its position
-        ' depends on the list's sort.
+        ' depends on the list's sort. The desktop grid keeps its current order when the row goes in
+        ' before it, which moves its row: that move must not prompt either.
+        Dim ACN0 As MsgBoxResult = Me.AutoAnswerCellChange : Me.AutoAnswerCellChange = MsgBoxResult.No
         gv.bsWm.Rows.Add(r1)
+        Me.AutoAnswerCellChange = ACN0
         For i = 0 To Me.lstParent.RowCount - 1
             Dim r2 As DataRow = Me.lstParent.grdDataRow(i)
             If r1.Equals(r2) Then
