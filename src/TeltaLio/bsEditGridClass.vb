@@ -157,6 +157,15 @@ Partial Public Class bsEditGridClass
     End Sub
 
     ''' <summary>
+    ''' Every move of the current cell (the arrow keys, Enter in the edit box, a row set in code)
+    ''' goes through MoveToCell, as in the input grid, so an open editor is saved into the cell it
+    ''' was opened over and MostRecentCell follows the current cell.
+    ''' </summary>
+    Private Sub bsEditGridClass_CurrentCellChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.CurrentCellChanged
+        Me.MoveToCell(Me.CurrentCell)
+    End Sub
+
+    ''' <summary>
     ''' A letter or digit key starts editing with that character as the initial text (for example,
     ''' Keys.A, code 65, gives "A"), provided no text box is already open and the column is
     ''' editable.

@@ -213,22 +213,31 @@ Public Class DataGridExposed
     End Sub
     ''' <summary>
     ''' The Compact Framework grid sizes its rows from its font; the desktop grid keeps the height
-    ''' each row had when it was bound, so the rows are bound again and put back on the same cell,
-    ''' without reporting that as a change of cell.
+    ''' each row had when it was bound, so the rows are bound again and put back on the same cell.
     ''' </summary>
     Protected Overrides Sub OnFontChanged(ByVal e As EventArgs)
         MyBase.OnFontChanged(e)
         If MyBase.DataSource Is Nothing OrElse Not Me.IsHandleCreated Then Return
         Dim ds As Object = MyBase.DataSource, cc As DataGridCell = MyBase.CurrentCell
-        m_Rebinding = True
         MyBase.DataSource = Nothing
         MyBase.DataSource = ds
+        m_ReportedCell = cc
         If cc.RowNumber > 0 Then MyBase.CurrentCell = cc
-        m_Rebinding = False
     End Sub
-    Private m_Rebinding As Boolean = False
+    ''' <summary>
+    ''' The cell last reported as current, none after a new source is bound. The desktop grid
+    ''' reports a change of cell also each time its list is reset (for example when the table's
+    ''' changes are accepted) though the cell stays; the Compact Framework grid does not.
+    ''' </summary>
+    Private m_ReportedCell As New DataGridCell(-1, -1)
     Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
-        If Not m_Rebinding Then MyBase.OnCurrentCellChanged(e)
+        If MyBase.CurrentCell.Equals(m_ReportedCell) Then Return
+        m_ReportedCell = MyBase.CurrentCell
+        MyBase.OnCurrentCellChanged(e)
+    End Sub
+    Protected Overrides Sub OnDataSourceChanged(ByVal e As EventArgs)
+        m_ReportedCell = New DataGridCell(-1, -1)
+        MyBase.OnDataSourceChanged(e)
     End Sub
     Private Sub TableStyles_CollectionChanged(ByVal sender As Object, ByVal e As System.ComponentModel.CollectionChangeEventArgs)
         Dim ts As DataGridTableStyle = TryCast(e.Element, DataGridTableStyle)
