@@ -239,6 +239,28 @@ Public Class DataGridExposed
         m_ReportedCell = New DataGridCell(-1, -1)
         MyBase.OnDataSourceChanged(e)
     End Sub
+    ''' <summary>
+    ''' The Compact Framework grid takes Enter and Escape as ordinary keys (the grids open, save and
+    ''' close their editors on them); the desktop grid would use them up as dialog keys, for itself
+    ''' and for the edit box on it.
+    ''' </summary>
+    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        If (keyData And Keys.KeyCode) = Keys.Enter OrElse (keyData And Keys.KeyCode) = Keys.Escape Then Return False
+        Return MyBase.ProcessDialogKey(keyData)
+    End Function
+    ''' <summary>
+    ''' The grid's row in its list, -1 when the list is empty, as the Compact Framework grid gives
+    ''' it; the desktop grid here would still give row 0.
+    ''' </summary>
+    Public Shadows Property CurrentRowIndex() As Integer
+        Get
+            If Me.ListManager Is Nothing OrElse Me.ListManager.Count = 0 Then Return -1
+            Return MyBase.CurrentRowIndex
+        End Get
+        Set(ByVal value As Integer)
+            MyBase.CurrentRowIndex = value
+        End Set
+    End Property
     Private Sub TableStyles_CollectionChanged(ByVal sender As Object, ByVal e As System.ComponentModel.CollectionChangeEventArgs)
         Dim ts As DataGridTableStyle = TryCast(e.Element, DataGridTableStyle)
         If e.Action = System.ComponentModel.CollectionChangeAction.Add AndAlso ts IsNot Nothing Then

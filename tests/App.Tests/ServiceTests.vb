@@ -327,18 +327,26 @@ Public Class ServiceTests
                 End Sub,
                 Sub(p) p.mnuPcCancel.PerformClick())
             Assert.Equal("Saved.", a.Shown(a.Shown.Count - 2))
-            For i As Integer = 1 To 20 : Application.DoEvents() : Threading.Thread.Sleep(10) : Next
-            Assert.Contains("Completed Orders:1/4", f.lbNumScanned.Text)
         End Using
         UseCard(card)
-        Using f As New frmMain
+        Using f As New frmMain, a As New DialogAnswers("AB")
+            Main.gv.Authorized = True
             Assert.Contains("Completed Orders:1/4", f.lbNumScanned.Text)
-            Assert.True(CBool(Wm("WO1001")("complete")))
-            Assert.True(CBool(Wd("WO1001", "002")("complete")))
-            Assert.Equal("4", Wm("WO1002")("l_floor"))
-            Assert.Equal("A", Wd("WO1002", "003")("tr_mvact"))
             Assert.Equal(7, Main.gv.bsWd.Rows.Count)
-            Assert.Equal("A", Main.gv.bsWm.Select("l_movenum NOT LIKE 'WO*'").Single()("tr_mvact"))
+            RunService(f,
+                Sub(p)
+                    ' The new order sorts first and has no lines yet.
+                    Assert.Equal(4, p.lstParent.RowCount)
+                    Assert.Equal("A", p.lstParent.grdDataRow(0)("tr_mvact"))
+                    Assert.Equal(0, p.dgChild.RowCount)
+                    Assert.True(CBool(p.lstParent.grdDataRow(1)("complete")))
+                    Tap(p.lstParent, 2, 1)
+                End Sub,
+                Sub(p)
+                    Assert.Equal("4", Shown(p, "l_floor"))
+                    Assert.Equal(3, p.dgChild.RowCount)
+                    Assert.Equal("A", p.dgChild.grdDataRow(2)("tr_mvact"))
+                End Sub)
         End Using
     End Sub
 
