@@ -39,12 +39,6 @@ Public Class bsDataGridTextBoxColumn
             Return _columnOrdinal
         End Get
     End Property
-    ''' <summary>
-    ''' The Compact Framework grid never edits a cell in place; the grids open their own editors.
-    ''' The desktop column would show its text box over the current cell, so it does nothing here.
-    ''' </summary>
-    Protected Overrides Sub Edit(ByVal source As CurrencyManager, ByVal rowNum As Integer, ByVal bounds As Rectangle, ByVal [readOnly] As Boolean, ByVal displayText As String, ByVal cellIsVisible As Boolean)
-    End Sub
     Protected Overrides Sub Paint(g As Graphics, bounds As Rectangle, source As System.Windows.Forms.CurrencyManager, rowNum As Integer, backBrush As System.Drawing.Brush, foreBrush As System.Drawing.Brush, alignToRight As Boolean)
         '9/3: So, we want to draw some cells this color, and others that color.  We'll have to modify the background brush
         '"bounds", possibly it is best to draw before calling MyBase, and maybe passing along a modified bounds construct - hmm.

@@ -1112,7 +1112,7 @@ Public Class frmParentChild
                 ' one.
                 Dim FontGarbage As Font = .Font
                 .Font = New Font(.Font.Name, NewSize, .Font.Style)
-                ' Not disposed here: on the desktop a control without its own font returns its parent's, which others share.
+                ' Not disposed: on the desktop a control's inherited font is its parent's, still in use.
                 FontGarbage = Nothing
             End If
         End With
@@ -1123,7 +1123,7 @@ Public Class frmParentChild
             ElseIf .Font.Size <> NewSize Then
                 Dim FontGarbage As Font = .Font
                 .Font = New Font(.Font.Name, NewSize, .Font.Style)
-                ' Not disposed here: on the desktop a control without its own font returns its parent's, which others share.
+                ' Not disposed: on the desktop a control's inherited font is its parent's, still in use.
                 FontGarbage = Nothing
             End If
         End With
@@ -1134,7 +1134,7 @@ Public Class frmParentChild
             ElseIf .Font.Size <> NewSize Then
                 Dim FontGarbage As Font = .Font
                 .Font = New Font(.Font.Name, NewSize, .Font.Style)
-                ' Not disposed here: on the desktop a control without its own font returns its parent's, which others share.
+                ' Not disposed: on the desktop a control's inherited font is its parent's, still in use.
                 FontGarbage = Nothing
             End If
         End With
@@ -1145,7 +1145,7 @@ Public Class frmParentChild
             ElseIf .Font.Size <> NewSize Then
                 Dim FontGarbage As Font = .Font
                 .Font = New Font(.Font.Name, NewSize, .Font.Style)
-                ' Not disposed here: on the desktop a control without its own font returns its parent's, which others share.
+                ' Not disposed: on the desktop a control's inherited font is its parent's, still in use.
                 FontGarbage = Nothing
             End If
         End With

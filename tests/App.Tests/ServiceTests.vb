@@ -8,9 +8,9 @@ Public Class ServiceTests
 
 #Region "Helpers"
     ''' <summary>
-    ''' Opens the Service screen from the main form's menu (the boxes that open are answered by
-    ''' Answers, the initials prompt first) and runs the steps on it in turn, each once no box is
-    ''' open; a screen still open after the last step is cancelled without a question.
+    ''' Opens the Service screen from the main form's menu (the boxes that open, the initials prompt
+    ''' first, are answered by the caller's DialogAnswers) and runs the steps on it in turn, each
+    ''' once no box is open; a screen still open after the last step is closed without a question.
     ''' </summary>
     Private Shared Sub RunService(ByVal f As frmMain, ByVal ParamArray Steps() As Action(Of frmParentChild))
         Dim Failure As Exception = Nothing
