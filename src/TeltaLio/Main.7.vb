@@ -81,9 +81,9 @@ Partial Module Main
 
     ''' <summary>
     ''' Shows Prompt in a frmMsgBoxWlist over CallingForm (the main form, or the whole screen, when
-    ''' there is none) and returns the answer. Yes/No styles answer Yes or No, and a close by a
-    ''' power event answers No (Cancel for YesNoCancel); the other styles show one OK button, or OK
-    ''' and Cancel for OkCancel. MsgId is shown above the text.
+    ''' there is none) and returns the answer. Yes/No styles answer Yes or No (a close by a power
+    ''' event answers No); the other styles show one OK button, or OK and Cancel for OkCancel.
+    ''' MsgId is shown above the text.
     ''' </summary>
     Public Function bsMsgBox(ByVal CallingForm As Form, ByVal MsgId As Integer, ByVal Prompt As String, _
                              Optional ByVal Buttons As MsgBoxStyle = MsgBoxStyle.OkOnly, _
@@ -103,8 +103,6 @@ Partial Module Main
             End If
             Dim Answer As DialogResult = frm.ShowDialog()
             Select Case True
-                Case IsYesNo AndAlso frm.HowExited = frmMsgBoxWlist.ExitType.ByPowerOff AndAlso ButtonSet = MsgBoxStyle.YesNoCancel
-                    Return MsgBoxResult.Cancel
                 Case IsYesNo
                     Return CType(IIf(Answer = DialogResult.Yes, MsgBoxResult.Yes, MsgBoxResult.No), MsgBoxResult)
                 Case ButtonSet = MsgBoxStyle.OkCancel AndAlso Answer <> DialogResult.Yes
