@@ -193,17 +193,79 @@ Public Class DataGridExposed
     ''' </summary>
     Public Sub New()
         MyBase.New()
-        ' Host difference: the desktop grid has a caption bar, an add-row line and a sort on header
-        ' taps that the device grid lacks (the forms sort for themselves).
-        Me.CaptionVisible = False : Me.ReadOnly = True : Me.AllowSorting = False
+        ' The Compact Framework grid shows no row for new records, and sorts nothing on header taps
+        ' (the forms sort for themselves).
+        Me.ReadOnly = True : Me.AllowSorting = False
+        ' It has no caption bar either, and its row and column headers follow the grid, where the
+        ' desktop grid takes them from each table style.
+        Me.CaptionVisible = False
         AddHandler Me.TableStyles.CollectionChanged, AddressOf TableStyles_CollectionChanged
         AddHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
         AddHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
     End Sub
     ''' <summary>
-    ''' Host difference: the device grid raises KeyDown for every key before it moves the current
-    ''' cell, and a handled key stays put; the desktop grid takes Enter, Escape, Tab and the arrows
-    ''' as dialog keys, and KeyDown never sees them.
+    ''' The Compact Framework grid never edits a cell in place: the grids open their own editors.
+    ''' The desktop grid's columns would show (and focus) their editing boxes over the current
+    ''' cell, so those boxes are kept out of the grid.
+    ''' </summary>
+    Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
+        MyBase.OnControlAdded(e)
+        If TypeOf e.Control Is DataGridTextBox Then Me.Controls.Remove(e.Control)
+    End Sub
+    ''' <summary>
+    ''' The Compact Framework grid sizes its rows from its font; the desktop grid keeps the height
+    ''' each row had when it was bound, so the rows are bound again and put back on the same cell.
+    ''' </summary>
+    Protected Overrides Sub OnFontChanged(ByVal e As EventArgs)
+        MyBase.OnFontChanged(e)
+        If MyBase.DataSource Is Nothing OrElse Not Me.IsHandleCreated Then Return
+        Dim ds As Object = MyBase.DataSource, cc As DataGridCell = MyBase.CurrentCell
+        MyBase.DataSource = Nothing
+        MyBase.DataSource = ds
+        m_ReportedCell = cc
+        If cc.RowNumber > 0 Then MyBase.CurrentCell = cc
+    End Sub
+    ''' <summary>
+    ''' The cell last reported as current, none after a new source is bound. The desktop grid
+    ''' reports a change of cell also each time its list is reset (for example when the table's
+    ''' changes are accepted) though the cell stays; the Compact Framework grid does not.
+    ''' </summary>
+    Private m_ReportedCell As New DataGridCell(-1, -1)
+    Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
+        If MyBase.CurrentCell.Equals(m_ReportedCell) Then Return
+        m_ReportedCell = MyBase.CurrentCell
+        MyBase.OnCurrentCellChanged(e)
+    End Sub
+    Protected Overrides Sub OnDataSourceChanged(ByVal e As EventArgs)
+        m_ReportedCell = New DataGridCell(-1, -1)
+        MyBase.OnDataSourceChanged(e)
+    End Sub
+    ''' <summary>
+    ''' The Compact Framework grid takes Enter and Escape as ordinary keys (the grids open, save and
+    ''' close their editors on them); the desktop grid would use them up as dialog keys, for itself
+    ''' and for the edit box on it.
+    ''' </summary>
+    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        If (keyData And Keys.KeyCode) = Keys.Enter OrElse (keyData And Keys.KeyCode) = Keys.Escape Then Return False
+        Return MyBase.ProcessDialogKey(keyData)
+    End Function
+    ''' <summary>
+    ''' The grid's row in its list, -1 when the list is empty, as the Compact Framework grid gives
+    ''' it; the desktop grid here would still give row 0.
+    ''' </summary>
+    Public Shadows Property CurrentRowIndex() As Integer
+        Get
+            If Me.ListManager Is Nothing OrElse Me.ListManager.Count = 0 Then Return -1
+            Return MyBase.CurrentRowIndex
+        End Get
+        Set(ByVal value As Integer)
+            MyBase.CurrentRowIndex = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The Compact Framework grid raises KeyDown for every key before it moves the current cell,
+    ''' and a handled key stays put; this desktop grid takes the arrows as dialog keys (KeyDown never
+    ''' sees them) and, with no edit box on it, moves on none of them.
     ''' </summary>
     Protected Overrides Function IsInputKey(ByVal keyData As Keys) As Boolean
         Return True
@@ -213,8 +275,8 @@ Public Class DataGridExposed
         If Not e.Handled Then e.Handled = ProcessGridKey(e)
     End Sub
     ''' <summary>
-    ''' Host difference: the desktop grid commits its current row when it loses the focus, which
-    ''' fails once a lookup list has been emptied while still bound; the device grid commits nothing.
+    ''' The desktop grid commits its current row when it loses the focus, which fails once a lookup
+    ''' list has been emptied while still bound; the Compact Framework grid commits nothing.
     ''' </summary>
     Protected Overrides Sub OnLeave(ByVal e As EventArgs)
         Try
@@ -222,36 +284,28 @@ Public Class DataGridExposed
         Catch ex As IndexOutOfRangeException
         End Try
     End Sub
-    ''' <summary>
-    ''' Host difference: a desktop table style carries its own header flags, while on the device
-    ''' the grid's flags govern; the grid's flags are passed on to its styles, and an added style
-    ''' takes them.
-    ''' </summary>
-    Public Shadows Property RowHeadersVisible() As Boolean
-        Get
-            Return MyBase.RowHeadersVisible
-        End Get
-        Set(ByVal value As Boolean)
-            MyBase.RowHeadersVisible = value
-            For Each ts As DataGridTableStyle In Me.TableStyles : ts.RowHeadersVisible = value : Next
-        End Set
-    End Property
-    Public Shadows Property ColumnHeadersVisible() As Boolean
-        Get
-            Return MyBase.ColumnHeadersVisible
-        End Get
-        Set(ByVal value As Boolean)
-            MyBase.ColumnHeadersVisible = value
-            For Each ts As DataGridTableStyle In Me.TableStyles : ts.ColumnHeadersVisible = value : Next
-        End Set
-    End Property
-    Private Sub TableStyles_CollectionChanged(sender As Object, e As System.ComponentModel.CollectionChangeEventArgs)
-        If e.Action = System.ComponentModel.CollectionChangeAction.Add Then
-            CType(e.Element, DataGridTableStyle).RowHeadersVisible = Me.RowHeadersVisible
-            CType(e.Element, DataGridTableStyle).ColumnHeadersVisible = Me.ColumnHeadersVisible
-            CType(e.Element, DataGridTableStyle).PreferredRowHeight = Me.Font.Height + 3
+    Private Sub TableStyles_CollectionChanged(ByVal sender As Object, ByVal e As System.ComponentModel.CollectionChangeEventArgs)
+        Dim ts As DataGridTableStyle = TryCast(e.Element, DataGridTableStyle)
+        If e.Action = System.ComponentModel.CollectionChangeAction.Add AndAlso ts IsNot Nothing Then
+            ts.RowHeadersVisible = Me.RowHeadersVisible
+            ts.ColumnHeadersVisible = Me.ColumnHeadersVisible
         End If
     End Sub
+    ''' <summary>
+    ''' The desktop DataGrid refuses CurrentCell until its window exists, which the Compact
+    ''' Framework's grid does not; forms set it up before they are shown, so the window (and its
+    ''' parent's first, so that it is made inside it) is made here when missing.
+    ''' </summary>
+    Public Shadows Property CurrentCell() As DataGridCell
+        Get
+            Return MyBase.CurrentCell
+        End Get
+        Set(ByVal value As DataGridCell)
+            If Not Me.IsHandleCreated AndAlso Me.Parent IsNot Nothing Then Dim h As IntPtr = Me.Parent.Handle
+            If Not Me.IsHandleCreated Then Me.CreateHandle()
+            MyBase.CurrentCell = value
+        End Set
+    End Property
     ''' <summary>
     ''' Unhooks the relays and drops the cached bars before the base grid disposes, so the bars keep
     ''' no delegate pointing back at this grid. The Nothing checks let Dispose run more than once.
@@ -426,18 +480,6 @@ Public Class DataGridExposed
                 If Not t Is Nothing Then
                     fi = t.GetField("m_fntHeader", BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic)
                 End If
-            End If
-        End If
-        ' Host difference: the desktop grid takes its row height from each table style, not from
-        ' its font, so the styles are given the font's height; rows already laid out (Mono's
-        ' private "rows") are laid out again.
-        If fnt IsNot Nothing AndAlso Me.TableStyles.Count > 0 Then
-            For Each ts As DataGridTableStyle In Me.TableStyles : ts.PreferredRowHeight = fnt.Height + 3 : Next
-            fi = GetType(DataGrid).GetField("rows", BindingFlags.Instance Or BindingFlags.NonPublic)
-            Dim mi As MethodInfo = GetType(DataGrid).GetMethod("RecreateDataGridRows", BindingFlags.Instance Or BindingFlags.NonPublic)
-            If fi IsNot Nothing AndAlso mi IsNot Nothing Then
-                fi.SetValue(Me, Nothing)
-                mi.Invoke(Me, New Object() {True})
             End If
         End If
     End Sub
