@@ -263,18 +263,6 @@ Public Class DataGridExposed
         End Set
     End Property
     ''' <summary>
-    ''' The Compact Framework grid raises KeyDown for every key before it moves the current cell,
-    ''' and a handled key stays put; this desktop grid takes the arrows as dialog keys (KeyDown never
-    ''' sees them) and, with no edit box on it, moves on none of them.
-    ''' </summary>
-    Protected Overrides Function IsInputKey(ByVal keyData As Keys) As Boolean
-        Return True
-    End Function
-    Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
-        MyBase.OnKeyDown(e)
-        If Not e.Handled Then e.Handled = ProcessGridKey(e)
-    End Sub
-    ''' <summary>
     ''' The desktop grid commits its current row when it loses the focus, which fails once a lookup
     ''' list has been emptied while still bound; the Compact Framework grid commits nothing.
     ''' </summary>
@@ -284,6 +272,29 @@ Public Class DataGridExposed
         Catch ex As IndexOutOfRangeException
         End Try
     End Sub
+    ''' <summary>
+    ''' The grid's header flags, passed on to the table styles it already has as well (an added style
+    ''' takes them in TableStyles_CollectionChanged), since the desktop grid reads them from its
+    ''' current style.
+    ''' </summary>
+    Public Shadows Property RowHeadersVisible() As Boolean
+        Get
+            Return MyBase.RowHeadersVisible
+        End Get
+        Set(ByVal value As Boolean)
+            MyBase.RowHeadersVisible = value
+            For Each ts As DataGridTableStyle In Me.TableStyles : ts.RowHeadersVisible = value : Next
+        End Set
+    End Property
+    Public Shadows Property ColumnHeadersVisible() As Boolean
+        Get
+            Return MyBase.ColumnHeadersVisible
+        End Get
+        Set(ByVal value As Boolean)
+            MyBase.ColumnHeadersVisible = value
+            For Each ts As DataGridTableStyle In Me.TableStyles : ts.ColumnHeadersVisible = value : Next
+        End Set
+    End Property
     Private Sub TableStyles_CollectionChanged(ByVal sender As Object, ByVal e As System.ComponentModel.CollectionChangeEventArgs)
         Dim ts As DataGridTableStyle = TryCast(e.Element, DataGridTableStyle)
         If e.Action = System.ComponentModel.CollectionChangeAction.Add AndAlso ts IsNot Nothing Then

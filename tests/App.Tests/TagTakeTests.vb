@@ -181,7 +181,7 @@ Public Class TagTakeTests
                 S(Sub(fi) TapField(fi, "Room Tag")), S(Sub(fi) Key(Keys.Enter)),
                 S(Sub(fi) TapField(fi, "Received")), S(Sub(fi) Type("jo")), S(Sub(fi) Key(Keys.Enter)),
                 S(Of frmSignature)(AddressOf Sign),
-                S(Sub(fi) Assert.Equal("Received By [Signed]", fi.grdInput(Row(fi, "Received"), 0))),
+                S(Sub(fi) Assert.Equal({"Received By [Signed]", "0"}, {fi.grdInput(Row(fi, "Received"), 0), CStr(fi.grdInput.FirstVisibleColumn)})),
                 Save, Cancel)
             Dim r() As DataRow = Transa(card)
             Assert.Equal(3, r.Length)
