@@ -36,6 +36,18 @@ Public Class ToolsTests
         Process.Start("kill", "-USR1 " & Process.GetCurrentProcess.Id).WaitForExit()
     End Sub
 
+    ''' <summary>Runs Act on the UI thread once Cond holds, or after five seconds.</summary>
+    Private Shared Sub WhenOrLater(ByVal Cond As Func(Of Boolean), ByVal Act As Action)
+        Dim n As Integer, t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               n += 1
+                               If Not Cond() AndAlso n < 50 Then Return
+                               t.Dispose()
+                               Act()
+                           End Sub
+        t.Start()
+    End Sub
+
     <Fact>
     Public Sub AboutShowsDeviceAndMemoryAndKeepsCustomIp()
         NewCard()
@@ -207,5 +219,49 @@ Public Class ToolsTests
         End Using
         Assert.Equal({"Before", "Clear user data?", "User selected NOT to clear data."}, shown)
         Assert.Equal(4, File.ReadAllLines(Main.gv.bsTransaCsv).Length)
+    End Sub
+    <Fact>
+    Public Sub SuspendClosesTagLookupPopupAndKeepsTheForm()
+        NewCard()
+        Dim before, after, form As Boolean
+        Using f As New frmMain, a As New DialogAnswers(), o As New OnForm(Of frmInput3)(Sub(t)
+                                                                                            ' F5 on Condition opens its lookup list.
+                                                                                            t.grdInput.CurrentCell = New DataGridCell(5, 1)
+                                                                                            Raise(t.grdInput, "OnKeyDown", New KeyEventArgs(Keys.F5))
+                                                                                            before = t.grdLookup.Visible
+                                                                                            Suspend()
+                                                                                            WhenOrLater(Function() Not t.grdLookup.Visible, Sub()
+                                                                                                                                                 after = t.grdLookup.Visible
+                                                                                                                                                 form = t.Visible
+                                                                                                                                                 t.Close()
+                                                                                                                                             End Sub)
+                                                                                        End Sub)
+            Main.gv.Authorized = True
+            f.mnuTag.PerformClick()
+        End Using
+        Assert.True(before)
+        Assert.False(after)
+        Assert.True(form)
+    End Sub
+
+    <Fact>
+    Public Sub SuspendCancelsServiceFormWithItsPopup()
+        NewCard()
+        Dim popup As Boolean
+        Using f As New frmMain, a As New DialogAnswers("AB"), o As New OnForm(Of frmParentChild)(Sub(p)
+                                                                                                    p.mnuPcToolsViewAll.PerformClick()
+                                                                                                    p.dgChild.CurrentCell = New DataGridCell(0, 2)
+                                                                                                    Raise(p.dgChild, "OnKeyDown", New KeyEventArgs(Keys.X))
+                                                                                                    popup = p.dgChild.TextBox1.Visible
+                                                                                                    Suspend()
+                                                                                                    WhenOrLater(Function() Not p.Visible, Sub() If p.Visible Then p.Close())
+                                                                                                End Sub)
+            Main.gv.Authorized = True
+            f.mnuWork.PerformClick()
+            ' Only the initials were asked: the form closed without the discard question.
+            Assert.Equal(1, a.Shown.Count)
+        End Using
+        Assert.True(popup)
+        Assert.Empty(Main.gv.bsWd.Select("asset_no = 'X'"))
     End Sub
 End Class
