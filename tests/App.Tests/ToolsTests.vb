@@ -26,26 +26,26 @@ Public Class ToolsTests
         End Sub
     End Class
 
+    ''' <summary>Runs Act on the UI thread once Cond holds, or after five seconds.</summary>
+    Private Shared Sub WhenOrLater(ByVal Cond As Func(Of Boolean), ByVal Act As Action)
+        Dim n As Integer, t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+            n += 1
+            If Not Cond() AndAlso n < 50 Then Return
+            t.Dispose()
+            Act()
+        End Sub
+        t.Start()
+    End Sub
+
     ''' <summary>Calls a control's protected On... method, as its window would.</summary>
     Private Shared Sub Raise(ByVal c As Control, ByVal OnMethod As String, ByVal e As EventArgs)
         GetType(Control).GetMethod(OnMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {e})
     End Sub
 
-    ''' <summary>Posts a suspend to this process the way the device OS stand-in takes it from outside.</summary>
+    ''' <summary>Signals a suspend to this process, which the device OS stand-in posts to the power queues.</summary>
     Private Shared Sub Suspend()
         Process.Start("kill", "-USR1 " & Process.GetCurrentProcess.Id).WaitForExit()
-    End Sub
-
-    ''' <summary>Runs Act on the UI thread once Cond holds, or after five seconds.</summary>
-    Private Shared Sub WhenOrLater(ByVal Cond As Func(Of Boolean), ByVal Act As Action)
-        Dim n As Integer, t As New Timer With {.Interval = 100}
-        AddHandler t.Tick, Sub()
-                               n += 1
-                               If Not Cond() AndAlso n < 50 Then Return
-                               t.Dispose()
-                               Act()
-                           End Sub
-        t.Start()
     End Sub
 
     <Fact>
@@ -54,12 +54,12 @@ Public Class ToolsTests
         Main.gv.DeviceID = Main.GetDeviceID()
         Dim id As String = Nothing, mem As String = Nothing
         Using f As New frmMain, o As New OnForm(Of frmAbout)(Sub(a)
-                                                                  id = a.lbDeviceID.Text
-                                                                  mem = a.lbTPhysicalVal.Text
-                                                                  a.radUseCustomIP.Checked = True
-                                                                  a.txtCusIpAddress.Text = "127.0.0.9"
-                                                                  a.Close()
-                                                              End Sub)
+            id = a.lbDeviceID.Text
+            mem = a.lbTPhysicalVal.Text
+            a.radUseCustomIP.Checked = True
+            a.txtCusIpAddress.Text = "127.0.0.9"
+            a.Close()
+        End Sub)
             f.mnuToolsAbout.PerformClick()
         End Using
         Assert.Equal(Main.gv.DeviceID, id)
@@ -74,18 +74,19 @@ Public Class ToolsTests
     <Fact>
     Public Sub AboutSettingsAreSavedAndShownAgain()
         NewCard()
+        Dim shown As New List(Of Boolean)
         Using f As New frmMain
             Dim port As Integer = Main.gv.DraraDorServerIPPort
             Using o As New OnForm(Of frmAbout)(Sub(a)
-                                                   a.txtIpPort.Text = "abc"
-                                                   a.txtThisDeviceEmailAddressCus.Text = " Dev@Example.COM "
-                                                   a.radUseCustomEmailAddresses.Checked = True
-                                                   a.radUsb.Checked = True
-                                                   a.radUidAsnoWFields.Checked = True
-                                                   a.chkVerifyRelatedDataOnScan.Checked = True
-                                                   a.chkCompletedWmOnly.Checked = True
-                                                   a.Close()
-                                               End Sub)
+                a.txtIpPort.Text = "abc"
+                a.txtThisDeviceEmailAddressCus.Text = " Dev@Example.COM "
+                a.radUseCustomEmailAddresses.Checked = True
+                a.radUsb.Checked = True
+                a.radUidAsnoWFields.Checked = True
+                a.chkVerifyRelatedDataOnScan.Checked = True
+                a.chkCompletedWmOnly.Checked = True
+                a.Close()
+            End Sub)
                 f.mnuToolsAbout.PerformClick()
             End Using
             ' A port that is no number keeps the one before.
@@ -97,15 +98,14 @@ Public Class ToolsTests
                 Assert.Equal(SyncMethod.Usb, .SyncMenu)
                 Assert.Equal(GlobalVars.UIDInterpretAs.AssetAndFields, .UIDInterpretation)
             End With
-            Dim shown As New List(Of Boolean)
             Using o As New OnForm(Of frmAbout)(Sub(a)
-                                                   shown.AddRange({a.radUsb.Checked, a.radUidAsnoWFields.Checked, a.chkCompletedWmOnly.Checked, a.radUseCustomEmailAddresses.Checked})
-                                                   a.Close()
-                                               End Sub)
+                shown.AddRange({a.radUsb.Checked, a.radUidAsnoWFields.Checked, a.chkCompletedWmOnly.Checked, a.radUseCustomEmailAddresses.Checked})
+                a.Close()
+            End Sub)
                 f.mnuToolsAbout.PerformClick()
             End Using
-            Assert.Equal({True, True, True, True}, shown)
         End Using
+        Assert.Equal({True, True, True, True}, shown)
     End Sub
 
     <Fact>
@@ -128,7 +128,7 @@ Public Class ToolsTests
     Public Sub ClearWithCompletedOnlyKeepsOpenOrders()
         NewCard("bsTransa.txt")
         Using f As New frmMain
-            ' Service order edits as the Service form saves them; WO1001 went back to the PC.
+            ' Service order edits saved as the Service form saves them; WO1001 went back to the PC.
             For Each t As String In {"wm", "wd"}
                 Dim ad As New DraraDor.DataAccess.CSV.CSVDataAdapter(If(t = "wm", Main.gv.bsWmCsv, Main.gv.bsWdCsv), True)
                 ad.UseHeaderDescription = True
@@ -153,23 +153,23 @@ Public Class ToolsTests
     <Fact>
     Public Sub MenuKeysMoveAndRunAndExitCloses()
         NewCard()
-        Dim texts As New List(Of String), aboutShown As Boolean, enabledAfter As Boolean
+        Dim texts As New List(Of String), aboutShown, enabledAfter As Boolean
         Using f As New frmMain, about As New OnForm(Of frmAbout)(Sub(a)
-                                                                     aboutShown = True
-                                                                     a.Close()
-                                                                 End Sub)
+            aboutShown = True
+            a.Close()
+        End Sub)
             Dim Key As Action(Of Keys) = Sub(k) Raise(f, "OnKeyDown", New KeyEventArgs(k))
             Dim Menu As Func(Of String) = Function() String.Join("|", f.mnuMain.MenuItems.Cast(Of MenuItem).Select(Function(m) m.Text))
             Using run As New OnForm(Of frmMain)(Sub(m)
-                                                    Key(Keys.Up) : texts.Add(Menu())
-                                                    Key(Keys.Up) : texts.Add(Menu())
-                                                    Key(Keys.Down) : texts.Add(Menu())
-                                                    Key(Keys.Up)
-                                                    Key(Keys.Enter)
-                                                    ' Mono disables a form it shows modally after it was once visible.
-                                                    enabledAfter = f.Enabled
-                                                    f.mnuToolsExit.PerformClick()
-                                                End Sub)
+                Key(Keys.Up) : texts.Add(Menu())
+                Key(Keys.Up) : texts.Add(Menu())
+                Key(Keys.Down) : texts.Add(Menu())
+                Key(Keys.Up)
+                Key(Keys.Enter)
+                ' Mono disables a form it shows modally when it was visible before.
+                enabledAfter = f.Enabled
+                f.mnuToolsExit.PerformClick()
+            End Sub)
                 ' As Sub main shows it.
                 f.Visible = False
                 f.ShowDialog()
@@ -186,12 +186,7 @@ Public Class ToolsTests
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         l.Start()
         Using c As New Net.Sockets.TcpClient("127.0.0.1", CType(l.LocalEndpoint, Net.IPEndPoint).Port), f As New frmMain, a As New DialogAnswers()
-            Dim t As New Timer With {.Interval = 300}
-            AddHandler t.Tick, Sub()
-                                   t.Stop()
-                                   Raise(f.pbLogo, "OnClick", EventArgs.Empty)
-                               End Sub
-            t.Start()
+            WhenOrLater(Function() True, Sub() Raise(f.pbLogo, "OnClick", EventArgs.Empty))
             Dim r As frmMain.DownloadStatus = f.DownloadData(c.GetStream, "x", Path.GetTempPath, "", "test", 100, Net.IPAddress.Loopback, Path.GetTempFileName)
             Assert.Equal(frmMain.DownloadStatus.Canceled_ByUser, r)
             Assert.Contains("cancelled by User", a.Shown.Single)
@@ -203,39 +198,38 @@ Public Class ToolsTests
     Public Sub SuspendAnswersMessageBoxNo()
         NewCard("bsTransa.txt")
         Dim shown As New List(Of String)
-        Using f As New frmMain
-            Dim t As New Timer With {.Interval = 150}
+        Using f As New frmMain, t As New Timer With {.Interval = 150}
             AddHandler t.Tick, Sub()
-                                   Dim m As frmMsgBoxWlist = Application.OpenForms.OfType(Of frmMsgBoxWlist).FirstOrDefault(Function(x) x.Visible)
-                                   If m Is Nothing OrElse shown.Contains(m.TextBox1.Text) Then Return
-                                   shown.Add(m.TextBox1.Text)
-                                   If shown.Count = 2 Then Suspend() Else m.DialogResult = DialogResult.Yes
-                               End Sub
+                Dim m As frmMsgBoxWlist = Application.OpenForms.OfType(Of frmMsgBoxWlist).FirstOrDefault(Function(x) x.Visible)
+                If m Is Nothing OrElse shown.Contains(m.TextBox1.Text) Then Return
+                shown.Add(m.TextBox1.Text)
+                If shown.Count = 2 Then Suspend() Else m.DialogResult = DialogResult.Yes
+            End Sub
             t.Start()
-            ' A box answered before the suspend must not hear it.
+            ' A box answered before the suspend must not take it as its own.
             Main.bsMsgBox(f, 0, "Before")
             f.mnuToolsRequestClearClear.PerformClick()
-            t.Dispose()
         End Using
         Assert.Equal({"Before", "Clear user data?", "User selected NOT to clear data."}, shown)
         Assert.Equal(4, File.ReadAllLines(Main.gv.bsTransaCsv).Length)
     End Sub
+
     <Fact>
     Public Sub SuspendClosesTagLookupPopupAndKeepsTheForm()
         NewCard()
         Dim before, after, form As Boolean
         Using f As New frmMain, a As New DialogAnswers(), o As New OnForm(Of frmInput3)(Sub(t)
-                                                                                            ' F5 on Condition opens its lookup list.
-                                                                                            t.grdInput.CurrentCell = New DataGridCell(5, 1)
-                                                                                            Raise(t.grdInput, "OnKeyDown", New KeyEventArgs(Keys.F5))
-                                                                                            before = t.grdLookup.Visible
-                                                                                            Suspend()
-                                                                                            WhenOrLater(Function() Not t.grdLookup.Visible, Sub()
-                                                                                                                                                 after = t.grdLookup.Visible
-                                                                                                                                                 form = t.Visible
-                                                                                                                                                 t.Close()
-                                                                                                                                             End Sub)
-                                                                                        End Sub)
+            ' F5 on Condition opens its lookup list.
+            t.grdInput.CurrentCell = New DataGridCell(5, 1)
+            Raise(t.grdInput, "OnKeyDown", New KeyEventArgs(Keys.F5))
+            before = t.grdLookup.Visible
+            Suspend()
+            WhenOrLater(Function() Not t.grdLookup.Visible, Sub()
+                after = t.grdLookup.Visible
+                form = t.Visible
+                t.Close()
+            End Sub)
+        End Sub)
             Main.gv.Authorized = True
             f.mnuTag.PerformClick()
         End Using
@@ -249,13 +243,13 @@ Public Class ToolsTests
         NewCard()
         Dim popup As Boolean
         Using f As New frmMain, a As New DialogAnswers("AB"), o As New OnForm(Of frmParentChild)(Sub(p)
-                                                                                                    p.mnuPcToolsViewAll.PerformClick()
-                                                                                                    p.dgChild.CurrentCell = New DataGridCell(0, 2)
-                                                                                                    Raise(p.dgChild, "OnKeyDown", New KeyEventArgs(Keys.X))
-                                                                                                    popup = p.dgChild.TextBox1.Visible
-                                                                                                    Suspend()
-                                                                                                    WhenOrLater(Function() Not p.Visible, Sub() If p.Visible Then p.Close())
-                                                                                                End Sub)
+            p.mnuPcToolsViewAll.PerformClick()
+            p.dgChild.CurrentCell = New DataGridCell(0, 2)
+            Raise(p.dgChild, "OnKeyDown", New KeyEventArgs(Keys.X))
+            popup = p.dgChild.TextBox1.Visible
+            Suspend()
+            WhenOrLater(Function() Not p.Visible, Sub() If p.Visible Then p.Close())
+        End Sub)
             Main.gv.Authorized = True
             f.mnuWork.PerformClick()
             ' Only the initials were asked: the form closed without the discard question.
