@@ -193,9 +193,96 @@ Public Class DataGridExposed
     ''' </summary>
     Public Sub New()
         MyBase.New()
+        ' The Compact Framework grid shows no row for new records.
+        Me.ReadOnly = True
+        ' It has no caption bar either, and its row and column headers follow the grid, where the
+        ' desktop grid takes them from each table style.
+        Me.CaptionVisible = False
+        AddHandler Me.TableStyles.CollectionChanged, AddressOf TableStyles_CollectionChanged
         AddHandler m_vsb.ValueChanged, AddressOf vsb_ValueChanged
         AddHandler m_hsb.ValueChanged, AddressOf hsb_ValueChanged
     End Sub
+    ''' <summary>
+    ''' The Compact Framework grid never edits a cell in place: the grids open their own editors.
+    ''' The desktop grid's columns would show (and focus) their editing boxes over the current
+    ''' cell, so those boxes are kept out of the grid.
+    ''' </summary>
+    Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
+        MyBase.OnControlAdded(e)
+        If TypeOf e.Control Is DataGridTextBox Then Me.Controls.Remove(e.Control)
+    End Sub
+    ''' <summary>
+    ''' The Compact Framework grid sizes its rows from its font; the desktop grid keeps the height
+    ''' each row had when it was bound, so the rows are bound again and put back on the same cell.
+    ''' </summary>
+    Protected Overrides Sub OnFontChanged(ByVal e As EventArgs)
+        MyBase.OnFontChanged(e)
+        If MyBase.DataSource Is Nothing OrElse Not Me.IsHandleCreated Then Return
+        Dim ds As Object = MyBase.DataSource, cc As DataGridCell = MyBase.CurrentCell
+        MyBase.DataSource = Nothing
+        MyBase.DataSource = ds
+        m_ReportedCell = cc
+        If cc.RowNumber > 0 Then MyBase.CurrentCell = cc
+    End Sub
+    ''' <summary>
+    ''' The cell last reported as current, none after a new source is bound. The desktop grid
+    ''' reports a change of cell also each time its list is reset (for example when the table's
+    ''' changes are accepted) though the cell stays; the Compact Framework grid does not.
+    ''' </summary>
+    Private m_ReportedCell As New DataGridCell(-1, -1)
+    Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
+        If MyBase.CurrentCell.Equals(m_ReportedCell) Then Return
+        m_ReportedCell = MyBase.CurrentCell
+        MyBase.OnCurrentCellChanged(e)
+    End Sub
+    Protected Overrides Sub OnDataSourceChanged(ByVal e As EventArgs)
+        m_ReportedCell = New DataGridCell(-1, -1)
+        MyBase.OnDataSourceChanged(e)
+    End Sub
+    ''' <summary>
+    ''' The Compact Framework grid takes Enter and Escape as ordinary keys (the grids open, save and
+    ''' close their editors on them); the desktop grid would use them up as dialog keys, for itself
+    ''' and for the edit box on it.
+    ''' </summary>
+    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        If (keyData And Keys.KeyCode) = Keys.Enter OrElse (keyData And Keys.KeyCode) = Keys.Escape Then Return False
+        Return MyBase.ProcessDialogKey(keyData)
+    End Function
+    ''' <summary>
+    ''' The grid's row in its list, -1 when the list is empty, as the Compact Framework grid gives
+    ''' it; the desktop grid here would still give row 0.
+    ''' </summary>
+    Public Shadows Property CurrentRowIndex() As Integer
+        Get
+            If Me.ListManager Is Nothing OrElse Me.ListManager.Count = 0 Then Return -1
+            Return MyBase.CurrentRowIndex
+        End Get
+        Set(ByVal value As Integer)
+            MyBase.CurrentRowIndex = value
+        End Set
+    End Property
+    Private Sub TableStyles_CollectionChanged(ByVal sender As Object, ByVal e As System.ComponentModel.CollectionChangeEventArgs)
+        Dim ts As DataGridTableStyle = TryCast(e.Element, DataGridTableStyle)
+        If e.Action = System.ComponentModel.CollectionChangeAction.Add AndAlso ts IsNot Nothing Then
+            ts.RowHeadersVisible = Me.RowHeadersVisible
+            ts.ColumnHeadersVisible = Me.ColumnHeadersVisible
+        End If
+    End Sub
+    ''' <summary>
+    ''' The desktop DataGrid refuses CurrentCell until its window exists, which the Compact
+    ''' Framework's grid does not; forms set it up before they are shown, so the window (and its
+    ''' parent's first, so that it is made inside it) is made here when missing.
+    ''' </summary>
+    Public Shadows Property CurrentCell() As DataGridCell
+        Get
+            Return MyBase.CurrentCell
+        End Get
+        Set(ByVal value As DataGridCell)
+            If Not Me.IsHandleCreated AndAlso Me.Parent IsNot Nothing Then Dim h As IntPtr = Me.Parent.Handle
+            If Not Me.IsHandleCreated Then Me.CreateHandle()
+            MyBase.CurrentCell = value
+        End Set
+    End Property
     ''' <summary>
     ''' Unhooks the relays and drops the cached bars before the base grid disposes, so the bars keep
     ''' no delegate pointing back at this grid. The Nothing checks let Dispose run more than once.
