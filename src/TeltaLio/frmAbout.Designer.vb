@@ -284,7 +284,7 @@ Partial Class frmAbout
         '
         Me.btnDefaultIP.Location = New System.Drawing.Point(171, 58)
         Me.btnDefaultIP.Name = "btnDefaultIP"
-        Me.btnDefaultIP.Size = New System.Drawing.Size(54, 21)
+        Me.btnDefaultIP.Size = New System.Drawing.Size(54, 22)
         Me.btnDefaultIP.TabIndex = 0
         Me.btnDefaultIP.Text = "Default"
         '
@@ -487,7 +487,7 @@ Partial Class frmAbout
         '
         Me.lbDeviceIDcaption.Location = New System.Drawing.Point(4, 83)
         Me.lbDeviceIDcaption.Name = "lbDeviceIDcaption"
-        Me.lbDeviceIDcaption.Size = New System.Drawing.Size(214, 13)
+        Me.lbDeviceIDcaption.Size = New System.Drawing.Size(214, 14)
         Me.lbDeviceIDcaption.Text = "Device ID"
         Me.lbDeviceIDcaption.TextAlign = System.Drawing.ContentAlignment.TopCenter
         '
@@ -495,7 +495,7 @@ Partial Class frmAbout
         '
         Me.lbCfVersion.Location = New System.Drawing.Point(129, 64)
         Me.lbCfVersion.Name = "lbCfVersion"
-        Me.lbCfVersion.Size = New System.Drawing.Size(64, 16)
+        Me.lbCfVersion.Size = New System.Drawing.Size(100, 16)
         Me.lbCfVersion.Text = "1.00.00"
         '
         'lbCFversionCaption
@@ -795,7 +795,7 @@ Partial Class frmAbout
         '
         Me.lbDataFolderTitle.Location = New System.Drawing.Point(4, 5)
         Me.lbDataFolderTitle.Name = "lbDataFolderTitle"
-        Me.lbDataFolderTitle.Size = New System.Drawing.Size(214, 13)
+        Me.lbDataFolderTitle.Size = New System.Drawing.Size(214, 14)
         Me.lbDataFolderTitle.Text = "Data Folder"
         Me.lbDataFolderTitle.TextAlign = System.Drawing.ContentAlignment.TopCenter
         '
@@ -876,7 +876,7 @@ Partial Class frmAbout
         '
         Me.lbMemTotal.Location = New System.Drawing.Point(4, 86)
         Me.lbMemTotal.Name = "lbMemTotal"
-        Me.lbMemTotal.Size = New System.Drawing.Size(225, 13)
+        Me.lbMemTotal.Size = New System.Drawing.Size(225, 14)
         Me.lbMemTotal.Text = "Total"
         Me.lbMemTotal.TextAlign = System.Drawing.ContentAlignment.TopCenter
         '
@@ -929,7 +929,7 @@ Partial Class frmAbout
         '
         Me.lbMemAvailable.Location = New System.Drawing.Point(4, 5)
         Me.lbMemAvailable.Name = "lbMemAvailable"
-        Me.lbMemAvailable.Size = New System.Drawing.Size(225, 13)
+        Me.lbMemAvailable.Size = New System.Drawing.Size(225, 14)
         Me.lbMemAvailable.Text = "Available"
         Me.lbMemAvailable.TextAlign = System.Drawing.ContentAlignment.TopCenter
         '
@@ -1100,7 +1100,7 @@ Partial Class frmAbout
         '
         Me.Label11.Location = New System.Drawing.Point(4, 5)
         Me.Label11.Name = "Label11"
-        Me.Label11.Size = New System.Drawing.Size(214, 13)
+        Me.Label11.Size = New System.Drawing.Size(214, 14)
         Me.Label11.Text = "Data Folder"
         Me.Label11.TextAlign = System.Drawing.ContentAlignment.TopCenter
         '
