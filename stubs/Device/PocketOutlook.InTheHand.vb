@@ -37,45 +37,23 @@ Namespace InTheHand.WindowsMobile.PocketOutlook
 
     ''' <summary>The e-mail accounts of the device.</summary>
     Public Class EmailAccountCollection
-        Implements IEnumerable(Of EmailAccount)
-
-        Private ReadOnly m_List As New List(Of EmailAccount)
+        Inherits System.Collections.ObjectModel.Collection(Of EmailAccount)
 
         Friend Sub New(ByVal folders As List(Of String))
             For Each f As String In folders
-                m_List.Add(New EmailAccount(f))
+                Add(New EmailAccount(f))
             Next
         End Sub
 
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return m_List.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As EmailAccount
-            Get
-                Return m_List(index)
-            End Get
-        End Property
-
         ''' <summary>The account of that name (any case), or Nothing.</summary>
-        Default Public ReadOnly Property Item(ByVal name As String) As EmailAccount
+        Default Public Overloads ReadOnly Property Item(ByVal name As String) As EmailAccount
             Get
-                For Each a As EmailAccount In m_List
+                For Each a As EmailAccount In Me
                     If String.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase) Then Return a
                 Next
                 Return Nothing
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of EmailAccount) Implements IEnumerable(Of EmailAccount).GetEnumerator
-            Return m_List.GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return m_List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>An e-mail account (a folder of the store).</summary>
@@ -106,35 +84,13 @@ Namespace InTheHand.WindowsMobile.PocketOutlook
 
     ''' <summary>The messages of one mail folder, oldest-numbered first.</summary>
     Public Class MessageFolder
-        Implements IEnumerable(Of EmailMessage)
-
-        Private ReadOnly m_List As New List(Of EmailMessage)
+        Inherits System.Collections.ObjectModel.Collection(Of EmailMessage)
 
         Friend Sub New(ByVal folder As String, ByVal deletedFolder As String)
             For Each d As String In Global.DeviceStubs.MailStore.MessageFolders(folder)
-                m_List.Add(New EmailMessage(d, deletedFolder))
+                Add(New EmailMessage(d, deletedFolder))
             Next
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return m_List.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As EmailMessage
-            Get
-                Return m_List(index)
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of EmailMessage) Implements IEnumerable(Of EmailMessage).GetEnumerator
-            Return m_List.GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return m_List.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A received message (a message folder).</summary>
