@@ -236,6 +236,28 @@ Public Class DataGridExposed
         m_ReportedCell = MyBase.CurrentCell
         MyBase.OnCurrentCellChanged(e)
     End Sub
+    ''' <summary>
+    ''' The desktop grid, having no row for new records, fails (and stays stuck) when the first row
+    ''' goes into an empty list: it moves to that row before it has made a place for it. So a
+    ''' handler is hooked to the list ahead of the grid's own, and binds the rows again first.
+    ''' </summary>
+    Public Shadows Property DataSource() As Object
+        Get
+            Return MyBase.DataSource
+        End Get
+        Set(ByVal value As Object)
+            Dim cm As CurrencyManager = Nothing
+            If value IsNot Nothing AndAlso Me.BindingContext IsNot Nothing Then cm = TryCast(Me.BindingContext(value), CurrencyManager)
+            If cm IsNot Nothing Then RemoveHandler cm.PositionChanged, AddressOf List_PositionChanged : AddHandler cm.PositionChanged, AddressOf List_PositionChanged
+            MyBase.DataSource = value
+        End Set
+    End Property
+    Private Sub List_PositionChanged(ByVal sender As Object, ByVal e As EventArgs)
+        If sender IsNot Me.ListManager OrElse Me.ListManager.Count <> 1 OrElse Me.ListManager.Position <> 0 Then Return
+        Dim ds As Object = MyBase.DataSource
+        MyBase.DataSource = Nothing
+        MyBase.DataSource = ds
+    End Sub
     Protected Overrides Sub OnDataSourceChanged(ByVal e As EventArgs)
         m_ReportedCell = New DataGridCell(-1, -1)
         MyBase.OnDataSourceChanged(e)
@@ -273,6 +295,14 @@ Public Class DataGridExposed
         End Try
     End Sub
     ''' <summary>
+    ''' The desktop grid starts editing its current cell when it takes the focus, which with an
+    ''' empty list fails on row 0; the Compact Framework grid has no cell to edit then.
+    ''' </summary>
+    Protected Overrides Sub OnEnter(ByVal e As EventArgs)
+        If Me.ListManager IsNot Nothing AndAlso Me.ListManager.Count = 0 Then Return
+        MyBase.OnEnter(e)
+    End Sub
+    ''' <summary>
     ''' The grid's header flags, passed on to the table styles it already has as well (an added style
     ''' takes them in TableStyles_CollectionChanged), since the desktop grid reads them from its
     ''' current style.
@@ -305,13 +335,15 @@ Public Class DataGridExposed
     ''' <summary>
     ''' The desktop DataGrid refuses CurrentCell until its window exists, which the Compact
     ''' Framework's grid does not; forms set it up before they are shown, so the window (and its
-    ''' parent's first, so that it is made inside it) is made here when missing.
+    ''' parent's first, so that it is made inside it) is made here when missing. With an empty list
+    ''' it has no cell to move to, where the desktop grid would scroll to row 0 and fail.
     ''' </summary>
     Public Shadows Property CurrentCell() As DataGridCell
         Get
             Return MyBase.CurrentCell
         End Get
         Set(ByVal value As DataGridCell)
+            If Me.ListManager IsNot Nothing AndAlso Me.ListManager.Count = 0 Then Return
             If Not Me.IsHandleCreated AndAlso Me.Parent IsNot Nothing Then Dim h As IntPtr = Me.Parent.Handle
             If Not Me.IsHandleCreated Then Me.CreateHandle()
             MyBase.CurrentCell = value

@@ -274,6 +274,28 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub NewOrderTakesALineInLineItems()
+        Dim card As String = NewCard()
+        Using f As New frmMain, a As New DialogAnswers("AB")
+            Main.gv.Authorized = True
+            RunService(f,
+                Sub(p)
+                    p.mnuPcToolsViewList.PerformClick()
+                    p.mnuPcToolsAddSvc.PerformClick()
+                    p.mnuPcToolsViewChild.PerformClick()
+                    Assert.Equal(0, p.dgChild.RowCount)
+                    p.mnuPcToolsAddLine.PerformClick()
+                    Tap(p.dgChild, 0, Col(p.dgChild, "qty"))
+                    TypeEnter(p.dgChild, "7")
+                    p.mnuPcSave.PerformClick()
+                End Sub)
+            Assert.Equal("Saved.", a.Shown.Last)
+        End Using
+        ' The order's first line is numbered 000: the numbering counts on from the highest line, -1.
+        Assert.Matches("^\d{8},000,,,,7,", File.ReadAllLines(card & "bsWd.txt")(2))
+    End Sub
+
+    <Fact>
     Public Sub ScansFindFillAndComplete()
         NewCard()
         Using f As New frmMain, a As New DialogAnswers("AB")
