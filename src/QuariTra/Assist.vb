@@ -242,7 +242,7 @@ Namespace QuariTra
 		''' </summary>
 		Public ReadOnly Property FirstVisibleRow() As Integer
 			Get
-				Dim objType As System.Type = Me.GetType()
+				Dim objType As System.Type = GetType(DataGrid)
 				Return objType.GetField("m_irowVisibleFirst", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.GetField).GetValue(Me)
 			End Get
 		End Property
@@ -307,14 +307,14 @@ Namespace QuariTra
 
 		Public ReadOnly Property LastVisibleRow() As Integer
 			Get
-				Dim objType As System.Type = Me.GetType()
+				Dim objType As System.Type = GetType(DataGrid)
 				Return objType.GetField("m_irowVisibleLast", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.GetField).GetValue(Me)
 			End Get
 		End Property
 
 		Public ReadOnly Property LastVisibleColumn() As Integer
 			Get
-				Dim objType As System.Type = Me.GetType()
+				Dim objType As System.Type = GetType(DataGrid)
 				Return objType.GetField("m_icolVisibleLast", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.GetField).GetValue(Me)
 			End Get
 		End Property
@@ -329,14 +329,14 @@ Namespace QuariTra
 		''' </summary>
 		Private Function VsbRef() As VScrollBar
 			Dim vsb As VScrollBar
-			vsb = Me.GetType.GetField("m_sbVert", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.GetField).GetValue(Me)
+			vsb = GetType(DataGrid).GetField("m_sbVert", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.GetField).GetValue(Me)
 			Return vsb
 		End Function
 
 
 		Private Function HsbRef() As HScrollBar
 			Dim hsb As HScrollBar
-			hsb = Me.GetType.GetField("m_sbHorz", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.GetField).GetValue(Me)
+			hsb = GetType(DataGrid).GetField("m_sbHorz", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.GetField).GetValue(Me)
 			Return hsb
 		End Function
 
@@ -460,7 +460,9 @@ Namespace QuariTra
 				SetGridDefaultRowHeaderHeight(MyBase.Font)
 			Else
 				' Hands over to the Font overload, which decides whether anything differs.
-				rVal = SetFont(New Font(Name, Size, Style))	' this will set rVal if the font was newly assigned
+				Dim newFont As New Font(Name, Size, Style)
+				rVal = SetFont(newFont)	' this will set rVal if the font was newly assigned
+				If Not rVal Then newFont.Dispose()
 			End If
 			Return rVal
 		End Function
@@ -657,6 +659,7 @@ Namespace QuariTra
 		''' even when reading the value throws, using whichever brush had been chosen by then.
 		''' </summary>
 		Protected Overrides Sub Paint(ByVal g As System.Drawing.Graphics, ByVal bounds As System.Drawing.Rectangle, ByVal source As System.Windows.Forms.CurrencyManager, ByVal rowNum As Integer, ByVal backBrush As System.Drawing.Brush, ByVal foreBrush As System.Drawing.Brush, ByVal alignToRight As Boolean)
+			Dim passedBrush As System.Drawing.Brush = backBrush
 			Try
 				Dim CellContents As Object
 				' have to figure out what type of object is in the source
@@ -719,6 +722,7 @@ Namespace QuariTra
 			Catch ex As Exception
 			Finally
 				MyBase.Paint(g, bounds, source, rowNum, backBrush, foreBrush, alignToRight)
+				If backBrush IsNot passedBrush Then backBrush.Dispose()
 			End Try
 		End Sub
 	End Class
