@@ -96,6 +96,10 @@ Public Class SortItemList
     Set(ByVal value As String)
       ' A part with no direction, or with anything other than DESC, becomes Ascending here, unlike
       ' the Descending default in SortItemClass.
+      If value Is Nothing Then
+        Me.Clear()
+        Exit Property
+      End If
       Dim sl As String() = value.Split(","c)
       Me.Clear()
       For Each s As String In sl
@@ -121,7 +125,7 @@ Public Class SortItemList
           Else
             Direction = ListSortDirection.Ascending
           End If
-          Me.Insert(0, New SortItemClass(FldName, Direction))
+          Me.Add(New SortItemClass(FldName, Direction))
           'stop adding once the number to track is reached
           If Count >= MaxFieldsTracked Then
             Exit For
