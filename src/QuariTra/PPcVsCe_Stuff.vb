@@ -180,6 +180,7 @@ Public Class PPcVsCe_Stuff
         If olAccount Is Nothing Then
             bsMsgBox(Nothing, 237, "There is no Email account that Bar|Scan can use to send Email. It cannot use the default ActiveSync account. Please create an account. Unable to send Email.")
             ' SendByEmail was already set to False, so this exit reports failure.
+            olSession.Dispose()
             Exit Function
         End If
 
