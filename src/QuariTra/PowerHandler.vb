@@ -56,6 +56,12 @@ Public Class PowerHandler
    ByVal dwMilliseconds As Integer) As Integer
   End Function
 
+  <DllImport("coredll")> Private Shared Function CloseHandle(ByVal hObject As Integer) As Boolean
+  End Function
+
+  <DllImport("coredll")> Private Shared Function StopPowerNotifications(ByVal hNotification As Integer) As Boolean
+  End Function
+
   ''' <summary>
   ''' The values are single bits, but the dispatch in WaitThreadProc compares them for equality and
   ''' never tests bits.
@@ -115,10 +121,12 @@ Public Class PowerHandler
 
   Public Function StartListening() As Boolean
     Listening = True
+    Return m_Listening
   End Function
 
   Public Function StopListening() As Boolean
     Listening = False
+    Return m_Listening
   End Function
 
   ''' <summary>
@@ -173,6 +181,7 @@ Public Class PowerHandler
   Dim m_th As Threading.Thread
   Dim m_evtQuit As Integer
   Dim m_hQueue As Integer
+  Dim m_hNotify As Integer
 
   ''' <summary>
   ''' The order matters. The quit event must exist before the thread starts, because the thread's
@@ -185,12 +194,13 @@ Public Class PowerHandler
     ' loop sees it on every later test.
     m_evtQuit = CreateEvent(0, True, False, Nothing)
     m_th = New Threading.Thread(New Threading.ThreadStart(AddressOf WaitThreadProc))
+    m_th.IsBackground = True
     Dim dummy As MSGQUEUEOPTIONS
     dummy.Initialize()
     m_hQueue = CreateMsgQueue("PowerEventWaitQueue", dummy)
 
     'All PowerEvents are handled by the message queue
-    RequestPowerNotifications(m_hQueue, PowerEventType.PBT_TRANSITION)
+    m_hNotify = RequestPowerNotifications(m_hQueue, PowerEventType.PBT_TRANSITION)
     m_th.Start()
     m_Initialized = True
   End Sub
@@ -201,6 +211,15 @@ Public Class PowerHandler
   ''' </summary>
   Public Sub Disconnect()
     EventModify(m_evtQuit, EventFlags.EVENT_SET)
+    StopPowerNotifications(m_hNotify)
+    m_hNotify = 0
+    CloseHandle(m_hQueue)
+    m_hQueue = 0
+    If m_th IsNot Nothing AndAlso m_th IsNot Threading.Thread.CurrentThread Then
+      m_th.Join()
+      CloseHandle(m_evtQuit)
+      m_evtQuit = 0
+    End If
   End Sub
 
   Public Class POWER_BROADCAST
@@ -317,6 +336,7 @@ Public Class PowerHandler
         End If
       End If
     Loop
+    CloseHandle(hEventPowerQueue)
   End Sub
 
 #Region "IDisposable Support"
