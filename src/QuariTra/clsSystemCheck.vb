@@ -32,7 +32,7 @@ Public Class Registry
             If data IsNot Nothing Then
                 ' The raw value bytes are decoded as UTF-16. A missing key or value, or any
                 ' exception, leaves the result as an empty string.
-                retVal = Text.Encoding.Unicode.GetString(data, 0, data.Length)
+                retVal = Text.Encoding.Unicode.GetString(data, 0, data.Length).TrimEnd(Chr(0))
             End If
         Catch ex As Exception
             ' Return default value
