@@ -253,7 +253,7 @@ Public Class frmAbout
             radUseEmail2.Enabled = False
             radUseEmail2.Text = "Email not supported on this device."
             If radUseEmail2.Checked Then
-                radUseCustomIP.Checked = True
+                radTcpIp.Checked = True
             End If
             Dim x As Integer = Me.TabControl1.TabPages.IndexOf(Me.tabEmail)
             Me.TabControl1.TabPages.RemoveAt(x)
@@ -275,7 +275,11 @@ Public Class frmAbout
             Case SyncMethod.Usb
                 Me.radUsb.Checked = True
             Case SyncMethod.Email
-                Me.radUseEmail2.Checked = True
+                If Main.gv.EmailSupported Then
+                    Me.radUseEmail2.Checked = True
+                Else
+                    Me.radTcpIp.Checked = True
+                End If
         End Select
         ' The checkbox is hidden but was still loaded above, so Closing saves its unchanged value
         ' back.
