@@ -66,7 +66,11 @@ Namespace TeltaLio.DraraDor.DataAccess.CSV
     Public Sub New(ByVal filename As String, ByVal hasHeader As Boolean)
       m_filename = filename
       Dim ipath As FileInfo = New FileInfo(m_filename)
-      m_tablename = ipath.Name.Replace(ipath.Extension, "")
+      If ipath.Extension.Length > 0 Then
+        m_tablename = ipath.Name.Replace(ipath.Extension, "")
+      Else
+        m_tablename = ipath.Name
+      End If
       m_hasheader = hasHeader
       ipath = Nothing
     End Sub
@@ -255,6 +259,7 @@ Namespace TeltaLio.DraraDor.DataAccess.CSV
       ' Reading stops at end of file or at the first line that is empty or only whitespace. The
       ' same test is repeated at the bottom of the loop.
       m_reader = New StreamReader(m_filename)
+      Try
       sr = m_reader.ReadLine()
       If sr IsNot Nothing AndAlso sr.Trim.Length = 0 Then
         sr = Nothing
@@ -502,7 +507,7 @@ Namespace TeltaLio.DraraDor.DataAccess.CSV
             For x = 0 To PpcInits.Length() - 1
               columnCount = dt.Columns.IndexOf(dbField(x))
               If columnCount > -1 Then
-                dt.Columns(columnCount).ExtendedProperties.Add("PPCINIT", PpcInits(x))
+                dt.Columns(columnCount).ExtendedProperties("PPCINIT") = PpcInits(x)
               End If
             Next
             PpcInitDone = True
@@ -600,7 +605,9 @@ Namespace TeltaLio.DraraDor.DataAccess.CSV
       If totalRows > 0 Then
         RefreshPanels(TableTitle, StatusMsgPrefix, HoldingData, rowCount)
       End If
+      Finally
       m_reader.Close()
+      End Try
       ' Ends the bulk load of the last table, which no *!TABLE: line closed.
       If filenameCheck Then
         dt.EndLoadData()
@@ -1110,6 +1117,7 @@ Namespace TeltaLio.DraraDor.DataAccess.CSV
       Next
 
       If field.Length > 0 Then
+        field = XmlEscapes.CvtXmlEscapesToAscii(field)
         fields.Add(field)
       End If
 
