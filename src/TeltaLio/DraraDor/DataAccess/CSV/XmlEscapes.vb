@@ -23,11 +23,11 @@ Public Class XmlEscapes
     Public Shared Function CvtXmlEscapesToAscii(ByVal Inputstring As String) As String
         Dim Str As String
         Str = Inputstring
-        Str = Str.Replace(XmlAmpersand, AsciiAmpersand)
         Str = Str.Replace(XmlSingleQuote, AsciiSingleQuote)
         Str = Str.Replace(XmlDoubleQuote, AsciiDoubleQuote)
         Str = Str.Replace(XmlGreaterThan, AsciiGreaterThan)
         Str = Str.Replace(XmlLesserThan, AsciiLesserThan)
+        Str = Str.Replace(XmlAmpersand, AsciiAmpersand)
         Return Str
     End Function
 
