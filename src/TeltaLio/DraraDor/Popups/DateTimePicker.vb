@@ -252,6 +252,8 @@ Public Class DateTimePicker
             (m_bmp.Height <> Height)) Then
 
             ' Must create a new memory bitmap object
+            If (Not m_graphics Is Nothing) Then m_graphics.Dispose()
+            If (Not m_bmp Is Nothing) Then m_bmp.Dispose()
             m_bmp = New Bitmap(Width, Height)
 
             ' Create graphics object from the bitmap
@@ -288,6 +290,7 @@ Public Class DateTimePicker
         ' The text brush is rebuilt only when ForeColor differs from the cached brush's colour.
         If ((m_brushFore Is Nothing) OrElse _
             (Not m_brushFore.Color.Equals(ForeColor))) Then
+            If (Not m_brushFore Is Nothing) Then m_brushFore.Dispose()
             m_brushFore = New SolidBrush(ForeColor)
         End If
 
@@ -307,6 +310,25 @@ Public Class DateTimePicker
         Invalidate()
         RaiseEvent ValueChanged(Me, e)
     End Sub 'OnDayPickerValueChanged
+
+    ''' <exclude/>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            If (Not m_graphics Is Nothing) Then m_graphics.Dispose()
+            If (Not m_bmp Is Nothing) Then m_bmp.Dispose()
+            If (Not m_brushFore Is Nothing) Then m_brushFore.Dispose()
+            If (Not m_brushDisabled Is Nothing) Then m_brushDisabled.Dispose()
+            If (Not m_brushFrame Is Nothing) Then m_brushFrame.Dispose()
+            If (Not m_penFrame Is Nothing) Then m_penFrame.Dispose()
+            m_graphics = Nothing
+            m_bmp = Nothing
+            m_brushFore = Nothing
+            m_brushDisabled = Nothing
+            m_brushFrame = Nothing
+            m_penFrame = Nothing
+        End If
+        MyBase.Dispose(disposing)
+    End Sub 'Dispose
 
     Public Sub TurnOff()
         ' CloseUp fires only if the popup was showing, so calling TurnOff again raises nothing.
