@@ -150,7 +150,7 @@ Public Class BsFileStream : Inherits FileStream
     ''' Covers streams released through Dispose or Using without an explicit Close.
     ''' </summary>
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
-        If Not TrackerObj Is Nothing Then
+        If disposing AndAlso Not TrackerObj Is Nothing Then
             TrackerObj.Remove(StreamKey)
             TrackerObj = Nothing
         End If
