@@ -269,7 +269,8 @@ Partial Public Class frmInput3
             ' get current sort
             ' - if same sort, add/flip direction
             ' - if different sort, add as most significant sort
-            Dim sorts() As String = Split(save_Sort, ",", , CompareMethod.Text)
+            Dim sorts() As String = Nothing
+            If Not String.IsNullOrEmpty(save_Sort) Then sorts = Split(save_Sort, ",", , CompareMethod.Text)
             If Not (sorts Is Nothing) Then
                 If sorts.Length > 0 Then
                     If NewSort = sorts(0) Then
@@ -486,14 +487,14 @@ Partial Public Class frmInput3
                         If luname = "PRIOR" Then
                             ' With no records yet there is nothing to carry forward, so the
                             ' default applies.
-                            If Main.gv.bsTransa.Rows.Count = 0 Then
+                            If Main.gv.bsTransaView.Count = 0 Then
                                 newvalue = defvalue
                             ElseIf TagOrTake = GlobalVars.TagOrTakeType.Tag And isTag Then
                                 ' if this is an existing tag row, * and * tag fields of prior row are marked 'prior', and tag value replicates
                                 ' some prior value, then duplicate the prior value
-                                newvalue = Main.gv.bsTransaView.Item(Main.gv.bsTransa.Rows.Count - 1).Row.Item(fldname).ToString
+                                newvalue = Main.gv.bsTransaView.Item(Main.gv.bsTransaView.Count - 1).Row.Item(fldname).ToString
                                 If sigflag <> "N" And Main.gv.bsTransaView.Table.Columns.Contains("signatures") Then
-                                    Dim TmpSig As String = Main.gv.bsTransaView.Item(Main.gv.bsTransa.Rows.Count - 1).Row.Item("signatures").ToString
+                                    Dim TmpSig As String = Main.gv.bsTransaView.Item(Main.gv.bsTransaView.Count - 1).Row.Item("signatures").ToString
                                     If Not String.IsNullOrEmpty(TmpSig) Then
                                         signatures = SignatureClass.FindSignatureStrokesInXml(TmpSig, fldname)
                                     End If
@@ -501,9 +502,9 @@ Partial Public Class frmInput3
                             ElseIf TagOrTake = GlobalVars.TagOrTakeType.Take And isTake Then
                                 ' if this is an existing take row, * and * take fields of prior row are marked 'prior', and take value replicates
                                 ' whatever the field value in the prior row was
-                                newvalue = Main.gv.bsTransaView.Item(Main.gv.bsTransa.Rows.Count - 1).Row.Item(fldname).ToString
+                                newvalue = Main.gv.bsTransaView.Item(Main.gv.bsTransaView.Count - 1).Row.Item(fldname).ToString
                                 If sigflag <> "N" And Main.gv.bsTransaView.Table.Columns.Contains("signatures") Then
-                                    Dim TmpSig As String = Main.gv.bsTransaView.Item(Main.gv.bsTransa.Rows.Count - 1).Row.Item("signatures").ToString
+                                    Dim TmpSig As String = Main.gv.bsTransaView.Item(Main.gv.bsTransaView.Count - 1).Row.Item("signatures").ToString
                                     If Not String.IsNullOrEmpty(TmpSig) Then
                                         signatures = SignatureClass.FindSignatureStrokesInXml(TmpSig, fldname)
                                     End If
@@ -645,10 +646,10 @@ Partial Public Class frmInput3
 
         ' set replacement mark if applicable
         If RowNumber >= 0 Then
-            ' Only existing records can carry a replacement mark. The asset number is read by
-            ' table position RowNumber in bsTransa.
-            If Main.gv.bsTransa.Rows(RowNumber).Item("tr_repas").ToString = "Y" Then
-                AssetNoToReplace = Main.gv.bsTransa.Rows(RowNumber).Item("rm_as_gs").ToString
+            ' Only existing records can carry a replacement mark. The asset number is read from
+            ' position RowNumber of bsTransaView.
+            If Main.gv.bsTransaView.Item(RowNumber).Row.Item("tr_repas").ToString = "Y" Then
+                AssetNoToReplace = Main.gv.bsTransaView.Item(RowNumber).Row.Item("rm_as_gs").ToString
             End If
         End If
         Call SetLabelReplacementMark()
