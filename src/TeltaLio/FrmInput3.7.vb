@@ -151,7 +151,7 @@ Partial Public Class frmInput3
                 ' A blank tr_access value counts as "Y", meaning access testing is on.
                 If Value Is Nothing Then
                     TestAccess = "Y"
-                ElseIf Value.Length = 0 Then
+                ElseIf LTrim(Value).Length = 0 Then
                     TestAccess = "Y"
                 Else
                     ' Takes the first character after leading spaces from the uppercased value.
@@ -338,6 +338,8 @@ Partial Public Class frmInput3
                             End If
                         End If
                     Next
+                    Main.gv.bsHrulesView.Table.CaseSensitive = OldCaseSens
+                    dtInput.CaseSensitive = vvCaseSens
 
                 End If
 
