@@ -272,9 +272,12 @@ Partial Module Main
         Dim sw As StreamWriter
         If Directory.Exists(gv.CardPath) Then
             sw = File.AppendText(gv.CardPath & "bserr.txt")
-            sw.WriteLine(Now.ToString("s") & ":" & ex.ToString)
-            sw.Flush()
-            sw.Close()
+            Try
+                sw.WriteLine(Now.ToString("s") & ":" & ex.ToString)
+                sw.Flush()
+            Finally
+                sw.Close()
+            End Try
         End If
     End Sub
 
