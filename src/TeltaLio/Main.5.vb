@@ -699,10 +699,10 @@ Partial Module Main
         blnFilled = False             ' Do we think we have valid data for the cells?
         blnFilledBotched = False      ' Anything up on the screen to process? (funct lvl)
 
-        ' Takes the calling cell's row number on an edit grid and its column number on an input
+        ' Takes the calling cell's column number on an edit grid and its row number on an input
         ' grid; a target whose RowCol is below this value is treated as lying before the current
         ' prompt.
-        intRowCol = CInt(IIf(CallingGrid.GridStyle = GridType.EditGrid, CallingCell.RowNumber, CallingCell.ColumnNumber))
+        intRowCol = CInt(IIf(CallingGrid.GridStyle = GridType.EditGrid, CallingCell.ColumnNumber, CallingCell.RowNumber))
 
         ' A snapshot of the cursor, so the cell it started on can be restored after the writes
         ' below.

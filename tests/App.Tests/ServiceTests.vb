@@ -15,6 +15,7 @@ Public Class ServiceTests
     Private Shared Sub RunService(ByVal f As frmMain, ByVal ParamArray Steps() As Action(Of frmParentChild))
         Dim Failure As Exception = Nothing
         Dim Busy As Boolean = False
+        Dim BoxOpen As Boolean = False
         Dim Done As Integer = 0
         Dim Started As Date = Now
         Using Tick As New Timer With {.Interval = 100}
@@ -30,7 +31,9 @@ Public Class ServiceTests
                         Next
                     End If
                     If Busy Then Return
-                    If Forms.Any(Function(x) TypeOf x Is frmMsgBoxWlist OrElse TypeOf x Is dlgInputBox) Then Return
+                    ' A step waits one more tick after a box closes, so the code that opened it goes on first.
+                    If Forms.Any(Function(x) TypeOf x Is frmMsgBoxWlist OrElse TypeOf x Is dlgInputBox) Then BoxOpen = True : Return
+                    If BoxOpen Then BoxOpen = False : Return
                     Dim p As frmParentChild = Forms.OfType(Of frmParentChild).FirstOrDefault
                     If p Is Nothing Then Return
                     Busy = True
@@ -190,7 +193,9 @@ Public Class ServiceTests
                     Assert.Equal("301", Shown(p, "l_rm_area"))
                     p.mnuPcSave.PerformClick()
                 End Sub)
-            Assert.Equal(New String() {"Your initials:", "Unsaved: 1 Work Order." & vbCrLf & vbCrLf & "Save input before continuing?", "Saved."}, a.Shown.ToArray)
+            ' The description lies before the room tag's prompt, so the fill is shown for confirmation.
+            Assert.Equal(New String() {"Your initials:", "Building=B200" & vbCrLf & "Floor=3" & vbCrLf & "Room=301" & vbCrLf & vbCrLf & "For your info only:" & vbCrLf & "Room Tag=R1301" & vbCrLf & "Description=STORAGE" & vbCrLf,
+                "Unsaved: 1 Work Order." & vbCrLf & vbCrLf & "Save input before continuing?", "Saved."}, a.Shown.ToArray)
         End Using
         Dim saved As String = File.ReadAllLines(card & "bsWm.txt")(2)
         Assert.StartsWith("WO1001,""MOVE DESKS TO ROOM 101"",123,MAIN,B200,3,301,R1301,,", saved)
