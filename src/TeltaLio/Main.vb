@@ -441,7 +441,7 @@ Partial Module Main
                 gv.bsCond.Rows.Add(New String() {"F", "FAIR"})
                 gv.bsCond.Rows.Add(New String() {"G", "GOOD"})
                 gv.bsCond.Rows.Add(New String() {"NA", "NOT APPLICABLE"})
-                gv.bsCond.Rows.Add(New String() {"P ", "POOR"})
+                gv.bsCond.Rows.Add(New String() {"P", "POOR"})
                 ' The default table is added to dsMain under bscond, so the next ClearTable call
                 ' can find it by name and remove it.
                 gv.dsMain.Tables.Add(gv.bsCond)
