@@ -118,6 +118,7 @@ Public Class MemoryInfo
         Dim storagePages As UInt32
         Dim division As Int32 = GetSystemMemoryDivision(storagePages, phyPages, pageSize)
 
+        _State.dwLength = CUInt(System.Runtime.InteropServices.Marshal.SizeOf(GetType(MEMORYSTATUS)))
         GlobalMemoryStatus(_State)
     End Sub
 
