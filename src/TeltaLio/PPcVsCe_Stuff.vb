@@ -137,6 +137,7 @@ Namespace TeltaLio
             Next
             If theAccount Is Nothing Then
                 bsMsgBox(Nothing, 910, "There is no Email account that Bar|Scan can use to send Email. It cannot use the default ActiveSync account. Please create an account. Unable to send Email.")
+                olSess.Dispose()
                 Return False
             End If
 
