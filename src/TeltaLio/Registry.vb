@@ -59,7 +59,7 @@ Public Class Registry
         Try
             Dim bytes As Byte() = GetValue(rootKey, keyName, valueName)
             If Not bytes Is Nothing Then
-                result = System.Text.Encoding.Unicode.GetString(bytes, 0, bytes.Length)
+                result = System.Text.Encoding.Unicode.GetString(bytes, 0, bytes.Length).TrimEnd(ChrW(0))
             End If
         Catch ex As Exception
 
