@@ -128,7 +128,7 @@ Public Class SignatureClass
             Me.SignatureBoxBoundary = GetCurrentBoxBoundary()
             Me.Resize()
         End If
-        If Not Me.SignatureBoxBoundary.Equals(Me.m_CurrentBoxBoundary) Then
+        If Not Me.SignatureBoxBoundary.Equals(Me.CurrentBoxBoundary) Then
             'Scale
             CurPt = Me.ScaledPoint2(CurPt, Me.m_CurrentBoxBoundary, Me.SignatureBoxBoundary)
         End If
@@ -141,7 +141,7 @@ Public Class SignatureClass
         'This is called when the pen is picked up between strokes
         'or when the pen goes down to start a new stroke.
         Me.Fragment.Clear()
-        Me.ReviseStrokeBoundary(Nothing)
+        Me.StrokeBoundary = Nothing
     End Sub
 
     ''' <summary>
@@ -346,18 +346,18 @@ Public Class SignatureClass
             Dim RightX As Integer = Me.StrokeBoundary.X + Me.StrokeBoundary.Width
             Dim BoolVar As Boolean = True
 
-            If BoolVar = CurPt.X < Me.StrokeBoundary.X Then
+            If BoolVar = (CurPt.X < Me.StrokeBoundary.X) Then
                 Me.StrokeBoundary.Width = Me.StrokeBoundary.Width + (Me.StrokeBoundary.X - CurPt.X)
                 Me.StrokeBoundary.X = CurPt.X
-            ElseIf BoolVar = CurPt.X > RightX Then
+            ElseIf BoolVar = (CurPt.X > RightX) Then
                 Me.StrokeBoundary.Width = Me.StrokeBoundary.Width + (CurPt.X - RightX)
             End If
 
             BoolVar = True
-            If BoolVar = CurPt.Y < Me.StrokeBoundary.Y Then
+            If BoolVar = (CurPt.Y < Me.StrokeBoundary.Y) Then
                 Me.StrokeBoundary.Height = Me.StrokeBoundary.Height + (Me.StrokeBoundary.Y - CurPt.Y)
                 Me.StrokeBoundary.Y = CurPt.Y
-            ElseIf BoolVar = CurPt.Y > LowY Then
+            ElseIf BoolVar = (CurPt.Y > LowY) Then
                 Me.StrokeBoundary.Height = Me.StrokeBoundary.Height + (CurPt.Y - LowY)
             End If
         End If
