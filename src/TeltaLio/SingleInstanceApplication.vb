@@ -18,6 +18,8 @@ Public Class SingleInstanceApplication
     ByVal Name As String) As IntPtr
     Public Declare Function ReleaseMutex Lib "coredll.dll" Alias "ReleaseMutex"  _
     (ByVal hMutex As IntPtr) As Boolean
+    Private Declare Function CloseHandle Lib "coredll.dll" Alias "CloseHandle"  _
+    (ByVal hObject As IntPtr) As Boolean
     
     ''' <summary>
     ''' Handle kept from ClaimSingleInstance so that ReleaseSingleInstanceClaim can give up
@@ -52,6 +54,7 @@ Public Class SingleInstanceApplication
         If mutexHandle <> IntPtr.Zero Then
             'release the mutex
             ReleaseMutex(mutexHandle)
+            CloseHandle(mutexHandle)
             'set the handle to IntPtr.Zero ready to be re-used
             mutexHandle = IntPtr.Zero
         End If
@@ -76,9 +79,9 @@ Public Class SingleInstanceApplication
         If lErr <> ERROR_ALREADY_EXISTS Then
             'run our app...
             Application.Run(frm)
+            ReleaseMutex(mut)
         End If
-
-        ReleaseMutex(mut)
+        CloseHandle(mut)
 
     End Sub
 
@@ -100,6 +103,7 @@ Public Class SingleInstanceApplication
         'exists
         result = (lErr = ERROR_ALREADY_EXISTS)
         ReleaseMutex(mut)
+        CloseHandle(mut)
         Return result
     End Function
 

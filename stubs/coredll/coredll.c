@@ -8,8 +8,9 @@
  *   CreateMutex, ReleaseMutex        named mutex seen by other processes (lock file + flock under
  *                                    $COREDLL_OBJDIR, default /tmp/coredll-<uid>); an existing
  *                                    name gives last error 183 (ERROR_ALREADY_EXISTS); the claim
- *                                    vanishes when the process dies. The lock file holds the pid
- *                                    of the process that created the mutex.
+ *                                    vanishes when its last handle is closed or the process dies.
+ *                                    The lock file holds the pid of the process that created it.
+ *   CloseHandle, CloseMsgQueue       free a handle
  *   CreateEvent, EventModify,        events, point-to-point message queues and waits that really
  *   CreateMsgQueue, ReadMsgQueue,    block and signal (one pthread mutex + condition variable).
  *   WaitForSingleObject              Named events/queues are shared inside this process.
@@ -35,7 +36,8 @@
  * error code in errno as its very last action.
  *
  * Strings arrive as char* (UTF-8): VB Declare without Unicode/Auto, and DllImport without CharSet,
- * marshal as Ansi. Handles are small 32-bit values (callers keep them in Int32 or IntPtr).
+ * marshal as Ansi; FindWindow's arrive as UTF-16, as its DllImport asks. Handles are small 32-bit
+ * values (callers keep them in Int32 or IntPtr).
  * Set COREDLL_TRACE=1 in the environment to log calls to stderr.
  */
 #define _GNU_SOURCE
@@ -178,7 +180,7 @@ static event_t *g_events;
 static cmutex_t *g_mutexes;
 static msgq_t *g_queues;
 
-/* Every handle stays valid until the process ends: the program never closes one. */
+/* A handle stays valid until CloseHandle / CloseMsgQueue or the end of the process. */
 static DWORD new_handle(int type, void *obj, int read_access)
 {
     if (g_nhandles == g_caphandles) {
@@ -386,7 +388,7 @@ static const char *objdir(void)
 
 /*
  * Opens this process's claim on the named mutex: a shared flock on <objdir>/mutex-<name>.lock,
- * held as long as the process lives (the program never closes the handle). Sets *existed when
+ * until its last handle is closed or the process ends. Sets *existed when
  * some other process already holds the name. The exclusive probe and its conversion to a shared
  * lock happen under <objdir>/.guard so that two processes starting together can't both be first.
  */
@@ -498,6 +500,56 @@ EXPORT BOOL ReleaseMutex(uint32_t hMutex)
     pthread_mutex_unlock(&g_lock);
     set_err(ERROR_SUCCESS);
     return TRUE;
+}
+
+/* Frees a handle (g_lock held); a named mutex whose last handle goes gives up its claim. */
+static BOOL close_handle(DWORD h, int type)
+{
+    hentry_t *e = lookup(h);
+    if (!e || (type && e->type != type)) {
+        set_err(ERROR_INVALID_HANDLE);
+        return FALSE;
+    }
+    void *obj = e->obj;
+    int was = e->type;
+    e->type = OBJ_FREE;
+    if (was == OBJ_MUTEX) {
+        for (size_t i = 0; i < g_nhandles; i++)
+            if (g_handles[i].type == OBJ_MUTEX && g_handles[i].obj == obj)
+                return TRUE;
+        cmutex_t **pp = &g_mutexes;
+        while (*pp && *pp != obj)
+            pp = &(*pp)->next;
+        if (*pp)
+            *pp = ((cmutex_t *)obj)->next;
+        if (((cmutex_t *)obj)->lock_fd >= 0)
+            close(((cmutex_t *)obj)->lock_fd);
+        free(((cmutex_t *)obj)->name);
+        free(obj);
+    }
+    return TRUE;
+}
+
+EXPORT BOOL CloseHandle(uint32_t hObject)
+{
+    pthread_mutex_lock(&g_lock);
+    BOOL ok = close_handle(hObject, 0);
+    pthread_mutex_unlock(&g_lock);
+    trace("CloseHandle(0x%x) -> %d", hObject, ok);
+    if (ok)
+        set_err(ERROR_SUCCESS);
+    return ok;
+}
+
+EXPORT BOOL CloseMsgQueue(uint32_t hMsgQ)
+{
+    pthread_mutex_lock(&g_lock);
+    BOOL ok = close_handle(hMsgQ, OBJ_QUEUE);
+    pthread_mutex_unlock(&g_lock);
+    trace("CloseMsgQueue(0x%x) -> %d", hMsgQ, ok);
+    if (ok)
+        set_err(ERROR_SUCCESS);
+    return ok;
 }
 
 /* ------------------------------------------------------------------------------------------ */
@@ -1187,10 +1239,11 @@ EXPORT int32_t RegCloseKey(uint32_t hKey)
 /* Windows and shell: no other windows                                                        */
 /* ------------------------------------------------------------------------------------------ */
 
-EXPORT int32_t FindWindow(const char *lpClassName, const char *lpWindowName)
+EXPORT int32_t FindWindow(const uint16_t *lpClassName, const uint16_t *lpWindowName)
 {
-    trace("FindWindow(%s, %s) -> 0", lpClassName ? lpClassName : "(null)",
-          lpWindowName ? lpWindowName : "(null)");
+    (void)lpClassName;
+    (void)lpWindowName;
+    trace("FindWindow -> 0");
     set_err(ERROR_SUCCESS);
     return 0;
 }
