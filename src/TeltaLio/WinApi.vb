@@ -9,7 +9,7 @@ Namespace TeltaLio
 Public Class WinApi
 
     <DllImport("coredll.dll", _
-     CharSet:=CharSet.Ansi _
+     CharSet:=CharSet.Unicode _
     , ExactSpelling:=True _
     , SetLastError:=True)> _
     Private Shared Function FindWindow(ByVal className As Char(), ByVal WindowsName As Char()) As Integer
@@ -35,7 +35,7 @@ Public Class WinApi
     Public Shared Function IsRunning(ByVal WindowName As String) As Boolean
         Dim i As Integer
         'pinvoke.net lists WindowsName as being a string--so would need to convert
-        i = FindWindow(Nothing, WindowName.ToCharArray)
+        i = FindWindow(Nothing, (WindowName & ControlChars.NullChar).ToCharArray)
         ' A result of zero means no window with that title exists.
         If i <> 0 Then
             ' The handle is ORed with 1 before it is passed on. For example, a handle of &H2A40
