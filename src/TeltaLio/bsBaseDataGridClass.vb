@@ -441,6 +441,7 @@ Public MustInherit Class bsBaseDataGridClass
             ' becomes the current row, and nothing moves when it returns -1.
             locatedrow = SimpleFind(GridCol, SearchValue)
             If locatedrow > -1 Then
+                foundrow = locatedrow
                 MyBase.CurrentRowIndex = locatedrow
                 Me.Refresh()
             End If
@@ -536,8 +537,8 @@ Public MustInherit Class bsBaseDataGridClass
     End Function
     ''' <summary>
     ''' Maps a grid row index to its DataRow. For a DataView source the index goes through the view,
-    ''' so it follows the view's filter and sort. For any other source the index goes straight into
-    ''' the DataTable's Rows in the table's own order, not its DefaultView. A negative index returns
+    ''' so it follows the view's filter and sort. For any other source the index goes through the
+    ''' DataTable's DefaultView, so it follows that view's sort. A negative index returns
     ''' Nothing. A vBindingList source fails the DataTable cast.
     ''' </summary>
     Public Function grdDataRow(ByVal TheRow As Integer, ByVal TheGrid As DataGridExposed) As System.Data.DataRow
@@ -549,7 +550,7 @@ Public MustInherit Class bsBaseDataGridClass
             If TypeOf TheGrid.DataSource Is DataView Then
                 aRow = CType(TheGrid.DataSource, DataView).Item(TheRow).Row
             Else
-                aRow = CType(TheGrid.DataSource, DataTable).Rows(TheRow)
+                aRow = CType(TheGrid.DataSource, DataTable).DefaultView.Item(TheRow).Row
             End If
         End If
 
@@ -850,7 +851,7 @@ Public MustInherit Class bsBaseDataGridClass
         ' Spare width goes to the last column so the columns reach the grid's edge. When the
         ' columns are wider than the space, as can happen in Natural style, nothing shrinks and
         ' the grid scrolls sideways.
-        If TotWidth < iWidth Then
+        If TotWidth < iWidth AndAlso Cols.Count > 0 Then
             ' Add any extra grid width to last column
             With NewStyle.GridColumnStyles.Item(Cols.Count - 1)
                 .Width = .Width + (iWidth - TotWidth)
@@ -1295,8 +1296,8 @@ Public MustInherit Class bsBaseDataGridClass
     ''' <summary>
     ''' Builds a separate view with the same table, row filter and row state filter, sorted by
     ''' SeekExpr, so the caller's view keeps its sort. DataView.Find then needs an exact key match,
-    ''' not a prefix. The index it returns is a position in that sorted copy, and -1 means no match,
-    ''' a Nothing argument or no view. SeekExpr is a sort expression, normally one column name.
+    ''' not a prefix. The row it finds is returned by its position in the caller's view, and -1 means
+    ''' no match, a Nothing argument or no view. SeekExpr is a sort expression, normally one column name.
     ''' </summary>
     Public Function SimpleFind(ByVal SeekExpr As String, ByVal SeekValue As String, ByVal dv As DataView) As Integer
         '    DataView.Find uses a binary search to locate the requested row. ->  Sort The table by a search column.
@@ -1325,6 +1326,7 @@ Public MustInherit Class bsBaseDataGridClass
             dx.RowStateFilter = dv.RowStateFilter
             dx.Sort = SeekExpr
             ret = dx.Find(SeekValue)
+            If ret > -1 Then ret = FindDataRow(dv, dx(ret).Row)
             dx.Dispose()
 
         End If
@@ -1507,7 +1509,7 @@ Public MustInherit Class bsBaseDataGridClass
             ' A last row cut off by the grid's bottom or hidden under the horizontal scrollbar is
             ' left out. A page then only counts fully visible rows.
             Dim RowAttentionBox As Rectangle = Me.GetCellBounds(OldLastVisibleRow, 0)
-            Dim e1 As Boolean = RowAttentionBox.Bottom > Me.Bottom
+            Dim e1 As Boolean = RowAttentionBox.Bottom > Me.ClientSize.Height
             Dim e2 As Boolean = Me.HorizScrollBar.Visible AndAlso RowAttentionBox.Bottom > Me.HorizScrollBar.Top
             If e1 Or e2 Then
                 OldLastVisibleRow = OldLastVisibleRow - 1
@@ -1536,7 +1538,7 @@ Public MustInherit Class bsBaseDataGridClass
                 Dim OldLastVisibleRow As Integer = .LastVisibleRow
                 Dim OldVisibleRowCount As Integer = .VisibleRowCount
                 Dim RowAttentionBox As Rectangle = .GetCellBounds(OldLastVisibleRow, 0)
-                Dim e1 As Boolean = RowAttentionBox.Bottom > Me.Bottom
+                Dim e1 As Boolean = RowAttentionBox.Bottom > Me.ClientSize.Height
                 Dim e2 As Boolean = Me.HorizScrollBar.Visible AndAlso RowAttentionBox.Bottom > Me.HorizScrollBar.Top
                 If e1 Or e2 Then
                     OldLastVisibleRow = OldLastVisibleRow - 1
@@ -1681,7 +1683,7 @@ Public MustInherit Class bsBaseDataGridClass
         '------------------------------------------------------------------------------------------------------------------
         If Me.TextBox1.Visible Then
             Me.TextBox1.Bounds = Me.CalcTextBoxBounds(Me.GetCellBounds(Me.CurrentRowIndex, 1))
-            If Me.TextBox1.Top < Me.Top - 4 Then Me.TextBox1.Visible = False
+            If Me.TextBox1.Top < -4 Then Me.TextBox1.Visible = False
 
         End If
     End Sub
@@ -1766,8 +1768,8 @@ Public MustInherit Class bsBaseDataGridClass
     ''' Lowercase letters are inserted uppercase at the caret, and the default key handling is
     ''' suppressed. On Enter, an InputGrid row whose sigflag is not "N" asks Main.GetSignature. It
     ''' passes whether the typed text differs from the stored "value", ignoring trailing spaces. The
-    ''' cell then moves by TextBoxMovementAferEnterKey. MovePerDirection writes the overlay text
-    ''' itself only for Down from the last row.
+    ''' cell then moves by TextBoxMovementAferEnterKey, after changed overlay text has been saved
+    ''' into MostRecentCell.
     ''' </summary>
     Private Sub TextBox1_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles TextBox1.KeyPress
         'TEXTBOX EVENTS =======================================================================================================================================
@@ -1791,8 +1793,14 @@ Public MustInherit Class bsBaseDataGridClass
             End If
 
             'Save value to cell n go down one
-            MovePerDirection(TextBoxMovementAferEnterKey)
+            If Not TextBox1.Text = Me.Item(Me.CurrentCell.RowNumber, Me.CurrentCell.ColumnNumber).ToString Then
+                If Not Me.SaveToCell(TextBox1.Text, TextBoxMovementAferEnterKey) Then
+                    e.Handled = True
+                    Exit Sub
+                End If
+            End If
             If TextBox1.Visible Then TextBox1.Visible = False
+            MovePerDirection(TextBoxMovementAferEnterKey)
             If Me.Visible And Not Me.Focused Then Me.Focus()
             e.Handled = True
         End If
@@ -2347,9 +2355,9 @@ Public MustInherit Class bsBaseDataGridClass
                 ElseIf TypeOf (Me.DataSource) Is DataTable Then
 
                     Dim tbl As dataTable = CType(Me.DataSource, DataTable)
-                    ' The starting row is taken from the table's Rows in raw order, then located
-                    ' in the re-sorted DefaultView.
-                    Dim startingRow As DataRow = tbl.Rows(newrowno)
+                    ' The starting row is taken from the DefaultView at the grid position, then
+                    ' located in the re-sorted DefaultView.
+                    Dim startingRow As DataRow = tbl.DefaultView.Item(newrowno).Row
                     tbl.DefaultView.Sort = sortstr
 
                     For ncount As Integer = 0 To tbl.DefaultView.Count - 1
