@@ -48,6 +48,7 @@ Public Class bsDataGridTextBoxColumn
     Protected Overrides Sub Paint(g As Graphics, bounds As Rectangle, source As System.Windows.Forms.CurrencyManager, rowNum As Integer, backBrush As System.Drawing.Brush, foreBrush As System.Drawing.Brush, alignToRight As Boolean)
         '9/3: So, we want to draw some cells this color, and others that color.  We'll have to modify the background brush
         '"bounds", possibly it is best to draw before calling MyBase, and maybe passing along a modified bounds construct - hmm.
+        Dim passedBrush As System.Drawing.Brush = backBrush
         Try
             Dim drv As Object
             Dim IsSelectedRow As Boolean
@@ -61,8 +62,8 @@ Public Class bsDataGridTextBoxColumn
                     drv = CType(source.List(rowNum), DataRowView).Row.Item(MyBase.MappingName)
                 ElseIf TypeOf (source.List(rowNum)) Is DataRow Then
                     drv = CType(source.List(rowNum), DataRow).Item(MyBase.MappingName)
-                ElseIf TypeOf (source.List(rowNum)) Is vBindingList Then
-                    drv = DirectCast(source.List(rowNum), vBindingList).CellValue(rowNum, Me.MappingName)
+                ElseIf TypeOf (source.List) Is vBindingList Then
+                    drv = DirectCast(source.List, vBindingList).CellValue(rowNum, Me.MappingName)
                 Else
                     drv = Nothing
                 End If
@@ -116,6 +117,7 @@ Public Class bsDataGridTextBoxColumn
             ' with whichever brush was chosen, so a failed lookup still draws the cell with the
             ' default brush.
             MyBase.Paint(g, bounds, source, rowNum, backBrush, foreBrush, alignToRight)
+            If backBrush IsNot passedBrush Then backBrush.Dispose()
         End Try
     End Sub
 End Class
