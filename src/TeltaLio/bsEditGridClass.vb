@@ -183,7 +183,11 @@ Partial Public Class bsEditGridClass
 
                         Select Case Me.MoveToCell(Me.CurrentCell)
                             Case MsgBoxResult.Yes
-                                ShowFieldPopup(Chr(e.KeyCode))
+                                If e.KeyCode >= Keys.NumPad0 AndAlso e.KeyCode <= Keys.NumPad9 Then
+                                    ShowFieldPopup(Chr(CInt(e.KeyCode) - CInt(Keys.NumPad0) + CInt(Keys.D0)))
+                                Else
+                                    ShowFieldPopup(Chr(e.KeyCode))
+                                End If
                             Case MsgBoxResult.No
                             Case MsgBoxResult.Cancel
                                 Me.ThisForm.DialogResult = DialogResult.Cancel
