@@ -260,6 +260,7 @@ Public Class bsLookupGridClass
             mnuLookupFont8.Dispose()
             mnuLookupFont.Dispose()
             mnuLookup.Dispose()
+            Timer1.Dispose()
         End If
         MyBase.Dispose(disposing)
     End Sub
