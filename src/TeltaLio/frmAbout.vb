@@ -304,7 +304,7 @@ Public Class frmAbout
             radUseEmail2.Enabled = False
             radUseEmail2.Text = "Email not supported on this device."
             If radUseEmail2.Checked = True Then
-                radUseCustomIP.Checked = True
+                radTcpIp.Checked = True
             End If
             'Remove tab.
             Dim tabno As Integer
@@ -331,7 +331,7 @@ Public Class frmAbout
             Case SyncMethod.Usb
                 radUsb.Checked = True
             Case SyncMethod.Email
-                radUseEmail2.Checked = True
+                If gv.EmailSupported Then radUseEmail2.Checked = True
         End Select
 
         ' The completed-orders option is hidden when no gv.bsWm object exists.
