@@ -194,17 +194,17 @@ Partial Public Class frmInput3
                         ' value, and slots 1..n receive the decoded fields.
                         ReDim SplitData(RowArray.Length - 1)
 
-                        For Each element As String In FormatCode_Data
-                            element = Nothing
+                        For k As Integer = 0 To FormatCode_Data.Length - 1
+                            FormatCode_Data(k) = Nothing
                         Next
 
 
-                        For Each element As String In SplitData
-                            element = Nothing
+                        For k As Integer = 0 To SplitData.Length - 1
+                            SplitData(k) = Nothing
                         Next
 
-                        For Each element As String In TEI_Data
-                            element = Nothing
+                        For k As Integer = 0 To TEI_Data.Length - 1
+                            TEI_Data(k) = Nothing
                         Next
 
 
@@ -492,13 +492,16 @@ Partial Public Class frmInput3
                         End If
                     Next
                     ' Example: HDR{RS}{GS}AAA{RS}BBB{RS} yields HDR, empty, AAA, BBB, empty. If no
-                    ' control character is present, the separator array is empty and .NET Split
-                    ' breaks on white space instead.
-                    SplitData = rawReaderData.Text.Split(FieldList.ToCharArray)
-                    ' Starting at 1 skips the header before the first separator. In the example,
-                    ' entries 1 to 3 (empty, AAA, BBB) go to three successive rows, and
-                    ' FillIn1D2DFields trims the trailing empty element.
-                    NumLinesProcessed = 1
+                    ' control character is present, the whole text is entered as a single value.
+                    If FieldList.Length > 0 Then
+                        SplitData = rawReaderData.Text.Split(FieldList.ToCharArray)
+                        ' Starting at 1 skips the header before the first separator. In the example,
+                        ' entries 1 to 3 (empty, AAA, BBB) go to three successive rows, and
+                        ' FillIn1D2DFields trims the trailing empty element.
+                        NumLinesProcessed = 1
+                    Else
+                        SplitData(0) = rawReaderData.Text
+                    End If
                     FillIn1D2DFields(NumLinesProcessed, SplitData)
 
                 End If
@@ -540,7 +543,7 @@ Partial Public Class frmInput3
         ' written; with one element, LastEntry keeps its default of 0.
         If SplitData.Length > 1 Then
             For LastEntry = SplitData.Length - 1 To FirstEntry Step -1
-                If SplitData(LastEntry).Length > 0 Then
+                If Not String.IsNullOrEmpty(SplitData(LastEntry)) Then
                     Exit For
                 End If
             Next
@@ -702,7 +705,10 @@ Partial Public Class frmInput3
                 End Select
             End If
         Loop
+        CloseMsgQueue(queue)
     End Sub
+
+    Declare Function CloseMsgQueue Lib "coredll" (ByVal hMsgQ As Integer) As Boolean
 
     ''' <summary>
     ''' Matches the native queue-options structure field for field; sequential layout keeps that

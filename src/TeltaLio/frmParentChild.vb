@@ -89,6 +89,10 @@ Public Class frmParentChild
             ByVal Name As String, ByRef Options As MSGQUEUEOPTIONS) As Integer
     End Function
 
+    <Runtime.InteropServices.DllImport("coredll")> _
+    Public Shared Function CloseMsgQueue(ByVal hMsgQ As Integer) As Boolean
+    End Function
+
     ''' <summary>
     ''' The worker calls this only after the queue handle has signalled. That is why it passes a
     ''' zero timeout and does not block a second time.
@@ -2630,6 +2634,7 @@ Public Class frmParentChild
                 End Select
             End If
         Loop
+        CloseMsgQueue(hMsgQ)
     End Sub
 
 

@@ -268,6 +268,9 @@ Public Class TagTakeTests
                 S(Sub(fi) TapField(fi, "Serial")),
                 S(Sub(fi) Scan("[)>" & ChrW(30) & "06" & ChrW(29) & "25SUN123456789" & ChrW(30) & ChrW(4), Symbol.Barcode.DecoderTypes.PDF417)),
                 S(Sub(fi) Assert.Equal("UN123456789", Value(fi, "Serial"))),
+                S(Sub(fi) TapField(fi, "Serial")),
+                S(Sub(fi) Scan("SN777", Symbol.Barcode.DecoderTypes.DATAMATRIX)),
+                S(Sub(fi) Assert.Equal("SN777", Value(fi, "Serial"))),
                 Cancel)
         End Using
     End Sub
