@@ -221,7 +221,7 @@ Partial Public Class frmInput3
             End If
 
             'look for field ending after last underscore and use this match (for user defined fields)
-            If AdjustedTargetRow = -1 And fld.StartsWith("ud_") And Not LookupFldName.StartsWith("ud_") Then
+            If AdjustedTargetRow = -1 And fld.StartsWith("ud_") And Not LookupFldName.StartsWith("ud_") And LookupFldName.Length >= 3 Then
                 Dim subfld2 As String = LookupFldName.Substring(3)
                 Dim subfld1 As String = fld.Replace("_", "")
                 If subfld2 = subfld1 Then AdjustedTargetRow = g
