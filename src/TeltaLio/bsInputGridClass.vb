@@ -1010,7 +1010,7 @@ Public Class bsInputGridClass
                 ' All fragments are wrapped in a single <signatures> element after the loop.
                 If Not String.IsNullOrEmpty(DsrcRow("signature").ToString) Then
                     SignaturesString &= "<signature><fldname>" & CurColName & _
-                        "</fldname><fldvalue>" & NewValue & "</fldvalue><strokes>" & _
+                        "</fldname><fldvalue>" & NewValue.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;") & "</fldvalue><strokes>" & _
                         DsrcRow("signature").ToString & "</strokes></signature>"
 
                 End If

@@ -254,7 +254,7 @@ Partial Public Class frmInput3
                     ' <signature><fldname>…</fldname><fldvalue>…</fldvalue><strokes>…</strokes></signature>.
                     ' All the elements are wrapped in <signatures> further down.
                     sig_string &= "<signature><fldname>" & fldname & "</fldname>" _
-                        & "<fldvalue>" & flddata & "</fldvalue><strokes>" _
+                        & "<fldvalue>" & flddata.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;") & "</fldvalue><strokes>" _
                         & Fld.Item("signature").ToString & "</strokes></signature>"
                 End If
             Next
