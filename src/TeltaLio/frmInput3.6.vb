@@ -228,7 +228,7 @@ Partial Public Class frmInput3
                     Dim sortcols() As String = UserDv.Sort.Split(","c)
                     Dim vals(sortcols.Length - 1) As Object
                     For c As Integer = 0 To sortcols.Length - 1
-                        Dim colname As String = sortcols(c)
+                        Dim colname As String = sortcols(c).Trim()
                         If (colname.IndexOf(" ")) > 0 Then
                             colname = colname.Substring(0, colname.IndexOf(" "))  'get rid of the sort order (asc or desc)
                         End If
