@@ -110,6 +110,10 @@ Public Class SortItemList
             Dim coreAndDirection() As String
             Dim direction As ListSortDirection
             Dim coreName As String
+            If value Is Nothing Then
+                Me.Clear()
+                Exit Property
+            End If
             fields = value.Split(","c)
             ' Clearing first means the ItemNo lookup below only finds a field repeated earlier in
             ' the same string.
@@ -136,10 +140,10 @@ Public Class SortItemList
                     Else
                         direction = ListSortDirection.Ascending
                     End If
-                    ' Each new field is inserted at the front, so the stored order is the reverse
-                    ' of the string. "name ASC,qty DESC" becomes [qty DESC, name ASC], and the
-                    ' getter then returns "qty DESC,name ASC".
-                    Me.Insert(0, New SortItemClass(coreName, direction))
+                    ' Each new field is appended, so the stored order matches the string.
+                    ' "name ASC,qty DESC" becomes [name ASC, qty DESC], and the getter then
+                    ' returns "name ASC,qty DESC".
+                    Me.Add(New SortItemClass(coreName, direction))
                     If Me.Count >= MaxFieldsTracked Then Exit For
                 End If
             Next
