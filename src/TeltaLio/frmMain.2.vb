@@ -937,6 +937,12 @@ ExitRoutine:
             ' Compares the Seconds component of the time since the last read against
             ' LastNewFileTimeout.
             If Now.Subtract(LastNewFileMsgTime).Seconds > LastNewFileTimeout Then
+                ' With an unknown size, a stream that has sent data and then stays quiet is
+                ' taken as finished. Everything buffered has already been written by the drain.
+                If KnownFilesize < 0 AndAlso millsize > 0 Then
+                    DownloadData = DownloadStatus.DownloadComplete
+                    Exit Do
+                End If
                 'if we are expecting another file but havent heard from the server
                 'CurStreams.tcpStream.DataAvailable is only measured on whole packets
                 'if we haven't heard from the server but expect data, log out
@@ -951,9 +957,9 @@ ExitRoutine:
             NewStartPos = DrainAsMuchDataToFileAsPossible(fin, tcpStream, DownloadStatus, CurData, BufPos, BufSize, ExitToken, FilePrefix, TargetFolder, True)
 
             ' BufPos is 0 here, so NewStartPos is 0 only when nothing was buffered on this pass.
-            ' With KnownFilesize -1 the size test is always True, so the first pass that ends with
-            ' no buffered bytes completes the download.
-            If millsize >= KnownFilesize And NewStartPos = 0 Then
+            ' This test applies only to a known size. With KnownFilesize -1 the download ends
+            ' through the quiet period above.
+            If KnownFilesize > -1 AndAlso millsize >= KnownFilesize AndAlso NewStartPos = 0 Then
                 DownloadData = DownloadStatus.DownloadComplete
                 Exit Do
             End If
