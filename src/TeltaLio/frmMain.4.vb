@@ -507,9 +507,11 @@ Partial Public Class frmMain
                     bIsUploadSettingsGood = RqstFile(tcpStream, tServerAddr, "bslookupsv2", gv.NewbsLookupsV2, "Fast Lookups", GlobalVars.CustomPopupType.V2, iSize)
                     If Not bIsUploadSettingsGood Then
                         ' Switching to Original makes the next block's version and type test
-                        ' match, but the chain flag is False at this point.
+                        ' match, and the chain flag is reset so that block runs unless the user
+                        ' cancelled.
                         gv.UseCustomPopups = GlobalVars.CustomPopupType.Original
                         bsMsgBox(Me, 49, "Unable to obtain Fast lookup information. Will attempt attempt to obtain standard lookup data.", MsgBoxStyle.Exclamation)
+                        bIsUploadSettingsGood = Not CancelFileRetrieval
                     End If
                 End If
             End If
