@@ -570,7 +570,7 @@ Partial Public Class frmMain
         Try
             frmInpt.BuildTable(True)
         Catch ex As Exception
-            bsMsgBox(Me, 63, "Problem building table. " & vbCrLf & ex.Message, MsgBoxStyle.Critical) : Exit Sub
+            bsMsgBox(Me, 63, "Problem building table. " & vbCrLf & ex.Message, MsgBoxStyle.Critical) : Me.ResumeLayout() : frmInpt.Dispose() : Exit Sub
         End Try
 
         ' Loading new Data Row
@@ -579,7 +579,7 @@ Partial Public Class frmMain
             frmInpt.LoadRow(-1, False, False)
 
         Catch ex As Exception
-            bsMsgBox(Me, 64, "Problem Loading new Data Row. " & vbCrLf & ex.Message, MsgBoxStyle.Critical) : Exit Sub
+            bsMsgBox(Me, 64, "Problem Loading new Data Row. " & vbCrLf & ex.Message, MsgBoxStyle.Critical) : Me.ResumeLayout() : frmInpt.Dispose() : Exit Sub
         End Try
 
         ' Label replacement is offered only for takes.
@@ -594,7 +594,7 @@ Partial Public Class frmMain
 
             '//////////////////////
         Catch ex As Exception
-            bsMsgBox(Me, 65, "Problem setting InputColWidths. " & vbCrLf & ex.Message, MsgBoxStyle.Critical) : Exit Sub
+            bsMsgBox(Me, 65, "Problem setting InputColWidths. " & vbCrLf & ex.Message, MsgBoxStyle.Critical) : Me.ResumeLayout() : frmInpt.Dispose() : Exit Sub
         End Try
         Me.ResumeLayout()
 
