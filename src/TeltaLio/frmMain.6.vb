@@ -378,9 +378,9 @@ Partial Public Class frmMain
     Function ClearWorkOrders(ByVal WoAlreadySentBack As ArrayList) As MsgBoxResult
         ' The second file is processed only if the first one returns Yes. Otherwise that file is
         ' left alone and No is returned.
-        ClearWorkOrders = ClearWorkOrdersFromTable(gv.bsWmCsv, "wd", WoAlreadySentBack)
+        ClearWorkOrders = ClearWorkOrdersFromTable(gv.bsWmCsv, "wm", WoAlreadySentBack)
         If ClearWorkOrders = MsgBoxResult.Yes Then
-            ClearWorkOrders = ClearWorkOrdersFromTable(gv.bsWdCsv, "wm", WoAlreadySentBack)
+            ClearWorkOrders = ClearWorkOrdersFromTable(gv.bsWdCsv, "wd", WoAlreadySentBack)
         End If
     End Function
 
