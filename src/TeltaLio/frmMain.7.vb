@@ -422,14 +422,14 @@ Partial Public Class frmMain
                     End If
 
                     ' Columns still without a default get an empty one for their type: False for
-                    ' Boolean, 0 for Decimal and "" for String. For example, a text column from
+                    ' Boolean, 0 for Int32 and Decimal and "" for String. For example, a text column from
                     ' the XML then starts new rows with "" instead of DBNull. Columns of other
                     ' types keep DBNull.
                     For Each dc As DataColumn In gv.bsWm.Columns
                         If TypeOf dc.DefaultValue Is DBNull Then
                             If dc.DataType Is System.Type.GetType("System.Boolean") Then
                                 dc.DefaultValue = False
-                            ElseIf dc.DataType Is System.Type.GetType("System.Integer") Or dc.DataType Is System.Type.GetType("System.Decimal") Then
+                            ElseIf dc.DataType Is System.Type.GetType("System.Int32") Or dc.DataType Is System.Type.GetType("System.Decimal") Then
                                 dc.DefaultValue = 0
                             ElseIf dc.DataType Is System.Type.GetType("System.String") Then
                                 dc.DefaultValue = ""
@@ -441,7 +441,7 @@ Partial Public Class frmMain
                         If TypeOf dc.DefaultValue Is DBNull Then
                             If dc.DataType Is System.Type.GetType("System.Boolean") Then
                                 dc.DefaultValue = False
-                            ElseIf dc.DataType Is System.Type.GetType("System.Integer") Or dc.DataType Is System.Type.GetType("System.Decimal") Then
+                            ElseIf dc.DataType Is System.Type.GetType("System.Int32") Or dc.DataType Is System.Type.GetType("System.Decimal") Then
                                 dc.DefaultValue = 0
                             ElseIf dc.DataType Is System.Type.GetType("System.String") Then
                                 dc.DefaultValue = ""
