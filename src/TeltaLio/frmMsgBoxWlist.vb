@@ -12,8 +12,8 @@ Public Class frmMsgBoxWlist
     Dim DesiredBounds As New System.Drawing.Rectangle()
     Private WithEvents PowerStatus As New PowerHandler
     ''' <summary>
-    ''' Starts at ByPowerOff and only the two button handlers change it to ByClick, so the caller
-    ''' can tell a power-state close from a button answer.
+    ''' Starts at ByPowerOff and only the button and key answers change it to ByClick, so the caller
+    ''' can tell a power-state close from a user answer.
     ''' </summary>
     Public HowExited As ExitType = ExitType.ByPowerOff
 
@@ -77,14 +77,17 @@ Public Class frmMsgBoxWlist
 
         Select Case e.KeyCode
             Case Keys.Y
+                HowExited = ExitType.ByClick
                 Me.DialogResult = Windows.Forms.DialogResult.Yes
                 Me.Close()
             Case Keys.N, Keys.Escape
+                HowExited = ExitType.ByClick
                 Me.DialogResult = Windows.Forms.DialogResult.No
                 Me.Close()
             ' Enter sets only the answer and does not call Close; it gives No only when the No
             ' button has focus, and Yes from any other focus, the text box included.
             Case Keys.Enter
+                HowExited = ExitType.ByClick
                 If Me.btnCancel.Focused Then
                     Me.DialogResult = Windows.Forms.DialogResult.No
                 Else
