@@ -203,7 +203,7 @@ Namespace TeltaLio
             Dim IndexData As String = Nothing
             ' For a descending sort the entry is read from the opposite end. With 10 records, row
             ' 0 reads entry 9 and row 9 reads entry 0.
-            If SortDirection = ListSortDirection.Descending Then
+            If SortDirectin = ListSortDirection.Descending Then
                 IndexData = m_FileHelper.IdxItem(m_FileHelper.m_RecCount - _
                                     DesiredRowIndex - 1)
             Else
@@ -417,8 +417,8 @@ Namespace TeltaLio
             Dim Result As Boolean = False
             If Middle - 1 >= 0 AndAlso Middle - 1 <= FileHelper.m_RecCount - 1 Then 'Prior record within Memory
                 PriorVal = CType(Me(Middle - 1), vRecord).ColValue(Colno) 'prior record column value
-                ' StartsWith compares the prior row's value as stored, with no case conversion.
-                If PriorVal.StartsWith(ValtoFind) Then Result = True
+                ' StartsWith compares the prior row's value as stored, ignoring case.
+                If PriorVal.StartsWith(ValtoFind, StringComparison.CurrentCultureIgnoreCase) Then Result = True
             End If
             Return Result
         End Function
