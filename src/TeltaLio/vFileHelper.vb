@@ -125,12 +125,12 @@ Public Class vFileHelper
   ''' </summary>
   Public ReadOnly Property ColumnOf(ByVal FldName As String) As vColumn
     Get
-      ' The query is lowercased but then compared case-sensitively with the stored FldName. Only
-      ' names stored in lowercase can therefore match, and the columns must already be loaded.
+      ' The query is compared with the stored FldName ignoring case, and the columns must already
+      ' be loaded.
       FldName = FldName.ToLower
 
       For i As Integer = 0 To (m_columns.Count - 1)
-        If FldName = m_columns(i).FldName Then Return New vColumn(m_columns(i))
+        If String.Equals(FldName, m_columns(i).FldName, StringComparison.OrdinalIgnoreCase) Then Return New vColumn(m_columns(i))
       Next
       Return Nothing
     End Get
@@ -145,7 +145,7 @@ Public Class vFileHelper
       FldName = FldName.ToLower
 
       For i As Integer = 0 To (m_columns.Count - 1)
-        If FldName = m_columns(i).FldName Then
+        If String.Equals(FldName, m_columns(i).FldName, StringComparison.OrdinalIgnoreCase) Then
           Return i
         End If
       Next
@@ -364,6 +364,7 @@ Public Class vFileHelper
         m_IdxRecDataSize = GetRecSize(True, m_IdxFs, m_IdxStreamStart, m_IdxStreamSize)
         m_IdxReccount = GetRecCount(m_IdxFs, m_IdxRecSize, m_IdxStreamSize)
       End If
+      Return True
     End If
   End Function
 
@@ -460,7 +461,9 @@ Public Class vFileHelper
         results = True
       End If
     Catch e As Exception
+      LogErr(e)
       results = False
+      If readstream AndAlso ColsFs IsNot Nothing Then ColsFs.Close()
     End Try
     Return results
 
@@ -507,7 +510,7 @@ Public Class vFileHelper
       tmpresults = Nothing
       LogErr(ex)
       ' The failure is logged, then raised again with the record index in the message.
-      Throw New Exception("Unable to obtain item(" & Index.ToString & ").", ex.InnerException)
+      Throw New Exception("Unable to obtain item(" & Index.ToString & ").", ex)
 
     End Try
     Return tmpresults
