@@ -525,8 +525,7 @@ Public MustInherit Class bsBaseDataGridClass
     ''' </summary>
     Private Function HsbRef() As HScrollBar
         Dim Dataprop As Reflection.FieldInfo = MyBase.GetType.GetField("m_sbHorz", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.FlattenHierarchy)
-        Dim Blah As HScrollBar = CType(Dataprop.GetValue(Me), HScrollBar)
-        Return Blah
+        Return CType(Dataprop.GetValue(Me), HScrollBar)
 
     End Function
     ''' <summary>
@@ -1340,8 +1339,7 @@ Public MustInherit Class bsBaseDataGridClass
     ''' </summary>
     Private Function VsbRef() As VScrollBar
         Dim Dataprop As Reflection.FieldInfo = MyBase.GetType.GetField("m_sbVert", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.FlattenHierarchy)
-        Dim Blah As VScrollBar = CType(Dataprop.GetValue(Me), VScrollBar)
-        Return Blah
+        Return CType(Dataprop.GetValue(Me), VScrollBar)
     End Function
 
     ''' <summary>
