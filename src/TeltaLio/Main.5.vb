@@ -707,16 +707,16 @@ Partial Module Main
         ' A snapshot of the cursor, so the cell it started on can be restored after the writes
         ' below.
         dcStillAt = New System.Windows.Forms.DataGridCell(CallingGrid.CurrentCell.RowNumber, CallingGrid.CurrentCell.ColumnNumber)
-        Dim sMarrr As String = ""
+        Dim strFill As String = ""
 
-        ' Entries that will be written (copy flag set and a target exists) go into sMarrr; all the
+        ' Entries that will be written (copy flag set and a target exists) go into strFill; all the
         ' others are listed in strWhat as information only. Any target before the current position
         ' sets blnFilledBotched.
         For Each dhItem As DataHolder In dh
             'Compare the item against our ppcinit fields only
             'And keep track of what columns are heing updated
             If dhItem.Ppc And dhItem.RowCol > -1 Then
-                sMarrr &= dhItem.Caption & "=" & dhItem.Value & vbCrLf
+                strFill &= dhItem.Caption & "=" & dhItem.Value & vbCrLf
                 blnFilled = True
             Else
                 strWhat &= dhItem.Caption & "=" & dhItem.Value & vbCrLf
@@ -732,14 +732,14 @@ Partial Module Main
         If blnFilled Or blnFilledBotched Then
             'Determine the data that was 'botched' or already set with user-typed or set PpcInit data
             Dim strAsk As String = ""
-            ' Select Case True takes the first true branch: with sMarrr "Dept=12" and strWhat
+            ' Select Case True takes the first true branch: with strFill "Dept=12" and strWhat
             ' "Desc=Chair" the text is the Dept line, a blank line, "For your info only:", and
             ' then the Desc line.
             Select Case True
-                Case ((sMarrr.Length > 0) And (strWhat.Length > 0))
-                    strAsk = sMarrr & vbCrLf & "For your info only:" & vbCrLf & strWhat
-                Case (sMarrr.Length > 0)
-                    strAsk = sMarrr
+                Case ((strFill.Length > 0) And (strWhat.Length > 0))
+                    strAsk = strFill & vbCrLf & "For your info only:" & vbCrLf & strWhat
+                Case (strFill.Length > 0)
+                    strAsk = strFill
                 Case (strWhat.Length > 0)
                     strAsk = "For your info only:" & vbCrLf & strWhat
                 Case Else
