@@ -646,8 +646,11 @@ Partial Public Class frmInput3
                                 End If
                             Case Else
                                 ' These fields MUST BE EMPTY:
-                                ErrorFields = ErrorFields & FieldName & ","
-                                errmsg2 = errmsg2 & vbCrLf & Caption & " MUST be blank"
+                                If FieldName = "l_xlo05" Or FieldName = "l_xlo06" Or FieldName = "l_xlo07" Or _
+                                FieldName = "l_xlo08" Or FieldName = "l_xlo09" Then
+                                    ErrorFields = ErrorFields & FieldName & ","
+                                    errmsg2 = errmsg2 & vbCrLf & Caption & " MUST be blank"
+                                End If
                         End Select
                     End If
                     ' Same limits for the o_ fields, driven by the o_xltyp value captured in the
@@ -677,8 +680,11 @@ Partial Public Class frmInput3
                                 End If
                             Case Else
                                 ' These fields MUST BE EMPTY:
-                                ErrorFields = ErrorFields & FieldName & ","
-                                errmsg2 = errmsg2 & vbCrLf & Caption & " MUST be blank"
+                                If FieldName = "o_xlo05" Or FieldName = "o_xlo06" Or FieldName = "o_xlo07" Or _
+                                FieldName = "o_xlo08" Or FieldName = "o_xlo09" Then
+                                    ErrorFields = ErrorFields & FieldName & ","
+                                    errmsg2 = errmsg2 & vbCrLf & Caption & " MUST be blank"
+                                End If
                         End Select
                     End If
 

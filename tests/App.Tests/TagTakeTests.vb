@@ -373,6 +373,9 @@ Public Class TagTakeTests
     <Fact>
     Public Sub ValidationListsEveryRuleBrokenInOneBox()
         Dim card As String = NewCard()
+        ' A location type of PROJECT (on screen by default) leaves the fields it does not limit alone.
+        Dim LocType() As String = {"l_xltyp", "1", "8", "C", "Loc Type", "PROJECT", "", "0", "21", "", "N", "N", "", "N"}
+        File.WriteAllLines(card & "RdrTagFields.txt", File.ReadAllLines(card & "RdrTagFields.txt").Select(Function(l, i) l & "," & LocType(i)))
         Using f As New frmMain, answers As New DialogAnswers()
             Run(f.mnuTag,
                 S(Sub(fi) Scan("1001")), S(Sub(fi) Scan("CHAIR1")),
