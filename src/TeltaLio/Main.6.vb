@@ -134,10 +134,10 @@ Partial Module Main
             ' prefix. They compare the prefixed name with its first three characters removed
             ' against the other name with all underscores removed.
             If IdealRow = -1 And GridColumnName.StartsWith("ud_") And Not LookupFldName.StartsWith("ud_") Then
-                If LookupFldName.Substring(3) = GridColumnName.Replace("_", "") Then IdealRow = i
+                If GridColumnName.Substring(3) = LookupFldName.Replace("_", "") Then IdealRow = i
             End If
             If IdealRow = -1 And Not GridColumnName.StartsWith("ud_") And LookupFldName.StartsWith("ud_") Then
-                If GridColumnName.Substring(3) = LookupFldName.Replace("_", "") Then IdealRow = i
+                If LookupFldName.Substring(3) = GridColumnName.Replace("_", "") Then IdealRow = i
             End If
             ' Fixed aliases that are tried only when no earlier rule matched. Comments and both
             ' note fields fall back to a "comment" column, and both name fields fall back to

@@ -222,15 +222,14 @@ Partial Public Class frmInput3
 
             'look for field ending after last underscore and use this match (for user defined fields)
             If AdjustedTargetRow = -1 And fld.StartsWith("ud_") And Not LookupFldName.StartsWith("ud_") And LookupFldName.Length >= 3 Then
-                Dim subfld2 As String = LookupFldName.Substring(3)
-                Dim subfld1 As String = fld.Replace("_", "")
-                If subfld2 = subfld1 Then AdjustedTargetRow = g
-            End If
-            ' The mirror case: lookup name "ud_abc" becomes "udabc" and matches an input field
-            ' whose text from index 3 is "udabc".
-            If AdjustedTargetRow = -1 And Not fld.StartsWith("ud_") And LookupFldName.StartsWith("ud_") Then
                 Dim subfld2 As String = fld.Substring(3)
                 Dim subfld1 As String = LookupFldName.Replace("_", "")
+                If subfld2 = subfld1 Then AdjustedTargetRow = g
+            End If
+            ' The mirror case: lookup name "ud_abc" matches an input field "abc" or "a_bc".
+            If AdjustedTargetRow = -1 And Not fld.StartsWith("ud_") And LookupFldName.StartsWith("ud_") Then
+                Dim subfld2 As String = LookupFldName.Substring(3)
+                Dim subfld1 As String = fld.Replace("_", "")
                 If subfld2 = subfld1 Then AdjustedTargetRow = g
             End If
 

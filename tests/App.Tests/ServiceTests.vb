@@ -204,7 +204,9 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub LineFieldsEditWithLookupAndText()
-        NewCard()
+        ' The line's description is a user-defined field, ud_desc, that the catalog lookup's desc fills.
+        Dim card As String = NewCard()
+        File.WriteAllText(card & "bswoxml.txt", File.ReadAllText(card & "bswoxml.txt").Replace("<desc>", "<ud_desc>").Replace("/desc>", "/ud_desc>").Replace(">desc<", ">ud_desc<").Replace("""desc""", """ud_desc"""))
         Using f As New frmMain, a As New DialogAnswers("AB")
             Main.gv.Authorized = True
             RunService(f,
@@ -214,7 +216,7 @@ Public Class ServiceTests
                     Assert.True(p.grdLookupWd.Visible)
                     Tap(p.grdLookupWd, 3, 0)
                     Assert.Equal("MN0024", Wd("WO1001", "001")("ca_no"))
-                    Assert.Equal("MONITOR 24IN", Wd("WO1001", "001")("desc"))
+                    Assert.Equal("MONITOR 24IN", Wd("WO1001", "001")("ud_desc"))
                     Tap(p.dgChild, 0, Col(p.dgChild, "qty"))
                     TypeEnter(p.dgChild, "2")
                     Assert.Equal("2", Wd("WO1001", "001")("qty"))

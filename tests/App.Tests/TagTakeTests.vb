@@ -294,11 +294,15 @@ Public Class TagTakeTests
     End Sub
 
     <Theory>
-    <InlineData("N", "PJ0001", "")>
-    <InlineData("Y", "PJ0001", "MONITOR 24IN")>
-    <InlineData("V2", "CH0001", "MONITOR 24IN")>
-    Public Sub LookupSearchSortAndPick(mode As String, firstAfterHeaderTap As String, description As String)
-        CardWithLookups(mode)
+    <InlineData("N", "PJ0001", "", "")>
+    <InlineData("Y", "PJ0001", "MONITOR 24IN", "DELL")>
+    <InlineData("V2", "CH0001", "MONITOR 24IN", "DELL")>
+    Public Sub LookupSearchSortAndPick(mode As String, firstAfterHeaderTap As String, description As String, maker As String)
+        Dim card As String = CardWithLookups(mode)
+        ' The maker's column and field differ by a ud_ prefix and an underscore: ud_mvname is the
+        ' lookup's column in bslookups.txt, the screen's field otherwise.
+        Dim Named As String = If(mode = "Y", "bslookups.txt", "RdrTagFields.txt")
+        File.WriteAllText(card & Named, File.ReadAllText(card & Named).Replace(",mv_name", ",ud_mvname"))
         Using f As New frmMain, answers As New DialogAnswers()
             Run(f.mnuTag,
                 S(Sub(fi) AddHandler fi.mnuPopup.Popup, Sub() MenuUp = True),
@@ -307,7 +311,7 @@ Public Class TagTakeTests
                 S(Sub(fi) Tap(fi.grdLookup, New Point(10, 5))),
                 S(Sub(fi) Assert.Equal({firstAfterHeaderTap, "MN0024"}, {fi.grdLookup(0, 0).ToString.Trim, fi.grdLookup(fi.grdLookup.CurrentRowIndex, 0).ToString.Trim})),
                 S(Sub(fi) Key(Keys.Enter, 750)), Choose(Function(fi) fi.mnuPopupYes),
-                S(Sub(fi) Assert.Equal({"MN0024", description, "False"}, {Value(fi, "Catalog"), Value(fi, "Description"), CStr(fi.grdLookup.Visible)})),
+                S(Sub(fi) Assert.Equal({"MN0024", description, maker, "False"}, {Value(fi, "Catalog"), Value(fi, "Description"), Value(fi, "Manufacturer"), CStr(fi.grdLookup.Visible)})),
                 Cancel)
         End Using
     End Sub
