@@ -342,11 +342,11 @@ Partial Public Class bsEditGridClass
 #Region " Populate Edit Grid "
 
     ''' <summary>
-    ''' Reloads the prompts for dtInputRowNumber. ForceEmptyValues makes every field take its
+    ''' Reloads the prompts for the current record. ForceEmptyValues makes every field take its
     ''' default, and ForcedValuesAreBlanks makes those defaults empty.
     ''' </summary>
     Public Sub ClearInput(ByVal ForceEmptyValues As Boolean, ByVal ForcedValuesAreBlanks As Boolean)
-        LoadPromptsToInputTable(dtInputRowNumber, ForceEmptyValues, ForcedValuesAreBlanks)
+        LoadPromptsToInputTable(dvDataRowNumber, ForceEmptyValues, ForcedValuesAreBlanks)
     End Sub
 
     ''' <summary>

@@ -455,7 +455,7 @@ Public Class bsInputGridClass
 
         'Save any existing entry, write Prompts to Input table with field 
         'values from DataView table, without calling AppendInputToDgv.
-        Call LoadPromptsToInputTable(dtInputRowNumber, ForceEmptyValues, _
+        Call LoadPromptsToInputTable(dvDataRowNumber, ForceEmptyValues, _
             ForcedValuesAreBlanks)
     End Sub 'ClearInput
 
