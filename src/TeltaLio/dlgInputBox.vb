@@ -152,10 +152,10 @@ Public Class dlgInputBox
         '-- Applies to all platforms 
         '-- This call is required by the Windows Form Designer.
 
+        ' The state must be read before the designer code turns the panel on and the lines below
+        ' disable it, or the value restored on Deactivate would not be the keyboard's own.
+        OldInputPanelEnabled = New Microsoft.WindowsCE.Forms.InputPanel().Enabled
         InitializeComponent()
-        ' The state must be read before the next line disables the panel, or the value restored on
-        ' Deactivate would always be False.
-        OldInputPanelEnabled = InputPanel1.Enabled
         InputPanel1.Enabled = False
         SoftKeyboardActive = InputPanel1.Enabled
 
