@@ -129,6 +129,7 @@ Public Class DateTimePicker
 
     Public Sub New()
         MyBase.New()
+        Sizes.DropArrowSize = New Size(8, 4)
 
         ' Attach to events of the display picker
 
