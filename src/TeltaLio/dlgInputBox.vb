@@ -149,12 +149,13 @@ Public Class dlgInputBox
     Public Sub New()
         MyBase.New()
 
-        '-- Applies to all platforms 
-        '-- This call is required by the Windows Form Designer.
-
         ' The state must be read before the designer code turns the panel on and the lines below
         ' disable it, or the value restored on Deactivate would not be the keyboard's own.
         OldInputPanelEnabled = New Microsoft.WindowsCE.Forms.InputPanel().Enabled
+
+        '-- Applies to all platforms 
+        '-- This call is required by the Windows Form Designer.
+
         InitializeComponent()
         InputPanel1.Enabled = False
         SoftKeyboardActive = InputPanel1.Enabled
